@@ -1,0 +1,181 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.IO;
+
+namespace Teldatra.CadLib
+{
+    public class WSCParser
+    {
+        public Int32 Version { get; set; }
+        public Int32 Size { get; set; }
+        public ushort Crc { get; set; }
+
+        public List<WSSmallPart> GetSmallParts(string strDirectory, string FileGroup)
+        {
+            if (Directory.Exists(strDirectory))
+            {
+                PageEnumerator pageEnumerator = new PageEnumerator(strDirectory, FileGroup);
+                if (pageEnumerator.Current != null)
+                {
+                    MemoryStream m = new MemoryStream(100000000);
+                    byte[] bytes = new byte[65536];
+                    m.Seek(256, SeekOrigin.Begin);
+                    do
+                    {
+                        string fileName = pageEnumerator.Current;
+                        if (File.Exists(fileName))
+                        {
+                            FileStream f = new FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+                            int cnt = f.Read(bytes, 0, 65536);
+                            int siz = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 20) << 16);
+                            if ((short)BitConverter.ToUInt16(bytes, 0x52) == 0)
+                            {
+                                if (cnt > 0)
+                                {
+                                    int first = Math.Min(cnt, siz) - 256;
+                                    if (first > 0)
+                                        m.Write(bytes, 256, first);
+                                    siz -= cnt;
+                                    cnt = f.Read(bytes, 0, 65536);
+                                }
+                                while ((cnt != 0) && (siz > 0))
+                                {
+                                    m.Write(bytes, 0, Math.Min(cnt, siz));
+                                    siz -= cnt;
+                                    cnt = f.Read(bytes, 0, 65536);
+                                }
+                            }
+                            f.Close();
+                        }
+                    } while (pageEnumerator.MoveNext());
+                    m.Seek(0, SeekOrigin.Begin);
+                    List<WSSmallPart> Parts = SmallParts(m);
+                    m.Dispose();
+                    return Parts;
+                }
+            }
+            return null;
+        }
+        public List<WSSmallPart> GetSmallParts(string strFile)
+        {
+            if (File.Exists(strFile))
+            {
+                FileStream fs = new FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+                List<WSSmallPart> Parts = SmallParts(fs);
+                fs.Close();
+                return Parts;
+            }
+            return null;
+        }
+
+        public List<WSPart> GetParts(string strDirectory, string FileGroup)
+        {
+            if (Directory.Exists(strDirectory))
+            {
+                PageEnumerator pageEnumerator = new PageEnumerator(strDirectory, FileGroup);
+                if (pageEnumerator.Current != null)
+                {
+                    MemoryStream m = new MemoryStream(100000000);
+                    byte[] bytes = new byte[65536];
+                    m.Seek(256, SeekOrigin.Begin);
+                    do
+                    {
+                        string fileName = pageEnumerator.Current;
+                        if (File.Exists(fileName))
+                        {
+                            FileStream f = new FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+                            int cnt = f.Read(bytes, 0, 65536);
+                            int siz = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 20) << 16);
+                            if (cnt > 0)
+                            {
+                                int first = Math.Min(cnt, siz) - 256;
+                                if (first > 0)
+                                    m.Write(bytes, 256, first);
+                                siz -= cnt;
+                                cnt = f.Read(bytes, 0, 65536);
+                            }
+                            while ((cnt != 0) && (siz > 0))
+                            {
+                                            m.Write(bytes, 0, Math.Min(cnt, siz));
+                                            siz -= cnt;
+                                            cnt = f.Read(bytes, 0, 65536);
+                                        }
+                            f.Close();
+                        }
+                    } while (pageEnumerator.MoveNext());
+                    m.Seek(0, SeekOrigin.Begin);
+                    List<WSPart> partList = Parts(m);
+                    m.Dispose();
+                    return partList;
+                }
+            }
+            return null;
+        }
+        public List<WSPart> GetParts(string strFile)
+        {
+            if (File.Exists(strFile))
+            {
+                FileStream fs = new FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+                List<WSPart> partList = Parts(fs);
+                fs.Close();
+                return partList;
+            }
+            return null;
+        }
+
+        private List<WSSmallPart> SmallParts(Stream str)
+        {
+            List<WSSmallPart> Parts = new List<WSSmallPart>();
+            long length = str.Length;
+            byte[] bytes = new byte[256];
+            if (str.Read(bytes, 0, 256) == 256)
+            {
+                Version = BitConverter.ToInt32(bytes, 0);
+                Size = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 0x14) << 16);
+                Crc = BitConverter.ToUInt16(bytes, 0x12);
+                while (true)
+                {
+                    WSSmallPart w = WSDataObject.CreateSmallParts(str);
+                    if (w == null)
+                    {
+                        break;
+                    }
+                    else if (((short)w.Mode == 0) || (w.Mode == WSDataObject.PartMode.Coil) || (w.Mode == WSDataObject.PartMode.MainBlock))
+                    {
+                        if (w.IsListed)
+                            Parts.Add(w);
+                    }
+                }
+                return Parts;
+            }
+            return null;
+        }
+        private List<WSPart> Parts(Stream str)
+        {
+            List<WSPart> Parts = new List<WSPart>();
+            long length = str.Length;
+            byte[] bytes = new byte[256];
+            if (str.Read(bytes, 0, 256) == 256)
+            {
+                Version = BitConverter.ToInt32(bytes, 0);
+                Size = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 0x14) << 16);
+                Crc = BitConverter.ToUInt16(bytes, 0x12);
+                while (true)
+                {
+                    WSPart w = WSDataObject.CreateParts(str);
+                    if (w == null)
+                    {
+                        break;
+                    }
+                    else if (((short)w.Mode == 0) || (w.Mode == WSDataObject.PartMode.Coil) || (w.Mode == WSDataObject.PartMode.MainBlock))
+                    {
+                        Parts.Add(w);
+                    }
+                }
+                return Parts;
+            }
+            return null;
+        }
+    }
+}

@@ -1,0 +1,5 @@
+Imports System.Windows
+
+Class Application
+
+End Class

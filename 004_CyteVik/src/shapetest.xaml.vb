@@ -1,0 +1,6 @@
+''' <summary>
+''' Interaction logic for shapetest.xaml
+''' </summary>
+Public Class shapetest
+
+End Class
