@@ -101,12 +101,12 @@ Public Class SafePackage
         Dim Cert As X509Certificate
         Dim CertFile As String
 
-        SigMan = New PackageDigitalSignatureManager(m_Package)
-
         'load our public certificate
         CertFile = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location), "CyteVik.cer")
         If Not File.Exists(CertFile) Then Return VerifyResult.CertificateRequired
         Cert = X509Certificate.CreateFromCertFile(CertFile)
+
+        SigMan = New PackageDigitalSignatureManager(m_Package)
 
         'make sure it has a sig
         If Not SigMan.IsSigned Then Return VerifyResult.InvalidSignature

@@ -121,7 +121,7 @@ Class Updater
             Dim Package = SafePackage.Open(tempFile)
 
             m_Output.WriteLine("Verify Cryptographic Signing...")
-            If Package.Verify = VerificationResult.Success Then
+            If Package.Verify = VerifyResult.Success Then
                 m_Output.WriteLine("Success!")
                 Dim serializer = New XmlSerializer(GetType(List(Of UpdateItem)))
                 Dim stream = Package.GetPart("config.xml").GetStream
