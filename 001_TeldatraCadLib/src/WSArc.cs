@@ -243,7 +243,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public WSDataObject ToSubPart(WSDataObject.WSPoint abspos)
         {
-            return new WSArc() { Style = Style, Color = Color, Thickness = Thickness, Position = Position.Relative(abspos), Position2 = Position2.Relative(abspos), Position3 = Position3.Relative(abspos), Radius = Radius, Reserved2 = Reserved2 };
+            return new WSArc(abspos) { Reserved1 = Reserved1, Style = Style, Color = Color, Thickness = Thickness, Position = Position.Relative(abspos), Position2 = Position2.Relative(abspos), Position3 = Position3.Relative(abspos), Radius = Radius, Reserved2 = Reserved2 };
         }
 
         private double GetRad(WSDataObject.WSPoint Position, WSDataObject.WSPoint Position2)

@@ -38,10 +38,10 @@ namespace Teldatra.CadLib
                 line.Stroke = m_RenderBlack || m_DoHighlight ? MonochromeBrush : Colors[3];
                 List.Add(line);
                 // MinPoint and MaxPoint are widened as the segments are drawn.
-                MinPoint.X = Math.Min(MinPoint.X, line.X1);
-                MinPoint.Y = Math.Min(MinPoint.Y, line.Y1);
-                MaxPoint.X = Math.Max(MaxPoint.X, line.X2);
-                MaxPoint.Y = Math.Max(MaxPoint.Y, line.Y2);
+                MinPoint.X = Math.Min(MinPoint.X, Math.Min(line.X1, line.X2));
+                MinPoint.Y = Math.Min(MinPoint.Y, Math.Min(line.Y1, line.Y2));
+                MaxPoint.X = Math.Max(MaxPoint.X, Math.Max(line.X1, line.X2));
+                MaxPoint.Y = Math.Max(MaxPoint.Y, Math.Max(line.Y1, line.Y2));
                 start = end;
             }
         }

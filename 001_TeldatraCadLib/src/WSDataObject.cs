@@ -53,7 +53,19 @@ namespace Teldatra.CadLib
             Cable,
             Id,
             SymbolName,
-            Part
+            Part,
+
+            // Colour names used by the editor. The palette is indexed by role, so each name is the
+            // role whose default brush has that colour; White, Gray, Yellow and DarkBlue have no
+            // default entry of their own and take an opaque role entry (overlays use them as masks).
+            Red = Pin,
+            Green = Dot,
+            Blue = Bus,
+            Black = Frame,
+            White = Text,
+            Gray = Cable,
+            Yellow = Variable,
+            DarkBlue = SymbolName
         }
 
         public enum PartMode : short
@@ -70,7 +82,31 @@ namespace Teldatra.CadLib
             TargetedConnection = 0x0A,
             Shield = 0x0B,
             Plug = 0x010C,
-            Socket = 0x020C
+            Socket = 0x020C,
+
+            // Other names for the modes above.
+            Unknown = Standard,
+            Master = MainBlock,
+            Schema = MainBlock,
+            Sub = SubBlock,
+            SubPart = SubBlock,
+            Wire = CableWire,
+            ReferencePart = ContactMirror,
+
+            // Modes of the PLC and list functions; values chosen outside the range of the modes above.
+            Plc = 0x20,
+            SPS = 0x21,
+            PLCConfig = 0x22,
+            Forced = 0x23,
+            ElectricePart = 0x24,
+            Module = 0x25,
+            Input = 0x26,
+            Output = 0x27,
+            Symbol = 0x28,
+            ProjectID = 0x29,
+            Value = 0x2A,
+            ValueKey = 0x2B,
+            ValueKeyInvKey = 0x2C
         }
 
         public enum PageType : short
@@ -91,6 +127,39 @@ namespace Teldatra.CadLib
             TabletTemplate = 0x0203,
             Graphic = 0x0204,
             DrawingMacro = 0x0205,
+
+            // German names of the page types above.
+            Normal = Electrical,
+            Schaltplan = Electrical,
+            Klemmenplan = TerminalDiagram,
+            Materialliste = PartList,
+            Kabelliste = CableList,
+            Kabelplan = CableDiagram,
+            Inhaltsangabe = Contents,
+            Verbindungsliste = ConnectionList,
+            Änderungsliste = ChangeLog,
+            Deckblatt = CoverSheet,
+            Steckerplan = PlugDiagram,
+            BezugsStromkreisliste = IdList,
+            Schaltschrankaufbau = Mechanical,
+            Zeichnungsrahmen = DrawingFrame,
+            Tablettvorlage = TabletTemplate,
+            Grafik = Graphic,
+            Zeichnungsmakro = DrawingMacro,
+
+            // Page types of the list printing and the PDF import; values chosen next to their groups.
+            Table = 0x010B,
+            ComponentList = 0x010C,
+            AssisTags = 0x010D,
+            PdfPage = 0x0206,
+        }
+
+        /// <summary>
+        /// Page types under the names of the editor's commands.
+        /// </summary>
+        public enum PageTypes : short
+        {
+            Normal_Mechanical = PageType.Mechanical,
         }
 
         public enum PageFormat : short
@@ -149,13 +218,98 @@ namespace Teldatra.CadLib
             ExtText14 = 0x2D,
             ExtText15 = 0x2E,
             ExtText16 = 0x2F,
-            SPSText = 0x40
+            SPSText = 0x40,
+
+            // Other names for the parameters above.
+            None = Standard,
+            Text = Standard,
+            PageId = PageNr,
+            LastPage = PageCt,
+            LIST_VAR1 = Variable1,
+            LIST_VAR2 = Variable2,
+            LIST_VAR3 = Variable3,
+            LIST_VAR4 = Variable4,
+            LIST_VAR5 = Variable5,
+            LIST_VAR6 = Variable6,
+            LIST_VAR7 = Variable7,
+            LIST_VAR8 = Variable8,
+            LIST_VAR9 = Variable9,
+            LIST_VAR10 = Variable10,
+            Fun = FunText,
+            Function = FunText,
+            FunctionalText = FunText,
+            Funktionstext = FunText,
+            FunctionLine = FunText,
+            Artikel = Article,
+            ArticleNumber = Article,
+            ART = Article,
+            Hersteller = Manufacturer,
+            Zusatz1 = ExtText1,
+            Zusatz2 = ExtText2,
+            Text1 = ExtText1,
+            Text2 = ExtText2,
+            SubLine1 = ExtText1,
+            SubLine2 = ExtText2,
+            SubLine3 = ExtText3,
+            SubLine4 = ExtText4,
+            SubLine5 = ExtText5,
+            SubLine6 = ExtText6,
+            SubLine7 = ExtText7,
+            SubLine8 = ExtText8,
+
+            // Parameters of the editor, the PLC and the lists; values chosen in the free range
+            // below Silent.
+            ArtikelText = 0x41,
+            Bennenung = 0x42,
+            Reference = 0x43,
+            ParentId = 0x44,
+            PlcAdress = 0x45,
+            Source = 0x46,
+            Destination = 0x47,
+            SymbolId = 0x48,
+            Value = 0x49,
+            Tag = 0x4A,
+            Location = 0x4B,
+            LineCable = 0x4C,
+            LineCode = 0x4D,
+            LineDiam = 0x4E,
+            LineInstall = 0x4F,
+            ValueAddedTax = 0x50,
+            SdiAssemblerText = 0x51,
+            Property1 = 0x52,
+            Property2 = 0x53,
+            Property3 = 0x54,
+            Property4 = 0x55,
+            Property5 = 0x56,
+            Property6 = 0x57,
+            Property7 = 0x58,
+            Property8 = 0x59,
+            Property9 = 0x5A,
+            Connection_1 = 0x5B,
+            Connection_2 = 0x5C,
+            Connection_3 = 0x5D,
+            Connection_4 = 0x5E,
+            Connection_5 = 0x5F,
+            Connection_6 = 0x60,
+            Connection_7 = 0x61,
+            Connection_8 = 0x62,
+            Connection_9 = 0x63,
+
+            /// <summary>
+            /// Flag bit OR-ed onto a parameter, e.g. Text | Silent.
+            /// </summary>
+            Silent = 0x80
         }
 
         public enum SelectionMode
         {
             Select_Partial,
             Select_Full,
+
+            // Other names for partial selection: any corner or overlap with the box selects.
+            Select_Part = Select_Partial,
+            Select_Window = Select_Partial,
+            Intersection = Select_Partial,
         }
 
         public enum VersionCode : uint
@@ -861,6 +1015,15 @@ namespace Teldatra.CadLib
                     return 500;
             }
         }
+
+        /// <summary>
+        /// Sets the layout in which pins are read and written from a file header's version code;
+        /// unknown codes are taken as V500, as in GetVersionId.
+        /// </summary>
+        protected internal static void SetEncodeMode(VersionCode v)
+        {
+            EncodeMode = Enum.IsDefined(typeof(VersionCode), v) ? v : VersionCode.V500;
+        }
         #endregion
 
         #region Statics
@@ -1421,6 +1584,14 @@ namespace Teldatra.CadLib
                         break;
                 }
             }
+        }
+
+        /// <summary>
+        /// LineStyle for shapes drawn outside the objects, such as the editor's previews.
+        /// </summary>
+        internal static void SetLineStyle(Shape Obj, byte Style)
+        {
+            new WSRect().LineStyle(Obj, Style);
         }
         #endregion
 

@@ -43,7 +43,7 @@ namespace Teldatra.CadLib
         public override void RenderTo(IList List)
         {
             Point ptPosition = Position.ToPoint(Zero);
-            Point ptSize = Size.ToPoint(Zero);
+            Point ptSize = Size.ToPoint();
 
             Image imgShow = new Image();
             imgShow.Margin = new Thickness(ptPosition.X, ptPosition.Y, 0, 0);

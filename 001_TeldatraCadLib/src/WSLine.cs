@@ -66,10 +66,10 @@ namespace Teldatra.CadLib
                     List.Add(ptRenderLine);
 
                     // Adjust Overall Dimensons
-                    WSDataObject.MinPoint.X = Math.Min(WSDataObject.MinPoint.X, ptRenderLine.X1);
-                    WSDataObject.MinPoint.Y = Math.Min(WSDataObject.MinPoint.Y, ptRenderLine.Y1);
-                    WSDataObject.MaxPoint.X = Math.Max(WSDataObject.MaxPoint.X, ptRenderLine.X2);
-                    WSDataObject.MaxPoint.Y = Math.Max(WSDataObject.MaxPoint.Y, ptRenderLine.Y2);
+                    WSDataObject.MinPoint.X = Math.Min(WSDataObject.MinPoint.X, Math.Min(ptRenderLine.X1, ptRenderLine.X2));
+                    WSDataObject.MinPoint.Y = Math.Min(WSDataObject.MinPoint.Y, Math.Min(ptRenderLine.Y1, ptRenderLine.Y2));
+                    WSDataObject.MaxPoint.X = Math.Max(WSDataObject.MaxPoint.X, Math.Max(ptRenderLine.X1, ptRenderLine.X2));
+                    WSDataObject.MaxPoint.Y = Math.Max(WSDataObject.MaxPoint.Y, Math.Max(ptRenderLine.Y1, ptRenderLine.Y2));
                 }
             }
         }

@@ -66,6 +66,8 @@ namespace Teldatra.CadLib
     public enum PinMode : short
     {
       Bridge,
+      Input = 1,
+      Transfer = 2,
       Passive = 5
     }
     public enum PinOrientation : byte

@@ -77,7 +77,7 @@ namespace Teldatra.CadLib
         Color = (ColorType)bytes[2];
         Thickness = bytes[3];
         // Stops in the debugger for thickness values over 2 when one is attached.
-        if (Thickness > 2)
+        if (Thickness > 2 && Debugger.IsAttached)
           Debugger.Break();
 
         // The style is taken from the high byte of the record type.

@@ -10,6 +10,7 @@ namespace Teldatra.CadLib
         public WSSymbolNameText(WSDataObject.WSPoint abspos,WSDataObject parent)
         {
             Parent = parent;
+            Zero = abspos;
             Color = WSDataObject.ColorType.SymbolName;
         }
         public WSSymbolNameText(WSDataObject.WSPoint abspos, ref byte[] bytes, ref int pos, WSDataObject parent)

@@ -23,7 +23,19 @@ namespace Teldatra.CadLib
         public enum TextOrientation : short
         {
             Horizontal = 0,
-            Vertical = 90 * 10
+            Vertical = 90 * 10,
+
+            // The same angles under other names, and the steps of 45 degrees.
+            Normal = Horizontal,
+            _0 = Horizontal,
+            _90 = Vertical,
+            Degree45 = 45 * 10,
+            Degree90 = Vertical,
+            Degree135 = 135 * 10,
+            Degree180 = 180 * 10,
+            Degree225 = 225 * 10,
+            Degree270 = 270 * 10,
+            Degree315 = 315 * 10
         };
         /// <summary>
         /// Alignment code as stored in the file. Rotate, FlipX and FlipY swap between these values,
@@ -32,7 +44,14 @@ namespace Teldatra.CadLib
         public enum TextPadding : byte
         {
             LeftTop = 0, RightTop = 2, CenterTop = 3 * 2, LeftBottom = 4 * 2, RightBottom = 5 * 2, CenterBottom = 7 * 2,
-            LeftMiddle = 3 * 8, RightMiddle = 3 * 8 + 2, CenterMiddle = 3 * 8 + 6
+            LeftMiddle = 3 * 8, RightMiddle = 3 * 8 + 2, CenterMiddle = 3 * 8 + 6,
+
+            // The same codes named row first, and by their value (the top row).
+            TopLeft = LeftTop, TopCenter = CenterTop, TopRight = RightTop,
+            Left = LeftMiddle, Center = CenterMiddle, Right = RightMiddle,
+            BottomLeft = LeftBottom, BottomCenter = CenterBottom, BottomRight = RightBottom,
+            Padding0 = LeftTop, Padding2 = RightTop, Padding6 = CenterTop,
+            Left_and_Right = LeftMiddle
         };
 
         protected TextBlock m_Text;
@@ -233,8 +252,8 @@ namespace Teldatra.CadLib
             if (m_Text != null)
             {
                 WSPoint pos1 = new WSPoint(new Point(m_Text.Margin.Left, m_Text.Margin.Top));
-                // Holds the measured size, not the far corner.
-                WSPoint pos2 = new WSPoint(new Point(m_Text.DesiredSize.Width, m_Text.DesiredSize.Height));
+                // The far corner: margin plus the measured size.
+                WSPoint pos2 = new WSPoint(new Point(m_Text.Margin.Left + m_Text.DesiredSize.Width, m_Text.Margin.Top + m_Text.DesiredSize.Height));
                 if (Mode == SelectionMode.Select_Partial)
                 {
                     WSPoint p3 = new WSPoint(pos1.X, pos2.Y);
@@ -260,7 +279,7 @@ namespace Teldatra.CadLib
             if (m_Text != null)
             {
                 WSPoint pos1 = new WSPoint(new Point(m_Text.Margin.Left, m_Text.Margin.Top));
-                WSPoint pos2 = new WSPoint(new Point(m_Text.DesiredSize.Width, m_Text.DesiredSize.Height));
+                WSPoint pos2 = new WSPoint(new Point(m_Text.Margin.Left + m_Text.DesiredSize.Width, m_Text.Margin.Top + m_Text.DesiredSize.Height));
                 if (Pos1.IsInRange(pos1, pos2))
                 {
                     Selected = true;
@@ -282,6 +301,31 @@ namespace Teldatra.CadLib
         public TextPadding Padding { get; set; }
 
         public TextParameters Id { get; set; }
+
+        /// <summary>
+        /// The value under the name the scripts use.
+        /// </summary>
+        public string Text
+        {
+            get { return Value; }
+            set { Value = value; }
+        }
+
+        /// <summary>
+        /// The Id of the page holding the text (directly or inside a part), with the text's place
+        /// on that page as its point; invalid when the text is on no page.
+        /// </summary>
+        public PageUri GetPageUri()
+        {
+            WSDataObject p = Parent;
+            while (p != null && !(p is WSPage))
+                p = p.Parent;
+            if (p == null)
+                return new PageUri(String.Empty);
+            PageUri uri = ((WSPage)p).Id;
+            uri.Point = AbsolutePosition;
+            return uri;
+        }
 
         /// <summary>
         /// Size of the record in bytes. Each string takes its length plus one or two zero bytes so
