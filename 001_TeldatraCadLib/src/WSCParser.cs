@@ -161,6 +161,8 @@ namespace Teldatra.CadLib
                 Version = BitConverter.ToInt32(bytes, 0);
                 Size = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 0x14) << 16);
                 Crc = BitConverter.ToUInt16(bytes, 0x12);
+                // Pins are read in the layout of the file's version.
+                WSDataObject.SetEncodeMode((WSDataObject.VersionCode)Version);
                 while (true)
                 {
                     WSPart w = WSDataObject.CreateParts(str);

@@ -179,6 +179,38 @@ namespace Teldatra.CadLib
         }
         #endregion
 
+        /// <summary>
+        /// Adds a pin in the short layout at position (relative to the part) with the number text;
+        /// its texts take their side from where the pin sits on the part's border.
+        /// </summary>
+        internal WSPin AddPin(WSPoint position, string number)
+        {
+            MemoryStream m_Stream = new MemoryStream();
+            BinaryWriter writer = new BinaryWriter(m_Stream);
+            writer.Write(position.X);
+            writer.Write(position.Y);
+            if ((EncodeMode == VersionCode.V550) || (EncodeMode == VersionCode.V531))
+            {
+                writer.Write((Int16)0);
+                writer.Write((Int16)WSPin.PinMode.Bridge);
+            }
+            else
+            {
+                writer.Write((byte)0);
+                writer.Write((byte)WSPin.PinMode.Bridge);
+            }
+            writer.Write((byte)WSPin.PinOrientation.Auto);
+            writer.Write((byte)6);
+            writer.Write(WSText.GetAuxBytes(number));
+            writer.Write(WSText.GetAuxBytes(String.Empty));
+            writer.Flush();
+            byte[] PinBytes = m_Stream.ToArray();
+            int pos = 0;
+            WSPin Pin = new WSPin(Position, Size, ref PinBytes, ref pos, false);
+            Pins.Add(Pin);
+            return Pin;
+        }
+
         #region Write
         public override int Length
         {
