@@ -116,12 +116,16 @@ namespace Teldatra.CadLib
             if (size < cHeaderSize || size > bytes.Length)
                 size = bytes.Length;
             int pos = cHeaderSize;
-            // A record of type 0, or one that cannot be read, ends the list.
+            // A record of type 0, or one that cannot be read or has no length, ends the list.
             while (pos + 4 <= size)
             {
+                int start = pos;
                 WSDataObject Obj = Create(ref bytes, ref pos);
-                if (Obj == null)
+                if (Obj == null || pos <= start)
+                {
+                    pos = start;
                     break;
+                }
                 Page.Children.Add(Obj);
             }
             if (pos < size)
