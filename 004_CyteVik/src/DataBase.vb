@@ -43,6 +43,18 @@ Public Class Provider
         Return SQLConn
     End Function
 
+    ''' <summary>
+    ''' Runs the schema shipped beside the program (SQL\schema.sql) on the database of the
+    ''' connection string. SQLite makes a missing file, and the schema adds only missing tables.
+    ''' </summary>
+    Public Shared Sub ApplySchema(ConnectionString As String)
+        Using SQLConn As New SQLiteConnection(ConnectionString)
+            SQLConn.Open()
+            Dim Schema As String = IO.Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "SQL", "schema.sql")
+            Call New SQLiteCommand(IO.File.ReadAllText(Schema), SQLConn).ExecuteNonQuery()
+        End Using
+    End Sub
+
     Public Shared Function GetConnection(Source As String) As SQLiteConnection
         ' The source is wrapped in double quotes so that a file path with spaces or semicolons
         ' stays one connection-string value.

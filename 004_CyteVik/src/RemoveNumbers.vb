@@ -6,7 +6,8 @@ Public Class RemoveNumbers
     Inherits System.Data.SQLite.SQLiteFunction
 
     Public Overrides Function Invoke(args() As Object) As Object
-        Dim arg1 As String = CStr(args(0))
+        ' SQLite hands a NULL over as DBNull, and a NULL gives NULL.
+        Dim arg1 As String = If(IsDBNull(args(0)), Nothing, CStr(args(0)))
         If arg1 Is Nothing Then Return Nothing
         Dim output() As Char = arg1.Where(Function(x)
                                               Dim v As Integer = AscW(x)
