@@ -114,7 +114,7 @@ Public Class VisualHost
                         Width = m_Col("")
                     End If
 
-                    Dim pUri As New WSDataObject.PageUri(RS(4))
+                    Dim pUri As New WSDataObject.PageUri(CLng(RS(4)))
                     ' A non-string cable, such as a database null, counts as an empty cable.
                     ' Consecutive empty cables share one label.
                     If TypeOf RS(3) Is String Then
