@@ -152,7 +152,7 @@ Public Class SQLitePageEnumerator
             Return Nothing
         End If
     End Function
-    Private Sub Save(Connection As SQLiteConnection, FileName As String, Data As Byte())
+    Private Overloads Sub Save(Connection As SQLiteConnection, FileName As String, Data As Byte())
         ' The ON CONFLICT(Name) upsert needs a unique index on Name, otherwise SQLite rejects the
         ' statement.
         Dim Command = New SQLiteCommand("INSERT INTO Data (Name, File) VALUES (@Name, @FileData) ON CONFLICT(Name) DO UPDATE SET File = @FileData WHERE Name = @Name;", Connection)
