@@ -57,4 +57,13 @@ Public Class MacroLibraryTests
         Dim LastUsed = Date.FromBinary(CLng(m_DB.Scalar("SELECT LastUsed FROM Circuits WHERE Name = 'M3'")))
         Assert.InRange(LastUsed, Now.AddMinutes(-1), Now)
     End Sub
+
+    <Fact>
+    Public Sub RenamingAFolderRenamesItsChildrenButNoNeighbour()
+        CyteVik.SQL.DB.RenameTreePath("Motors", "Drives")
+
+        Dim Col As New tree
+        Call New CollectionTableAdapter().Fill(Col.Collection)
+        Assert.Equal({"Drives", "Drives\AC", "Motors2", "Sensors"}, Col.Collection.Select(Function(r) r.Path))
+    End Sub
 End Class
