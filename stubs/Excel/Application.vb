@@ -74,12 +74,11 @@ Namespace Excel
         ''' <summary>
         ''' Opens the workbook file, or returns it when it is open already. Links are never updated.
         ''' </summary>
-        Public Function Open(FileName As String, Optional UpdateLinks As Object = Nothing, Optional [ReadOnly] As Object = Nothing) As Workbook
+        Public Function Open(FileName As String, UpdateLinks As Object, [ReadOnly] As Boolean) As Workbook
             Dim fullName = IO.Path.GetFullPath(FileName)
             Dim book = m_List.FirstOrDefault(Function(x) String.Equals(x.FullName, fullName, StringComparison.OrdinalIgnoreCase))
             If book Is Nothing Then
-                Dim asReadOnly = [ReadOnly] IsNot Nothing AndAlso CBool([ReadOnly])
-                book = New Workbook(Me, fullName, asReadOnly)
+                book = New Workbook(Me, fullName, [ReadOnly])
                 m_List.Add(book)
             End If
             Return book

@@ -68,21 +68,12 @@ Namespace Excel
         End Property
 
         ''' <summary>
-        ''' One cell counted from the range's top left cell; it may lie outside the range. With the
-        ''' row index alone the cells are counted row by row.
+        ''' One cell counted from the range's top left cell (from 1); it may lie outside the range.
         ''' </summary>
-        Default Public ReadOnly Property Item(RowIndex As Object, Optional ColumnIndex As Object = Nothing) As Range
+        Default Public ReadOnly Property Item(RowIndex As Integer, ColumnIndex As Integer) As Range
             Get
-                Dim row As Integer
-                Dim column As Integer
-                If ColumnIndex Is Nothing Then
-                    Dim index = CInt(RowIndex) - 1
-                    row = m_Top + index \ ColumnCount
-                    column = m_Left + index Mod ColumnCount
-                Else
-                    row = m_Top + CInt(RowIndex) - 1
-                    column = m_Left + CInt(ColumnIndex) - 1
-                End If
+                Dim row = m_Top + RowIndex - 1
+                Dim column = m_Left + ColumnIndex - 1
                 Return New Range(m_Sheet, row, column, row, column)
             End Get
         End Property
@@ -182,7 +173,7 @@ Namespace Excel
         ''' Inserts empty cells in the place of the range and moves the cells there and below it down
         ''' (for whole rows: all cells of those rows and below).
         ''' </summary>
-        Public Function Insert(Optional Shift As Object = Nothing, Optional CopyOrigin As Object = Nothing) As Boolean
+        Public Function Insert(Shift As Object, CopyOrigin As Object) As Boolean
             m_Sheet.ShiftDown(m_Top, RowCount, m_Left, m_Right)
             Return True
         End Function

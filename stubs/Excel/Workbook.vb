@@ -61,7 +61,7 @@ Namespace Excel
             Dim root = New XElement(ss + "Workbook",
                                     New XAttribute(XNamespace.Xmlns + "ss", ss.NamespaceName),
                                     New XAttribute("xmlns", ss.NamespaceName))
-            For Each sheet As Worksheet In m_Sheets
+            For Each sheet In m_Sheets.List
                 root.Add(sheet.ToXml)
             Next
             Dim doc = New XDocument(New XDeclaration("1.0", "utf-8", Nothing),
@@ -73,8 +73,8 @@ Namespace Excel
         ''' <summary>
         ''' Closes the workbook; it is saved first only when SaveChanges is True.
         ''' </summary>
-        Public Sub Close(Optional SaveChanges As Object = Nothing)
-            If SaveChanges IsNot Nothing AndAlso CBool(SaveChanges) Then Save()
+        Public Sub Close(SaveChanges As Boolean)
+            If SaveChanges Then Save()
             m_Owner.Remove(Me)
         End Sub
 
@@ -90,22 +90,14 @@ Namespace Excel
     ''' The worksheets of a workbook, counted from 1 or found by name.
     ''' </summary>
     Public Class Sheets
-        Implements IEnumerable
-
-        Private ReadOnly m_List As New List(Of Worksheet)
+        Friend ReadOnly List As New List(Of Worksheet)
 
         Friend Sub New()
         End Sub
 
         Friend Sub Add(sheet As Worksheet)
-            m_List.Add(sheet)
+            List.Add(sheet)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_List.Count
-            End Get
-        End Property
 
         ''' <summary>
         ''' A worksheet by its number (from 1) or by its name, ignoring case.
@@ -113,17 +105,13 @@ Namespace Excel
         Default Public ReadOnly Property Item(Index As Object) As Worksheet
             Get
                 If TypeOf Index Is String Then
-                    Dim found = m_List.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+                    Dim found = List.FirstOrDefault(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
                     If found Is Nothing Then Throw New ArgumentException("No worksheet is named " & CStr(Index) & ".", NameOf(Index))
                     Return found
                 End If
-                Return m_List(CInt(Index) - 1)
+                Return List(CInt(Index) - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_List.GetEnumerator
-        End Function
     End Class
 
     ''' <summary>
@@ -145,7 +133,7 @@ Namespace Excel
             m_Name = name
         End Sub
 
-        Public ReadOnly Property Name As String
+        Friend ReadOnly Property Name As String
             Get
                 Return m_Name
             End Get

@@ -72,9 +72,11 @@ Namespace Outlook
         End Sub
 
         ''' <summary>
-        ''' The stand-in has no profiles or passwords; logging on only opens the session.
+        ''' The stand-in has no profiles or passwords; logging on only opens the session. The callers
+        ''' pass Missing.Value for the password, which late binding counts as left out, so the
+        ''' parameters after the profile are optional.
         ''' </summary>
-        Public Sub Logon(Optional Profile As Object = Nothing, Optional Password As Object = Nothing, Optional ShowDialog As Object = Nothing, Optional NewSession As Object = Nothing)
+        Public Sub Logon(Profile As Object, Optional Password As Object = Nothing, Optional ShowDialog As Object = Nothing, Optional NewSession As Object = Nothing)
         End Sub
 
         Public Sub Logoff()

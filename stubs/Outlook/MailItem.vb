@@ -32,7 +32,7 @@ Namespace Outlook
         ''' <summary>
         ''' Writes the mail to an .eml file in the mail folder.
         ''' </summary>
-        Public Sub Display(Optional Modal As Object = Nothing)
+        Public Sub Display()
             Dim message As New MimeMessage
             For Each recipient In m_Recipients.List
                 If recipient.Address.Length > 0 Then
@@ -65,16 +65,14 @@ Namespace Outlook
         Friend Sub New()
         End Sub
 
-        Public Function Add(Name As String) As Recipient
+        Public Sub Add(Name As String)
             Dim contact = Application.ReadContacts.FirstOrDefault(Function(x) x.FullName = Name AndAlso x.Email.Length > 0)
             Dim address = If(contact IsNot Nothing, contact.Email, If(Name.Contains("@"), Name, String.Empty))
-            Dim recipient As New Recipient(Name, address)
-            List.Add(recipient)
-            Return recipient
-        End Function
+            List.Add(New Recipient(Name, address))
+        End Sub
     End Class
 
-    Public Class Recipient
+    Friend Class Recipient
         Friend ReadOnly Name As String
         Friend ReadOnly Address As String
 
@@ -97,14 +95,12 @@ Namespace Outlook
         ''' Attaches a copy of the file Source under its own file name. Type, Position (a place in
         ''' the body text, which an HTML mail does not use) and DisplayName do not go into the file.
         ''' </summary>
-        Public Function Add(Source As String, Optional Type As Object = Nothing, Optional Position As Object = Nothing, Optional DisplayName As Object = Nothing) As Attachment
-            Dim attachment As New Attachment(Source)
-            List.Add(attachment)
-            Return attachment
-        End Function
+        Public Sub Add(Source As String, Type As Object, Position As Object, DisplayName As Object)
+            List.Add(New Attachment(Source))
+        End Sub
     End Class
 
-    Public Class Attachment
+    Friend Class Attachment
         Friend ReadOnly FileName As String
 
         Friend Sub New(fileName As String)

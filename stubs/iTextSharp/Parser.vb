@@ -22,10 +22,6 @@ Namespace iTextSharp.text.pdf.parser
                 Return m_Values(index)
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return m_Values(0).ToString & "," & m_Values(1).ToString & "," & m_Values(2).ToString
-        End Function
     End Class
 
     ''' <summary>
@@ -132,10 +128,6 @@ Namespace iTextSharp.text.pdf.parser
                     Return m_CharSpaceWidth
                 End Get
             End Property
-
-            Public Overrides Function ToString() As String
-                Return m_Text
-            End Function
         End Class
 
         Friend Sub AddChunk(chunk As TextChunk)

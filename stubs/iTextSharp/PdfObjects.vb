@@ -109,10 +109,6 @@ Namespace iTextSharp.text.pdf
                 Return DirectCast(Token, NameToken).Data
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return "/" & Name
-        End Function
     End Class
 
     Public Class PdfString
