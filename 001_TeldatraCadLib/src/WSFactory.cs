@@ -27,6 +27,11 @@ namespace Teldatra.CadLib
             return new WSCircle() { Style = (byte)Style, Thickness = (byte)Thickness, Color = Color };
         }
 
+        public static WSHalfCircle CreateWSHalfCircle(int Style, int Thickness, WSDataObject.ColorType Color)
+        {
+            return new WSHalfCircle() { Style = (byte)Style, Thickness = (byte)Thickness, Color = Color };
+        }
+
         public static WSQuarterCircle CreateWSQuarterCircle(int Style, int Thickness, WSDataObject.ColorType Color)
         {
             return new WSQuarterCircle() { Style = (byte)Style, Thickness = (byte)Thickness, Color = Color };

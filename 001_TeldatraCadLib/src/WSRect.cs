@@ -16,6 +16,14 @@ namespace Teldatra.CadLib
     public WSPoint Point1;
     public WSPoint Point2;
 
+    /// <summary>
+    /// The drag direction of a selection rectangle (the board's SelectDir after an insert).
+    /// </summary>
+    public enum Direction
+    {
+      DualHor
+    }
+
     public override void RenderTo(IList List)
     {
       var Border = new Rectangle();

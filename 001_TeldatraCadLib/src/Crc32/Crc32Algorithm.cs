@@ -9,5 +9,10 @@ namespace Teldatra.CadLib.Crc32
         {
             return Force.Crc32.Crc32Algorithm.Compute(input);
         }
+
+        public static uint Compute(byte[] input, int offset, int length)
+        {
+            return Force.Crc32.Crc32Algorithm.Compute(input, offset, length);
+        }
     }
 }
