@@ -9,12 +9,6 @@ Partial Public Class PagePreview
     Private m_List As List(Of WSPage)
     Private m_Project As Project
 
-    Friend WithEvents Scroll As System.Windows.Controls.ScrollViewer
-    Friend WithEvents PageList As System.Windows.Controls.ItemsControl
-    Friend WithEvents btnOK As System.Windows.Controls.Button
-    Friend WithEvents btnConnect As System.Windows.Controls.Button
-    Friend WithEvents btnCancel As System.Windows.Controls.Button
-
     Sub New()
         InitializeComponent()
         Me.Left = 0

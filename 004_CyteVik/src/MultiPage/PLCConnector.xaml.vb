@@ -393,10 +393,28 @@ Partial Public Class PLCConnector
         End Try
     End Sub
 
-    Private Sub Sortmode_Checked(sender As Object, e As RoutedEventArgs) Handles btnText.Checked
+    Private Sub Sortmode_Checked(sender As Object, e As RoutedEventArgs)
         ' Checked also fires from the XAML default and the constructor before Loaded, when no
         ' enumerator exists yet.
         If m_PartEnumerator IsNot Nothing Then FillList()
+    End Sub
+
+    Private Const GWL_STYLE As Integer = -16
+    Private Const WS_MAXIMIZEBOX As Integer = &H10000
+    Private Const WS_MINIMIZEBOX As Integer = &H20000
+    <Runtime.InteropServices.DllImport("user32.dll")>
+    Private Shared Function GetWindowLong(hWnd As IntPtr, nIndex As Integer) As Integer
+    End Function
+    <Runtime.InteropServices.DllImport("user32.dll")>
+    Private Shared Function SetWindowLong(hWnd As IntPtr, nIndex As Integer, dwNewLong As Integer) As Integer
+    End Function
+
+    ''' <summary>
+    ''' The dialog is answered through its own buttons, so the title bar keeps only Close.
+    ''' </summary>
+    Private Sub HideButtons(sender As Object, e As EventArgs)
+        Dim hWnd = New Interop.WindowInteropHelper(Me).Handle
+        SetWindowLong(hWnd, GWL_STYLE, GetWindowLong(hWnd, GWL_STYLE) And Not (WS_MAXIMIZEBOX Or WS_MINIMIZEBOX))
     End Sub
 
     Private Sub Me_Activated(sender As Object, e As EventArgs) Handles Me.Activated
