@@ -67,7 +67,7 @@ Public Class TwoWayEnumerator(Of T)
     End Function
 
     Public Sub ReplaceCurrent(Item As T) Implements ITwoWayEnumerator(Of T).ReplaceCurrent
-        If m_Index < 0 Then Throw New InvalidOperationException("Das Enumerator steht auf keinem Element.")
+        If m_Index < 0 Then Throw New InvalidOperationException("Der Enumerator steht auf keinem Element.")
         m_Buffer(m_Index) = Item
     End Sub
 
