@@ -164,7 +164,7 @@ Public Class PropertyObjectList
         If ObjList Is Nothing OrElse ObjList.Count = 0 Then Return Nothing
 
         'Get common type
-        Dim CommonType = (From p In ObjList Group By TypeName(p) Into Group Order By -Group.Count Select Group).First.ToList
+        Dim CommonType = (From p In ObjList Group By Key = TypeName(p) Into Group Order By -Group.Count Select Group).First.ToList
 
         Dim ret As List(Of PropertyObjectList) = New List(Of PropertyObjectList)
 

@@ -31,7 +31,7 @@ Public Class RecentBox
             If m_HistoryID = value Then Return
             ' Drops this box's placeholder from the old list; Initialize inserts a new one in the
             ' new list.
-            m_History(m_HistoryID).RemoveAt(0)
+            If m_HasPlaceholder Then m_History(m_HistoryID).RemoveAt(0)
             m_HistoryID = value
             If Not m_History.ContainsKey(m_HistoryID) Then m_History(m_HistoryID) = New List(Of String)
             Initialize()
@@ -54,6 +54,10 @@ Public Class RecentBox
     Private m_TargetPadWidth As Integer = 0
 
     Private m_HistoryID As String = String.Empty
+    ''' <summary>
+    ''' True while slot 0 of the list is this box's placeholder.
+    ''' </summary>
+    Private m_HasPlaceholder As Boolean
 
     Private Sub Initialize()
         Dim aUserInputResource = New Uri("/CyteVik;component/UI/UserInputDic.xaml", UriKind.Relative)
@@ -70,6 +74,7 @@ Public Class RecentBox
 
         ' Placeholder for the live text; Loaded fills it and Unloaded removes it.
         m_History(m_HistoryID).Insert(0, String.Empty)
+        m_HasPlaceholder = True
         ' Removes at most one entry. Submit inserts without trimming, so this is the only place
         ' the list is capped.
         If m_History(m_HistoryID).Count > 19 Then m_History(m_HistoryID).RemoveAt(19)
@@ -301,11 +306,19 @@ Public Class RecentBox
     End Function
 
     Private Sub RecentBox_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        m_History(m_HistoryID)(0) = Text
+        ' A box loaded again after Unloaded has no placeholder left, so it inserts a new one
+        ' instead of overwriting the newest entry.
+        If m_HasPlaceholder Then
+            m_History(m_HistoryID)(0) = Text
+        Else
+            m_History(m_HistoryID).Insert(0, Text)
+            m_HasPlaceholder = True
+        End If
     End Sub
 
     Private Sub RecentBox_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        m_History(m_HistoryID).RemoveAt(0)
+        If m_HasPlaceholder Then m_History(m_HistoryID).RemoveAt(0)
+        m_HasPlaceholder = False
     End Sub
 End Class
 

@@ -13,6 +13,14 @@ Public Class UserInput
 		EmptyValid = 1
 		NumericOnly = 2
 		WindowTopMost = &H80
+		''' <summary>
+		''' Plain text, the same as [Default]: not NumericOnly.
+		''' </summary>
+		TextInput = [Default]
+		''' <summary>
+		''' Asked for by PLCConnector; this dialog shows no on-screen keyboard, so it changes nothing.
+		''' </summary>
+		Show_VK_KEY = 4
 	End Enum
 	Protected m_Options As UserInputOptions
 	Protected m_ReturnText As Object 'double, int and string
@@ -190,7 +198,7 @@ Public Class UserInputEx
 		End Get
 	End Property
 
-	Overloads Function ShowDialog(ByVal TitleText As String, ByVal PromptText As String, ByVal DefaultValue As String, Byref Value As String, ByVal Options As UserInputOptions) As Nullable(Of Boolean)
+	Overloads Function ShowDialog(ByVal TitleText As String, ByVal PromptText As String, ByVal DefaultValue As String, Byref Value As String, Optional ByVal Options As UserInputOptions = UserInputOptions.Default) As Nullable(Of Boolean)
 
 		m_Options = Options
 		m_ReturnText = DefaultValue

@@ -12,7 +12,7 @@ Public Class Selector(Of T)
     Private m_Options As UserInputOptions
     Private m_Selection As T
 
-    Public Overloads Function ShowDialog(TitleText As String, Data As IEnumerable(Of T), ByRef Value As T, DisplayMemberPath As String, Options As UserInputOptions) As Boolean?
+    Public Overloads Function ShowDialog(TitleText As String, Data As IEnumerable(Of T), ByRef Value As T, Optional DisplayMemberPath As String = Nothing, Optional Options As UserInputOptions = UserInputOptions.None) As Boolean?
         icMacro.DisplayMemberPath = DisplayMemberPath
         m_Options = Options
         m_List = Data
@@ -23,7 +23,7 @@ Public Class Selector(Of T)
         Return DialogResult
     End Function
 
-    Public Overloads Function ShowDialog(TitleText As String, Data As IEnumerator(Of T), ByRef Value As T, DisplayMemberPath As String, Options As UserInputOptions) As Boolean?
+    Public Overloads Function ShowDialog(TitleText As String, Data As IEnumerator(Of T), ByRef Value As T, Optional DisplayMemberPath As String = Nothing, Optional Options As UserInputOptions = UserInputOptions.None) As Boolean?
         icMacro.DisplayMemberPath = DisplayMemberPath
         m_Options = Options
         If Data IsNot Nothing Then
