@@ -46,6 +46,13 @@ Class frmConfig
         Close()
     End Sub
 
+    ''' <summary>
+    ''' Reads the stored values again, dropping unsaved edits.
+    ''' </summary>
+    Private Sub btnRefresh_Click(sender As Object, e As RoutedEventArgs) Handles btnRefresh.Click
+        Load()
+    End Sub
+
     Private Sub Load()
         Try
             txtdestNewLK.Path = Config.GetRegistryKey(RegRoot, "destNewLK", "")
