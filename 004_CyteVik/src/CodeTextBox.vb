@@ -303,7 +303,7 @@ Public Class CodeTextBox
         ' Scan through the entire range of text...
         For index = 1 To text.Length - 1
             ' Check for comments!
-            If text(index - 1) = "'"c Then
+            If quoteStart = 0 AndAlso text(index - 1) = "'"c Then
                 Dim span = New Span() With {
                     .Foreground = Brushes.Green _
                 }
