@@ -30,6 +30,16 @@ Namespace Labels
 			m_VM.GeneratePreview()
 		End Sub
 
+		Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
+			Try
+				Dim OutputPath = m_VM.GetOutputPath()
+				If m_VM.SaveToDxf(OutputPath) > 0 Then MPResources.OpenPath(OutputPath)
+				Close()
+			Catch ex As Exception
+				ErrorMsg.Show(ex, "DXF-Etiketten konnten nicht erstellt werden")
+			End Try
+		End Sub
+
 		Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
 			Close()
 		End Sub
