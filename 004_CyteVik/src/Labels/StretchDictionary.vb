@@ -51,7 +51,7 @@ Public Class StretchDictionary
 	''' With items 1#1 and 2#1.5, width 4 gives 1.5 and width 3 gives 1.
 	''' </summary>
 	Public Function Value(width As Integer) As Double
-		For Each item In Me.OrderBy(Function(x) -x.Divisor)
+		For Each item As StretchItem In Me.OrderBy(Function(x) -x.Divisor)
             If width Mod item.Divisor = 0 Then
                 Return item.Value
             End If
