@@ -7,7 +7,8 @@ Imports System.IO
 
 ''' <summary>
 ''' Shared settings holder. The shared constructor reads every value once, and the values are
-''' read-only afterwards. The exceptions are LicenseLevel and Licensed, which are set from outside.
+''' read-only afterwards. The exception is LicenseLevel, which is set from outside; Licensed
+''' follows it.
 ''' </summary>
 Public Class Config
 
@@ -140,7 +141,14 @@ Public Class Config
         Return String.Empty
     End Function
 
-    Public Shared Property Licensed As Boolean
+    ''' <summary>
+    ''' Follows LicenseLevel, which Licensing.StartRequest sets: licensed at any level but None.
+    ''' </summary>
+    Public Shared ReadOnly Property Licensed As Boolean
+        Get
+            Return LicenseLevel <> Licensing.LicenseEnum.None
+        End Get
+    End Property
 
     ''' <summary>
     ''' Always True, because IsSQLite always returns True.

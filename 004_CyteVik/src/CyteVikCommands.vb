@@ -151,6 +151,44 @@ Public Class CyteVikCommands
     End Sub
 
     ''' <summary>
+    ''' Opens the project's workbook (intern\mat&lt;ID&gt;.xls) in its program. Does nothing unless
+    ''' the parameter is a Project.
+    ''' </summary>
+    Public Shared Sub OpenExcel_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
+        If TypeOf e.Parameter Is Project Then
+            If XLProjectData.OpenExcelFile(DirectCast(e.Parameter, Project).ID) Is Nothing Then
+                MsgBox("Die Excel-Datei des Projekts konnte nicht geöffnet werden.", vbExclamation, "Excel öffnen")
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Opens the PLC module window of the project. Does nothing unless the parameter is a Project.
+    ''' </summary>
+    Public Shared Sub OpenPLCEditor_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
+        If TypeOf e.Parameter Is Project Then
+            Dim Editor As New PLCClipboard(DirectCast(e.Parameter, Project))
+            Editor.Show()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Opens the orders and stock database (registry value srcOrders) in its program.
+    ''' </summary>
+    Public Shared Sub OpenStockOrders_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
+        Try
+            Dim myProcess = New System.Diagnostics.Process()
+            With myProcess
+                .StartInfo.FileName = Config.OpenOrdersDB
+                .StartInfo.Verb = "open"
+                .Start()
+            End With
+        Catch ex As Exception
+            ErrorMsg.Show(ex, "Lager")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Does nothing unless the parameter is a Project. The import runs on a pool thread so the
     ''' window stays responsive. The cursor is reset on both the failure path and the success path.
     ''' </summary>

@@ -166,7 +166,7 @@ Public Class Licensing
 
     Private Shared Function TestPackage(Package As SafePackage) As Boolean
         ' The package must verify before any part is read.
-        If Not Package.Verify = Packaging.PackageArchiveEfficacy.Good Then Return False
+        If Not Package.Verify = IO.Packaging.VerifyResult.Success Then Return False
 
         ' lic.xml holds an XML-serialized string that must parse as this machine's signed hash.
         Dim Serializer As New Xml.Serialization.XmlSerializer(GetType(String))
@@ -194,7 +194,7 @@ Public Class Licensing
             If Not IO.File.Exists(LicenseFile) Then Return LicenseEnum.None
             Dim Package = SafePackage.Open(LicenseFile)
 
-            If Package.Verify = Packaging.PackageArchiveEfficacy.Good Then
+            If Package.Verify = IO.Packaging.VerifyResult.Success Then
 
 
                 Dim Serializer As New Xml.Serialization.XmlSerializer(GetType(String))

@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Imports System.Windows
 
 Partial Public Class PropertyEditor
-    Inherits BaseLib.WindowBase
+    Inherits WindowBase
 
     Dim m_Object As IEnumerable(Of Object)
 

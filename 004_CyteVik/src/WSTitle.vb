@@ -23,7 +23,7 @@ Public Class WSTitle
         Return GetProcessTitle(Config.CadProcessName)
     End Function
 
-    Private Shared Function GetProcessTitle(strProcess As String) As String
+    Public Shared Function GetProcessTitle(strProcess As String) As String
         Try
             Dim oProcess() As Process = Process.GetProcessesByName(strProcess)
             If oProcess.Count > 0 Then

@@ -51,6 +51,17 @@ Public Class WindowBase
         End If
         WindowConfigs.SaveWindow(Me)
     End Sub
+
+    ''' <summary>
+    ''' Removes the minimize and maximize buttons from the title bar. Wired in XAML to
+    ''' SourceInitialized, the first moment the window has a handle.
+    ''' </summary>
+    Protected Sub HideButtons(sender As Object, e As EventArgs)
+        Const WS_MAXIMIZEBOX As Integer = &H10000
+        Const WS_MINIMIZEBOX As Integer = &H20000
+        Dim hWnd As IntPtr = New Interop.WindowInteropHelper(Me).Handle
+        Native.SetWindowLong(hWnd, Native.WindowLongFlags.GWL_STYLE, Native.GetWindowLong(hWnd, Native.WindowLongFlags.GWL_STYLE) And Not (WS_MAXIMIZEBOX Or WS_MINIMIZEBOX))
+    End Sub
 End Class
 
 Public Class WindowConfig
