@@ -118,6 +118,11 @@ Public Class CircuitAdapter
                                     c.IsPage = item.IsPage
                                     c.DataSource = item.DataSource
                                     Me.Add(c)
+                                    c = New Circuit With {.Col1 = Row(0),
+                                        .Col2 = Row(1),
+                                        .Col3 = Row(2),
+                                        .Col4 = Row(3),
+                                        .Col5 = Row(4)}
                                 Next
                             Else
                                 ' A Dim without initializer inside a loop keeps its value across

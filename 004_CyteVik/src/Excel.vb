@@ -107,15 +107,15 @@ Public Class Excel
 
                 ' Empty cells come back as Nothing and default to 0 and an empty string.
                 If value(i, 5) IsNot Nothing Then
-                    row.V = value(i, 5)
+                    row.Value = value(i, 5)
                 Else
-                    row.V = 0
+                    row.Value = 0
                 End If
 
                 If value(i, 6) IsNot Nothing Then
-                    row.C = value(i, 6).ToString
+                    row.Comment = value(i, 6).ToString
                 Else
-                    row.C = String.Empty
+                    row.Comment = String.Empty
                 End If
 
                 row.Initialize()
@@ -148,10 +148,10 @@ Public Class Excel
 
 
                 With rng.Cells(row.Row, 5)
-                    .Value = row.V
+                    .Value = row.Value
                 End With
                 With rng.Cells(row.Row, 6)
-                    .Value = row.C
+                    .Value = row.Comment
                 End With
 
                 row.Dirty = False
@@ -225,11 +225,11 @@ Public Class Excel
                             Marshal.ReleaseComObject(cell)
 
                             cell = rowRange.Cells(1, 5)
-                            cell.Value = row.V
+                            cell.Value = row.Value
                             Marshal.ReleaseComObject(cell)
 
                             cell = rowRange.Cells(1, 6)
-                            cell.Value = row.C
+                            cell.Value = row.Comment
                             Marshal.ReleaseComObject(cell)
                             cell = Nothing
 

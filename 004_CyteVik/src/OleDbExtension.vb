@@ -5,6 +5,7 @@ Module OleDbExtension
     ''' <summary>
     ''' Sucht das entsprechende OleDbTreiber zum Excel Dokument raus
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetExcelConnection(ByVal strFile As String) As OleDbConnection
 
         ' The extension picks the Extended Properties: .xlsx uses Xml, .xlsm uses Macro, and
@@ -25,6 +26,7 @@ Module OleDbExtension
     ''' <summary>
     ''' Liste die Tabellen der Exceldatei auf
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetExcelTables(ByVal DB As OleDbConnection) As List(Of String)
         GetExcelTables = New List(Of String)
 

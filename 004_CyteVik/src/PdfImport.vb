@@ -99,7 +99,9 @@ Public Class PDFDataPointList
         Me.Name = strName
     End Sub
 
-    Public Property Name() As String
+    Public Property Id As Integer Implements IDataPointList.Id
+
+    Public Property Name() As String Implements IDataPointList.Name
         Get
             Return Me._Name
         End Get

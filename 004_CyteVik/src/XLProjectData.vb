@@ -64,8 +64,8 @@ Public Class XLProjectData
                                                 .Param2 = dr(1).ToString,
                                                 .Param3 = dr(2).ToString,
                                                 .Param4 = dr(3).ToString,
-                                                .V = wert,
-                                                .C = dr(5).ToString,
+                                                .Value = wert,
+                                                .Comment = dr(5).ToString,
                                                 .Parent = Project}
                     r.Initialize()
                     rxp.Add(r)
@@ -109,7 +109,7 @@ Public Class XLProjectData
                 ' are compared as '' because empty cells were loaded as "". Every matching row is
                 ' updated, so duplicates all get the comment.
                 Dim cmd = New OleDbCommand("UPDATE [W01_02_VERDRAHTUNG$A1:F2000] SET F6=@Comment WHERE (@Param1=F1 AND @Param2=IIF(ISNULL(F2),'',F2) AND @Param3=IIF(ISNULL(F3),'',F3) AND @Param4=IIF(ISNULL(F4),'',F4))", rxl)
-                cmd.Parameters.AddWithValue("@Comment", cr.C)
+                cmd.Parameters.AddWithValue("@Comment", cr.Comment)
                 cmd.Parameters.AddWithValue("@Param1", cr.Param1)
                 cmd.Parameters.AddWithValue("@Param2", cr.Param2)
                 cmd.Parameters.AddWithValue("@Param3", cr.Param3)
@@ -228,8 +228,9 @@ Public Class XLProjectData
             rxp.Add("Rechnungssumme", New ExcelItem("Rechnungssumme", CStr(oSheetI.Range("H14").Value), "€"))
             rxp.Add("Aufwand", New ExcelItem("Aufwand", CStr(oSheetI.Range("H16").Value), "€"))
             rxp.Add("Differenz", New ExcelItem("Differenz", CStr(oSheetI.Range("H18").Value), "€"))
-            ' Values below 1,000,000 are reported as "0".
-            If oSheetI.Range("H20").Value < 1000000 Then
+            ' A cell error comes back as a large negative code (#DIV/0! is -2146826281) and is
+            ' reported as "0".
+            If oSheetI.Range("H20").Value < -1000000 Then
                 rxp.Add("Gewinn", New ExcelItem("Gewinn", "0", "%"))
             Else
                 rxp.Add("Gewinn", New ExcelItem("Gewinn", CStr(oSheetI.Range("H20").Value), "%"))

@@ -1,15 +1,15 @@
 Public Class XMLDataPointList
     Inherits List(Of XMLDataPoint)
     Implements IDataPointList
-    Public Property Name As String
-    Public Property Id As Integer
+    Public Property Name As String Implements IDataPointList.Name
+    Public Property Id As Integer Implements IDataPointList.Id
     Public Sub New(strName As String)
         Me.Name = strName
     End Sub
     ''' <summary>
     ''' Returns the first match. Gives Nothing when no entry matches.
     ''' </summary>
-    Public Function GetDPText(strDP As String) As String
+    Public Function GetDPText(strDP As String) As String Implements IDataPointList.GetDPText
         If strDP Is Nothing Then Return Nothing
         For Each DP As XMLDataPoint In Me
             If DP.Equals(strDP) Then
@@ -19,7 +19,7 @@ Public Class XMLDataPointList
         Return Nothing
     End Function
 
-    Public Function GetDPSymbol(strDP As String) As String
+    Public Function GetDPSymbol(strDP As String) As String Implements IDataPointList.GetDPSymbol
         If strDP Is Nothing Then Return Nothing
         For Each DP As XMLDataPoint In Me
             If DP.Equals(strDP) Then
