@@ -48,7 +48,7 @@ Public Class Excel
 
         End Try
         If Not book Is Nothing Then
-            Marshal.ReleaseComObject(book)
+            Release(book)
         End If
 
     End Sub
@@ -125,8 +125,8 @@ Public Class Excel
             Next
         Finally
             ' Each COM reference must be released, or the Excel process stays alive after Quit.
-            Marshal.ReleaseComObject(rng)
-            Marshal.ReleaseComObject(worksheet)
+            Release(rng)
+            Release(worksheet)
 
             value = Nothing
             rng = Nothing
@@ -167,9 +167,9 @@ Public Class Excel
 
             book.Save()
         Finally
-            Marshal.ReleaseComObject(rng)
-            Marshal.ReleaseComObject(worksheet)
-            Marshal.ReleaseComObject(book)
+            Release(rng)
+            Release(worksheet)
+            Release(book)
 
 
             rng = Nothing
@@ -201,7 +201,7 @@ Public Class Excel
                             ' -4121 is Excel's shift-down constant. It pushes the marker and
                             ' everything below it one row down.
                             rowRange.Insert(Shift:=-4121, CopyOrigin:=Nothing)
-                            Marshal.ReleaseComObject(rowRange)
+                            Release(rowRange)
 
                             rowRange = worksheet.Range((i + 20).ToString & ":" & (i + 20).ToString)
                             ' FillDown copies the row above into the new row. The values written
@@ -210,33 +210,33 @@ Public Class Excel
 
                             Dim cell As Object = rowRange.Cells(1, 1)
                             cell.Value = row.Param1
-                            Marshal.ReleaseComObject(cell)
+                            Release(cell)
 
                             cell = rowRange.Cells(1, 2)
                             cell.Value = row.Param2
-                            Marshal.ReleaseComObject(cell)
+                            Release(cell)
 
                             cell = rowRange.Cells(1, 3)
                             cell.Value = row.Param3
-                            Marshal.ReleaseComObject(cell)
+                            Release(cell)
 
                             cell = rowRange.Cells(1, 4)
                             cell.Value = row.Param4
-                            Marshal.ReleaseComObject(cell)
+                            Release(cell)
 
                             cell = rowRange.Cells(1, 5)
                             cell.Value = row.Value
-                            Marshal.ReleaseComObject(cell)
+                            Release(cell)
 
                             cell = rowRange.Cells(1, 6)
                             cell.Value = row.Comment
-                            Marshal.ReleaseComObject(cell)
+                            Release(cell)
                             cell = Nothing
 
                             ' The row index stays range-relative. Incrementing i puts the next
                             ' inserted row below this one and keeps the marker after it.
                             row.Row = i
-                            Marshal.ReleaseComObject(rowRange)
+                            Release(rowRange)
                             rowRange = Nothing
                             i += 1
 
@@ -256,9 +256,9 @@ Public Class Excel
 
             book.Save()
         Finally
-            Marshal.ReleaseComObject(rng)
-            Marshal.ReleaseComObject(worksheet)
-            Marshal.ReleaseComObject(book)
+            Release(rng)
+            Release(worksheet)
+            Release(book)
 
 
             value = Nothing
@@ -267,6 +267,14 @@ Public Class Excel
             book = Nothing
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Releases a COM object of the spreadsheet program. An object that CreateObject made from a .NET
+    ''' class holds no COM reference, and Marshal.ReleaseComObject would throw on it.
+    ''' </summary>
+    Private Shared Sub Release(o As Object)
+        If Marshal.IsComObject(o) Then Marshal.ReleaseComObject(o)
     End Sub
 
 #Region "IDisposable Support"
@@ -279,17 +287,17 @@ Public Class Excel
                 For i = 1 To m_workbooks.Count
                     Dim book As Object = m_workbooks(i)
                     book.Close(False)
-                    Marshal.ReleaseComObject(book)
+                    Release(book)
                     book = Nothing
                 Next
                 m_workbooks.Close()
-                Marshal.ReleaseComObject(m_workbooks)
+                Release(m_workbooks)
                 m_workbooks = Nothing
             End If
 
             If Not m_excel Is Nothing Then
                 m_excel.Quit()
-                Marshal.ReleaseComObject(m_excel)
+                Release(m_excel)
                 m_excel = Nothing
             End If
 
