@@ -165,14 +165,14 @@ Public Class PageProperties
                                           End Function).Where(Function(elem) elem.Any(Function(x) x.Length > 0)).ToArray
                     If lst2.Count <= 0 Then Exit Sub
 
-                    ' The target is a contiguous block starting at the row of the first selected
-                    ' cell, as long as the number of selected items.
-                    Dim startIdx As Integer = TextGrid.ItemContainerGenerator.IndexFromContainer(DirectCast(TextGrid.ItemContainerGenerator.ContainerFromItem(TextGrid.SelectedCells(0).Item), DataGridRow))
+                    ' The target is a contiguous block starting at the topmost selected row, as
+                    ' long as the number of selected items, and ending at the last row.
+                    Dim startIdx As Integer = TextGrid.SelectedCells.Min(Function(c) TextGrid.Items.IndexOf(c.Item))
                     Dim nbrRows As Integer = TextGrid.SelectedItems.Count
                     Dim grd As PartTextViewModel() =
                                  Enumerable.Range(
                                         startIdx,
-                                        Math.Min(TextGrid.Items.Count, nbrRows)
+                                        Math.Min(TextGrid.Items.Count - startIdx, nbrRows)
                                     ).Select(Function(rowIndex) DirectCast(DirectCast(TextGrid.ItemContainerGenerator.ContainerFromIndex(rowIndex), DataGridRow).Item, PartTextViewModel)).Where(Function(a) a IsNot Nothing).ToArray
 
                     ' The first pasted row's cell count picks the layout. 1 means the text is in
@@ -188,9 +188,9 @@ Public Class PageProperties
                                 If chkFilter.IsChecked Then
                                     Dim nbr As Integer = 10
                                     Integer.TryParse(lstLineBreak.SelectedValue, nbr)
-                                    grd(i).Text = IIf(row.Length >= 1, StringExtension.BreakLineEx(row(0), nbr), "")
+                                    grd(i).Text = If(row.Length >= 1, StringExtension.BreakLineEx(row(0), nbr), "")
                                 Else
-                                    grd(i).Text = IIf(row.Length >= 1, row(0), "")
+                                    grd(i).Text = If(row.Length >= 1, row(0), "")
                                 End If
                             Next
                             'Text
@@ -200,9 +200,9 @@ Public Class PageProperties
                                 If chkFilter.IsChecked Then
                                     Dim nbr As Integer = 10
                                     Integer.TryParse(lstLineBreak.SelectedValue, nbr)
-                                    grd(i).Text = IIf(row.Length >= 3, StringExtension.BreakLineEx(row(2), nbr), "")
+                                    grd(i).Text = If(row.Length >= 3, StringExtension.BreakLineEx(row(2), nbr), "")
                                 Else
-                                    grd(i).Text = IIf(row.Length >= 3, row(2), "")
+                                    grd(i).Text = If(row.Length >= 3, row(2), "")
                                 End If
 
                             Next
@@ -212,11 +212,11 @@ Public Class PageProperties
                                 ' Each row's length is checked on its own, since only the first
                                 ' row picked the layout. CBool throws on text that is not a
                                 ' boolean; the outer Catch reports it.
-                                grd(i).IsVisible = IIf(row.Length >= 4, CBool(row(1)), grd(i).IsVisible)
-                                grd(i).Text = IIf(row.Length >= 4, row(2), "")
+                                grd(i).IsVisible = If(row.Length >= 4, CBool(row(1)), grd(i).IsVisible)
+                                grd(i).Text = If(row.Length >= 4, row(2), "")
                                 ' The font size is looked up by the byte value of cell 4 in
                                 ' FontSizeValuePair.FontSizes.
-                                Dim fsz = IIf(row.Length >= 5, FontSizeValuePair.FontSizes.FirstOrDefault(Function(x) x.Key = CByte(row(4))), Nothing)
+                                Dim fsz = If(row.Length >= 5, FontSizeValuePair.FontSizes.FirstOrDefault(Function(x) x.Key = CByte(row(4))), Nothing)
                                 If fsz IsNot Nothing Then grd(i).FontSize = fsz
                             Next
                         Case Else
@@ -226,12 +226,12 @@ Public Class PageProperties
                 ' has nothing to copy.
                 Case Key.U
                     e.Handled = True
-                    Dim startIdx As Integer = TextGrid.ItemContainerGenerator.IndexFromContainer(DirectCast(TextGrid.ItemContainerGenerator.ContainerFromItem(TextGrid.SelectedCells(0).Item), DataGridRow))
+                    Dim startIdx As Integer = TextGrid.SelectedCells.Min(Function(c) TextGrid.Items.IndexOf(c.Item))
                     Dim nbrRows As Integer = TextGrid.SelectedItems.Count
                     Dim grd As PartTextViewModel() =
                                  Enumerable.Range(
                                         startIdx,
-                                        Math.Min(TextGrid.Items.Count, nbrRows)
+                                        Math.Min(TextGrid.Items.Count - startIdx, nbrRows)
                                     ).Select(Function(rowIndex) DirectCast(DirectCast(TextGrid.ItemContainerGenerator.ContainerFromIndex(rowIndex), DataGridRow).Item, PartTextViewModel)).Where(Function(a) a IsNot Nothing).ToArray
 
                     If grd.Length <= 1 Then Exit Sub

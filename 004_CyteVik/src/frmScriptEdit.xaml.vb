@@ -78,7 +78,7 @@ Partial Public Class frmScriptEdit
     Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs) Handles btnSave.Click
         If m_TableAdapter IsNot Nothing AndAlso m_Row IsNot Nothing Then
             Try
-                m_Row.Item(3) = m_Page.ToArray
+                m_Row.Item("File") = m_Page.ToArray
                 m_TableAdapter.Update(m_Row)
             Catch ex As Exception
                 Call ErrorMsg.Show(ex, "Datenbankverbindung konnte nicht hergestellt werden")
@@ -276,6 +276,17 @@ Partial Public Class frmScriptEdit
             view.Load(m_Page)
             FillTree(m_Page)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' "Löschen" of the property grid: empties the selected value and shows the page again.
+    ''' </summary>
+    Private Sub btnDel_Click(sender As Object, e As RoutedEventArgs) Handles btnDel.Click
+        Dim Prop = TryCast(PropertyGrid.SelectedItem, PropertyObject)
+        If Prop Is Nothing OrElse Not Prop.IsEditable Then Exit Sub
+        Prop.Value = String.Empty
+        PropertyGrid.Items.Refresh()
+        If m_Page IsNot Nothing Then view.Load(m_Page)
     End Sub
 
     ''' <summary>
