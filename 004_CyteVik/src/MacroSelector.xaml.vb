@@ -116,6 +116,14 @@ Public Class MacroSelector
     FillGrid()
   End Sub
 
+  ''' <summary>
+  ''' "X" empties the search text; the binding passes that on and the list is filled again.
+  ''' </summary>
+  Private Sub btnClear_Click(sender As Object, e As RoutedEventArgs) Handles btnClear.Click
+    txtSearch.Clear()
+    txtSearch.Focus()
+  End Sub
+
   Private Sub frmMacroBrowser_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
     If e.Key = Key.Escape Then
       e.Handled = True

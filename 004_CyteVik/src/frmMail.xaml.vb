@@ -30,7 +30,7 @@ Public Class frmMail
         Dim Result As New StackPanel()
         Result.Children.Add(New TextBlock() With {.Text = IIf(Obj.Sender.DisplayName = "", Obj.Sender.Email, Obj.Sender.DisplayName),
                                                   .Margin = New Thickness(0, 5, 0, 0), .FontWeight = FontWeights.Bold})
-        Result.Children.Add(New TextBlock() With {.Text = Obj.SentOn.Value.ToLongDateString(),
+        Result.Children.Add(New TextBlock() With {.Text = Obj.SentOn.Value.LocalDateTime.ToLongDateString(),
                                              .Margin = New Thickness(5, 0, 0, 0)})
         Result.Children.Add(New TextBlock() With {.Text = Obj.Subject,
                                                   .Margin = New Thickness(5, 0, 0, 0)})
@@ -40,7 +40,7 @@ Public Class frmMail
 
     Private Function GenerateHeaderPerson(Obj As MsgReader.Outlook.Storage.Message) As Object
         Dim Result As New StackPanel()
-        Result.Children.Add(New TextBlock() With {.Text = Obj.SentOn.Value.ToLongDateString(),
+        Result.Children.Add(New TextBlock() With {.Text = Obj.SentOn.Value.LocalDateTime.ToLongDateString(),
                                              .Margin = New Thickness(0, 5, 0, 0), .FontWeight = FontWeights.Bold})
         Result.Children.Add(New TextBlock() With {.Text = Obj.Subject,
                                                   .Margin = New Thickness(5, 0, 0, 0)})
@@ -79,9 +79,9 @@ Public Class frmMail
                         Tree.Items.Add(msgItm)
                     Next
                 Case SortMode.Day
-                    For Each grp In list.OrderBy(Function(k) k.SentOn).GroupBy(Function(l) l.SentOn.Value.ToShortDateString())
+                    For Each grp In list.OrderBy(Function(k) k.SentOn).GroupBy(Function(l) l.SentOn.Value.LocalDateTime.ToShortDateString())
                         Dim grpItm As New TreeViewItem()
-                        grpItm.Header = New TextBlock() With {.Text = grp.First.SentOn.Value.ToLongDateString(), .FontWeight = FontWeights.Bold}
+                        grpItm.Header = New TextBlock() With {.Text = grp.First.SentOn.Value.LocalDateTime.ToLongDateString(), .FontWeight = FontWeights.Bold}
                         For Each msg As Outlook.Storage.Message In grp
                             Dim msgItm As New TreeViewItem()
                             msgItm.Header = GenerateHeaderDay(msg)
