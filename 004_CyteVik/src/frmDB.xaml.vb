@@ -1,0 +1,68 @@
+Imports System.Windows
+Imports System.Windows.Controls
+
+''' <summary>
+''' The material list of a project (menu "Materialliste öffnen"): the parts that
+''' Project.ImportMaterialEx wrote to the database, grouped by name and article, for all AOK groups
+''' or for the one chosen.
+''' </summary>
+Public Class frmDB
+    Inherits WindowBase
+
+    Private Shared m_Instance As frmDB
+    Private m_Adapter As New MatDataTableAdapters.MaterialTableAdapter
+
+    ''' <summary>
+    ''' The project whose list is shown.
+    ''' </summary>
+    Public Shared Property Project As Project
+
+    Public Shared ReadOnly Property Instance As frmDB
+        Get
+            If m_Instance Is Nothing Then m_Instance = New frmDB
+            Return m_Instance
+        End Get
+    End Property
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the list again, if the window is open.
+    ''' </summary>
+    Public Shared Sub Refresh()
+        If m_Instance Is Nothing Then Exit Sub
+        With m_Instance
+            If Project IsNot Nothing Then .Title = "Materialliste " & Project.Name
+            .cmbAOK.ItemsSource = New MatDataTableAdapters.AOKTableAdapter().GetData.DefaultView
+            .FillList()
+        End With
+    End Sub
+
+    Public Overloads Sub Show(Project As Project)
+        frmDB.Project = Project
+        Refresh()
+        Show()
+    End Sub
+
+    ''' <summary>
+    ''' All states (-1) and the chosen AOK group as the start of the group text ("" for all).
+    ''' </summary>
+    Private Sub FillList()
+        dgMaterial.ItemsSource = m_Adapter.GetData(-1, If(CStr(cmbAOK.SelectedValue), "")).DefaultView
+    End Sub
+
+    Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Refresh()
+    End Sub
+
+    Private Sub cmbAOK_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cmbAOK.SelectionChanged
+        FillList()
+    End Sub
+
+    Private Sub Me_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        m_Instance = Nothing
+    End Sub
+
+End Class
