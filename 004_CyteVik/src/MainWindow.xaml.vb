@@ -35,6 +35,17 @@ Public Class MainWindow
         Viewer.CurrentProject = TryCast(lstProjects.SelectedItem, Project)
     End Sub
 
+    Private Sub mnuConfig_Click(sender As Object, e As RoutedEventArgs) Handles mnuConfig.Click
+        Call New frmConfig With {.Owner = Me}.ShowDialog()
+    End Sub
+
+    ''' <summary>
+    ''' The scripts' hot keys work while the main window is open.
+    ''' </summary>
+    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        HotKey.StartUp(Me)
+    End Sub
+
     ''' <summary>
     ''' The viewer program ends with the main window.
     ''' </summary>

@@ -10,7 +10,10 @@ Public Class TestDataBase
     Public ReadOnly File As String = Path.Combine(Path.GetTempPath(), "cytevik_" & Guid.NewGuid().ToString("N") & ".db")
 
     Public Sub New()
-        Global.CyteVik.My.MySettings.Default("SQLiteConnectionString") = "data source=" & File
+        ' Through reflection: a Friend access makes Mono read the program's assembly attributes, and
+        ' the WPF content-file attributes among them cannot load without PresentationCore.
+        Dim Settings = GetType(Global.CyteVik.SQL.Provider).Assembly.GetType("CyteVik.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        CType(Settings, Configuration.ApplicationSettingsBase)("SQLiteConnectionString") = "data source=" & File
     End Sub
 
     Public Sub Execute(SQLText As String, ParamArray Values As Object())
