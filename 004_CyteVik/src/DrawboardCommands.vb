@@ -10,7 +10,7 @@ Public Class DrawboardCommands
     Private Shared m_SetZero As RoutedUICommand = New RoutedUICommand("Nullpunkt setzen", "SetZero", GetType(WSCDrawBoard))
     Private Shared m_ToggleGrid As RoutedUICommand = New RoutedUICommand("Raster ein/aus", "Grid", GetType(WSCDrawBoard))
     Private Shared m_ToggleSnapSize As RoutedUICommand = New RoutedUICommand("Fang ein/aus", "Snap", GetType(WSCDrawBoard))
-    Private Shared m_ToggleAutoConnect As RoutedUICommand = New RoutedUICommand("Auto-Verbinden ein/aus", "Grid", GetType(WSCDrawBoard))
+    Private Shared m_ToggleAutoConnect As RoutedUICommand = New RoutedUICommand("Auto-Verbinden ein/aus", "AutoConnect", GetType(WSCDrawBoard))
     Private Shared m_Edit As RoutedUICommand = New RoutedUICommand("Bauteil editieren...", "Edit", GetType(WSCDrawBoard))
     Private Shared m_PropertyEdit As RoutedUICommand = New RoutedUICommand("Objekt editieren...", "PropertyEdit", GetType(WSCDrawBoard))
     Private Shared m_SetArticle As RoutedUICommand = New RoutedUICommand("Artikel auswählen...", "SetArticle", GetType(WSCDrawBoard))

@@ -496,8 +496,9 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
 
     Private Sub Me_Has2PinContacts(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim p As IEnumerable(Of WSPart) = m_VM.LastSelection.OfType(Of WSPart)
-        ' Enabled when at least one selected part has unknown mode and exactly two pins.
-        e.CanExecute = p.Where(Function(x) x.Mode = WSDataObject.PartMode.Unknown AndAlso x.Pins.Count = 2).Any
+        ' Enabled when at least one selected part is a terminal with exactly two pins, the parts
+        ' Me_ChangeContact converts.
+        e.CanExecute = p.Where(Function(x) x.Mode = WSDataObject.PartMode.Terminal AndAlso x.Pins.Count = 2).Any
     End Sub
 
 #End Region

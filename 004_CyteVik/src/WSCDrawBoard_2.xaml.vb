@@ -72,7 +72,7 @@ Partial Public Class WSCDrawBoard
                             SetSettings()
                             Return
                         Else
-                            Dim AOKValue As String = SelectedPart.Id.FullId(m_VM.Page)
+                            Dim AOKValue As String = SelectedPart.Id.FullId(m_VM.Page).ToString
                             ' A part must also have an id no greater than the number read from the
                             ' selected part's full id before the first "+".
                             m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) AOK.Any(Function(Range) Item.Id.GetIntValue >= Range.Start AndAlso Item.Id.GetIntValue <= Range.Start + Range.Length) AndAlso Item.Id.GetIntValue <= AOKValue.Split("+"c).First.GetIntValue))
@@ -274,14 +274,14 @@ Partial Public Class WSCDrawBoard
                 ' cast throws.
                 Dim ContactName As String = CType(ApplyList.First.Id, WSText).Value
                 Dim Selector As New CableSelector(Window.GetWindow(Me))
-                Dim ApplyCounts = From Part In m_VM.Page.Children.OfType(Of WSPart)() Where Part.Id.FullId = ContactName
+                Dim ApplyCounts = From Part In m_VM.Page.Children.OfType(Of WSPart)() Where Part.Id.FullId(m_VM.Page).ToString = ContactName
                 Dim NewArticle = Selector.ShowDialog(ApplyCounts.Count, OldArticle)
                 If NewArticle IsNot Nothing Then
                     ' There is one pass for each distinct contact name among the selected
                     ' contacts. Every part on the page with that full id is updated, including
                     ' parts that are not selected, and selected non-contacts are skipped.
                     For Each Part In From Item In ApplyList Where Item.Mode = WSDataObject.PartMode.Contact Group By Value = CType(Item.Id, WSText).Value Into Group Select Group.First()
-                        Dim UpdateParts = From Item In m_VM.Page.Children.OfType(Of WSPart)() Where Item.Id.FullId = Part.Id.FullId
+                        Dim UpdateParts = From Item In m_VM.Page.Children.OfType(Of WSPart)() Where Item.Id.FullId(m_VM.Page).ToString = Part.Id.FullId(m_VM.Page).ToString
                         For Each UpdatePart In UpdateParts
                             UpdatePart.UpdateFromRow(NewArticle)
                         Next

@@ -55,7 +55,7 @@ Public Class WSCViewModel
     ''' <summary>
     ''' Direction hint for the selection after an insert (set by NewText).
     ''' </summary>
-    Public Property SelectDir As WSRect.Direction
+    Public Property SelectDir As Integer
 
     ''' <summary>
     ''' Hidden texts are drawn too while this is set.

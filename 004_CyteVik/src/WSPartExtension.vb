@@ -13,6 +13,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.IsPLCMainPart
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function IsPLCMainPart(ByVal Part As WSPart) As Boolean
         ' Only schema parts can be main parts, whatever their texts say.
         If Part.Mode <> WSPart.PartMode.Schema Then Return False
@@ -23,6 +24,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.IsPLCSubPart
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function IsPLCSubPart(ByVal Part As WSPart) As Boolean
         If Part.Mode <> WSPart.PartMode.SubPart Then Return False
         Return Part.Children.Where(Function(x) TypeOf (x) Is WSText AndAlso DirectCast(x, WSText).Value = "#lsps-s").Select(Function(x) x).Any
@@ -30,6 +32,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetPLCAdress
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetPLCAdress(ByVal Part As WSPart) As Integer(,)
         Dim lkst As WSText = (From x In Part.Children.OfType(Of WSText)() Where x.Value.IndexOf("#lsps-adr") = 0).FirstOrDefault
         If lkst Is Nothing Then Return Nothing
@@ -53,6 +56,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetPLCText
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetPLCText(ByVal Part As WSPart) As WSText
         ' Matches only when "sps-text" starts at the third character. The first two characters are
         ' not checked.
@@ -61,12 +65,14 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetPLCSym
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetPLCSym(ByVal Part As WSPart) As WSText
         Return (From x As WSDataObject In Part.Children Where TypeOf (x) Is WSText AndAlso DirectCast(x, WSText).Value.IndexOf("sps-sym") = 2 Select CType(x, WSText)).FirstOrDefault
     End Function
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetMyPLCData
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetMyPLCData(ByVal Part As WSPart) As List(Of PLCData)
         If Part Is Nothing Then Return Nothing
         ' Input pins are taken in collection order, and that order decides which pins share a
@@ -164,6 +170,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetTargetText
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetTargetText(ByVal Part As WSPart) As String
         ' The part must sit directly on a page, or the cast throws.
         Dim myPage As WSPage = DirectCast(Part.Parent, WSPage)
@@ -174,6 +181,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.SetTextParameter
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Sub SetTextParameter(ByVal Obj As WSPart, ByVal Parameter As WSDataObject.TextParameters, ByVal NewValue As String)
         Dim myText As WSText = Obj.GetTextParameter(Parameter)
         If myText IsNot Nothing Then
@@ -196,6 +204,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetContactMirror
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetContactMirror(ByVal Part As WSPart, ByVal PagePath As String) As WSPart
         Dim myPage As WSPage = WSPage.CreateNew()
         ' Writing the part to a temporary page and reopening it yields a separate copy, so the
@@ -230,6 +239,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.CompareRating
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function CompareRating(ByVal Part As WSPart, ByVal Array As Integer()) As Double
         Dim [myBase]() As Integer = GetRating(Part)
         Dim myRating As Double
@@ -249,6 +259,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetRating
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Function GetRating(ByVal Part As WSPart) As Integer()
         Dim myRating(RatingLength) As Integer
         '0     .. 10000   Größe X
@@ -276,6 +287,7 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.UpdateFromRow
     '--------------------------------------------------------------------------------------------------------------------
+    <Runtime.CompilerServices.Extension()>
     Public Sub UpdateFromRow(ByVal Part As WSPart, ByVal Row As Cables.ArticleFilterRow)
         Part.Name.Value = Row.Bauteilname.Replace("\n", vbCrLf)
         If Row.IsArtikelNull = False Then
