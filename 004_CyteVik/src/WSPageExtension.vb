@@ -169,6 +169,60 @@ Namespace Extensions
             Return Page.Children.OfType(Of WSPart).FirstOrDefault(Function(x) WSPartExtension.IsPLCMainPart(x))
         End Function
 
+        ''' <summary>
+        ''' A page read from page-file bytes (the clipboard format); Nothing for no bytes.
+        ''' </summary>
+        <Extension()>
+        Public Function FromArray(ByVal Bytes As Byte()) As WSPage
+            If Bytes Is Nothing OrElse Bytes.Length = 0 Then Return Nothing
+            Using Str As New IO.MemoryStream(Bytes)
+                Return WSPage.Open(Str)
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' Connects a part placed on a wire: a wire segment running through two of its pins is
+        ''' cut there, so the wire ends on the pins and nothing runs through the part.
+        ''' </summary>
+        <Extension()>
+        Public Sub ConnectPart(ByVal Page As WSPage, ByVal Part As WSPart)
+            Dim PinPoints = Part.Pins.Select(Function(x) x.AbsolutePosition).ToList
+            For Each Wire In Wires(Page).ToList
+                For i As Integer = 1 To Wire.Points.Count - 1
+                    Dim A As WSPoint = Wire.Points(i - 1)
+                    Dim B As WSPoint = Wire.Points(i)
+                    Dim Inside = PinPoints.Where(Function(p) p <> A AndAlso p <> B AndAlso p.IsOnLine(A, B)).OrderBy(Function(p) Math.Abs(p.X - A.X) + Math.Abs(p.Y - A.Y)).ToList
+                    If Inside.Count < 2 Then Continue For
+                    Dim Tail As WSWire = WSFactory.CreateWSWire(Wire.Style)
+                    Tail.Points.Add(Inside.Last)
+                    Tail.Points.AddRange(Wire.Points.Skip(i))
+                    Wire.Points.RemoveRange(i, Wire.Points.Count - i)
+                    Wire.Points.Add(Inside.First)
+                    Page.Children.Add(Tail)
+                    Exit For
+                Next
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The reverse of ConnectPart: two wires that end on two pins of the part in one straight
+        ''' line are joined into one again.
+        ''' </summary>
+        <Extension()>
+        Public Sub DisconnectPart(ByVal Page As WSPage, ByVal Part As WSPart)
+            Dim PinPoints = Part.Pins.Select(Function(x) x.AbsolutePosition).ToList
+            For Each P1 In PinPoints
+                For Each P2 In PinPoints
+                    If P1 = P2 OrElse (P1.X <> P2.X AndAlso P1.Y <> P2.Y) Then Continue For
+                    Dim First As WSWire = Wires(Page).FirstOrDefault(Function(w) w.Points.Count > 1 AndAlso w.Points.Last = P1)
+                    Dim Second As WSWire = Wires(Page).FirstOrDefault(Function(w) w IsNot First AndAlso w.Points.Count > 1 AndAlso w.Points.First = P2)
+                    If First Is Nothing OrElse Second Is Nothing Then Continue For
+                    First.Points.AddRange(Second.Points)
+                    Page.Children.Remove(Second)
+                Next
+            Next
+        End Sub
+
     End Module
 
 End Namespace
