@@ -169,7 +169,7 @@ Public Class Licensing
         If Not Package.Verify = IO.Packaging.VerifyResult.Success Then Return False
 
         ' lic.xml holds an XML-serialized string that must parse as this machine's signed hash.
-        Dim Serializer As New Xml.Serialization.XmlSerializer(GetType(String))
+        Dim Serializer As New System.Xml.Serialization.XmlSerializer(GetType(String))
         Dim Stream As IO.Stream = Package.GetPart("lic.xml").GetStream
         Dim Obj = Serializer.Deserialize(Stream)
         Stream.Close()
@@ -197,7 +197,7 @@ Public Class Licensing
             If Package.Verify = IO.Packaging.VerifyResult.Success Then
 
 
-                Dim Serializer As New Xml.Serialization.XmlSerializer(GetType(String))
+                Dim Serializer As New System.Xml.Serialization.XmlSerializer(GetType(String))
                 Dim Stream As IO.Stream = Package.GetPart("lic.xml").GetStream
                 Dim Obj = Serializer.Deserialize(Stream)
                 Stream.Close()
