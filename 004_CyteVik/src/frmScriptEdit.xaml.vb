@@ -102,7 +102,7 @@ Partial Public Class frmScriptEdit
     Private Sub btnLoadClipboard_Click(sender As Object, e As RoutedEventArgs) Handles btnLoadClipboard.Click
         ' On an empty clipboard m_Page becomes Nothing, so Refresh and the tree menus stop working
         ' until a page is loaded again.
-        m_Page = Clip.ReadClipboard.FromArray
+        m_Page = CyteVik.Clip.ReadClipboard.FromArray
         If m_Page Is Nothing Then Exit Sub
         view.Load(m_Page)
         FillTree(m_Page)
