@@ -19,12 +19,12 @@ Public Class QRExtension
         Return LoadBitmap(CalculateQRCode(Value, PixelSize))
     End Function
 
-    Public Shared Function CalculateQRCode(Value As String) As Drawing.Bitmap
+    Public Shared Function CalculateQRCode(Value As String) As System.Drawing.Bitmap
         ' At 1000 pixels the default margin is kept.
         Return CalculateQRCode(Value, 1000)
     End Function
 
-    Public Shared Function CalculateQRCode(Value As String, PixelSize As Integer) As Drawing.Bitmap
+    Public Shared Function CalculateQRCode(Value As String, PixelSize As Integer) As System.Drawing.Bitmap
         Dim qrCodeWriter = New ZXing.BarcodeWriter()
         ' Below 1000 pixels the quiet zone is dropped so small images use every pixel for modules.
         If PixelSize < 1000 Then qrCodeWriter.Options.Margin = 0
@@ -36,7 +36,7 @@ Public Class QRExtension
         Return qrCodeWriter.Write(Value)
     End Function
 
-    Private Shared Function LoadBitmap(source As Drawing.Bitmap) As BitmapSource
+    Private Shared Function LoadBitmap(source As System.Drawing.Bitmap) As BitmapSource
         ' This handle is not freed by garbage collection; the Finally releases it even when the
         ' conversion throws.
         Dim ip As IntPtr = source.GetHbitmap()

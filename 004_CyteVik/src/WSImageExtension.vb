@@ -99,7 +99,7 @@ Public Module WSImageExtension
 
         Using s As MemoryStream = New IO.MemoryStream(byteSrc, True)
             If ImageType = ImageType.QRCode Then
-                Dim bmpq As System.Drawing.Bitmap = CalculateQRCode(Target.ToString(), 100)
+                Dim bmpq As System.Drawing.Bitmap = QRExtension.CalculateQRCode(Target.ToString(), 100)
                 Dim ia(10000) As Byte
                 For x As Integer = 0 To 99
                     For y As Integer = 0 To 99
