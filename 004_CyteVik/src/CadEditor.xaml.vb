@@ -15,7 +15,7 @@ Partial Public Class CadEditor
     ''' <summary>
     ''' To iterate through the GroupAttribute.
     ''' </summary>
-    Private m_Enumerator As IEnumerator(Of Linq.IGrouping(Of String, WSDataObject))
+    Private m_Enumerator As IEnumerator(Of IGrouping(Of String, WSDataObject))
 
     ''' <summary>
     ''' Used for the group attribute of the WSDataObjects.

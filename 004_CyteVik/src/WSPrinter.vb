@@ -1,3 +1,4 @@
+Imports Teldatra.CadLib
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
@@ -24,8 +25,22 @@ Public Class WSPrinter
     Private m_PageOrientation As PageOrientation = PageOrientation.Unknown
     Private m_JobName As String = "PrintJob"
 
+    Private m_PrintQueue As PrintQueue
+
+    ''' <summary>
+    ''' Lets the user choose the printer, e.g. one that writes Pdf files; False when cancelled.
+    ''' Without this the default printer is used.
+    ''' </summary>
+    Public Function ChoosePrinter() As Boolean
+        Dim Dialog As New PrintDialog
+        If Not Dialog.ShowDialog.GetValueOrDefault Then Return False
+        m_PrintQueue = Dialog.PrintQueue
+        Return True
+    End Function
+
     Private Sub Initialize(ByVal Orientation As PageOrientation)
         m_PrintDialog = New PrintDialog
+        If m_PrintQueue IsNot Nothing Then m_PrintDialog.PrintQueue = m_PrintQueue
         m_PageOrientation = Orientation
 
         m_PrintDialog.PrintTicket.OutputQuality = OutputQuality.Normal
@@ -187,7 +202,7 @@ Public Class WSPrinter
             pPanel.Orientation = Orientation.Horizontal
             pPanel.Children.Add(pCanvas)
 
-            PrintHelper.PrintNoPreview(printDialog, PrintHelper.GetDocument(pPanel, printDialog))
+            PrintHelper.PrintNoPreview(printDialog, PrintHelper.GetFixedDocument(pPanel, printDialog))
 
         Catch ex As Exception
             ErrorMsg.Show(ex, "Beim Drucken ist ein Fehler aufgetreten.")
