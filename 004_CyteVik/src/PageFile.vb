@@ -79,7 +79,7 @@ Public Class PageFile
     ''' </summary>
     Public Shared Function MovePage(File As String, Target As Integer) As String
         If Target < 1 OrElse Target > 9999 Then Throw New ArgumentOutOfRangeException(NameOf(Target), "Die Seitennummer muss zwischen 1 und 9999 liegen.")
-        Dim Source As Integer = New PageUri(IO.Path.GetExtension(File)).GetPageNumber
+        Dim Source As Integer = GetPageNumber(File)
         If Source = Target Then Return File
         Dim Temp As String = File & ".tmp"
         IO.File.Move(File, Temp)
@@ -92,6 +92,14 @@ Public Class PageFile
         Dim NewPath As String = GetPath(File, Target)
         IO.File.Move(Temp, NewPath)
         Return NewPath
+    End Function
+
+    ''' <summary>
+    ''' The page number in the extension of File: ".0012" and ".0012ab" give 12, no number gives 0.
+    ''' </summary>
+    Public Shared Function GetPageNumber(File As String) As Integer
+        Dim Digits As String = New String(IO.Path.GetExtension(File).Skip(1).TakeWhile(Function(c) c >= "0"c AndAlso c <= "9"c).ToArray)
+        Return If(Digits.Length = 0, 0, Integer.Parse(Digits))
     End Function
 
     ''' <summary>
