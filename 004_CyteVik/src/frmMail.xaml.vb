@@ -63,14 +63,14 @@ Public Class frmMail
         Try
             Mouse.OverrideCursor = Cursors.AppStarting
             Tree.DisposeAndClear()
-            Dim list As Generic.List(Of Outlook.Storage.Message) = Await Task.Run(Function() m_Project.GetMsgList())
+            Dim list As Generic.List(Of MsgReader.Outlook.Storage.Message) = Await Task.Run(Function() m_Project.GetMsgList())
             Select Case Mode
                 Case SortMode.Normal
-                    For Each msg As Outlook.Storage.Message In list.OrderBy(Function(k) k.SentOn)
+                    For Each msg As MsgReader.Outlook.Storage.Message In list.OrderBy(Function(k) k.SentOn)
                         Dim msgItm As New TreeViewItem()
                         msgItm.Header = GenerateHeader(msg)
                         msgItm.Tag = msg
-                        For Each att As Outlook.Storage.Attachment In msg.Attachments
+                        For Each att As MsgReader.Outlook.Storage.Attachment In msg.Attachments
                             Dim attItm As New TreeViewItem()
                             attItm.Header = att.FileName
                             attItm.Tag = att
@@ -82,11 +82,11 @@ Public Class frmMail
                     For Each grp In list.OrderBy(Function(k) k.SentOn).GroupBy(Function(l) l.SentOn.Value.LocalDateTime.ToShortDateString())
                         Dim grpItm As New TreeViewItem()
                         grpItm.Header = New TextBlock() With {.Text = grp.First.SentOn.Value.LocalDateTime.ToLongDateString(), .FontWeight = FontWeights.Bold}
-                        For Each msg As Outlook.Storage.Message In grp
+                        For Each msg As MsgReader.Outlook.Storage.Message In grp
                             Dim msgItm As New TreeViewItem()
                             msgItm.Header = GenerateHeaderDay(msg)
                             msgItm.Tag = msg
-                            For Each att As Outlook.Storage.Attachment In msg.Attachments
+                            For Each att As MsgReader.Outlook.Storage.Attachment In msg.Attachments
                                 Dim attItm As New TreeViewItem()
                                 attItm.Header = att.FileName
                                 attItm.Tag = att
@@ -100,11 +100,11 @@ Public Class frmMail
                     For Each grp In list.OrderBy(Function(k) k.SentOn).GroupBy(Function(l) l.Sender.DisplayName)
                         Dim grpItm As New TreeViewItem()
                         grpItm.Header = New TextBlock() With {.Text = IIf(grp.First.Sender.DisplayName = "", grp.First.Sender.Email, grp.First.Sender.DisplayName), .FontWeight = FontWeights.Bold}
-                        For Each msg As Outlook.Storage.Message In grp
+                        For Each msg As MsgReader.Outlook.Storage.Message In grp
                             Dim msgItm As New TreeViewItem()
                             msgItm.Header = GenerateHeaderPerson(msg)
                             msgItm.Tag = msg
-                            For Each att As Outlook.Storage.Attachment In msg.Attachments
+                            For Each att As MsgReader.Outlook.Storage.Attachment In msg.Attachments
                                 Dim attItm As New TreeViewItem()
                                 attItm.Header = att.FileName
                                 attItm.Tag = att
@@ -126,14 +126,14 @@ Public Class frmMail
         If Tree.SelectedItem Is Nothing Then Web.Navigate("about:blank") : Exit Sub
         Dim Obj = CType(Tree.SelectedItem, TreeViewItem).Tag
         If TypeOf (Obj) Is MsgReader.Outlook.Storage.Message Then
-            Dim msg As Outlook.Storage.Message = Obj
+            Dim msg As MsgReader.Outlook.Storage.Message = Obj
             If msg.BodyHtml Is Nothing Then
                 Web.NavigateToString("<html><head><meta http-equiv='Content-Type' content='text/html;charset=UTF-8'></head><body>" & msg.BodyText.Replace(vbCrLf, "<br />") & "</body></html>")
             Else
                 Web.NavigateToString(msg.BodyHtml.Replace("<head>", "<head><meta http-equiv='Content-Type' content='text/html;charset=UTF-8'>"))
             End If
         ElseIf TypeOf (Obj) Is MsgReader.Outlook.Storage.Attachment Then
-            Dim att As Outlook.Storage.Attachment = Obj
+            Dim att As MsgReader.Outlook.Storage.Attachment = Obj
             Dim DirectlyOpen As String = ".jpg.jpeg.png.gif.tif.tiff.pdf.txt.htm.html"
             Dim tmpName As String = IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetFileName(att.FileName))
             Dim ext As String = IO.Path.GetExtension(tmpName).ToLower
@@ -201,7 +201,7 @@ Public Class frmMail
 
         If TypeOf (itm.Tag) Is MsgReader.Outlook.Storage.Message Then
             Try
-                Dim msg As Outlook.Storage.Message = itm.Tag
+                Dim msg As MsgReader.Outlook.Storage.Message = itm.Tag
                 Dim tmpName As String = IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetFileName(msg.FileName))
                 If IO.File.Exists(tmpName) Then IO.File.Delete(tmpName)
                 tempFiles.Add(tmpName)
@@ -215,7 +215,7 @@ Public Class frmMail
             End Try
         ElseIf TypeOf (itm.Tag) Is MsgReader.Outlook.Storage.Attachment Then
             Try
-                Dim att As Outlook.Storage.Attachment = itm.Tag
+                Dim att As MsgReader.Outlook.Storage.Attachment = itm.Tag
                 Dim tmpName As String = IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetFileName(att.FileName))
                 tempFiles.Add(tmpName)
                 Dim stream = New IO.FileStream(tmpName, IO.FileMode.Create)
@@ -242,7 +242,7 @@ Public Class frmMail
 
         If TypeOf (itm.Tag) Is MsgReader.Outlook.Storage.Attachment Then
             Try
-                Dim att As Outlook.Storage.Attachment = itm.Tag
+                Dim att As MsgReader.Outlook.Storage.Attachment = itm.Tag
                 Dim tmpName As String = att.FileName
                 Dim dlg As New Microsoft.Win32.SaveFileDialog()
                 dlg.FileName = tmpName
