@@ -22,7 +22,7 @@ Public Class WSPrinter
     Private m_PageSize As Size
     Private m_VisibleSize As Size
     Private m_FixedDoc As FixedDocument
-    Private m_PageOrientation As PageOrientation = PageOrientation.Unknown
+    Private m_PageOrientation As System.Printing.PageOrientation = System.Printing.PageOrientation.Unknown
     Private m_JobName As String = "PrintJob"
 
     Private m_PrintQueue As PrintQueue
@@ -38,7 +38,7 @@ Public Class WSPrinter
         Return True
     End Function
 
-    Private Sub Initialize(ByVal Orientation As PageOrientation)
+    Private Sub Initialize(ByVal Orientation As System.Printing.PageOrientation)
         m_PrintDialog = New PrintDialog
         If m_PrintQueue IsNot Nothing Then m_PrintDialog.PrintQueue = m_PrintQueue
         m_PageOrientation = Orientation
@@ -186,12 +186,12 @@ Public Class WSPrinter
             Dim printDialog As New PrintDialog()
             Dim pMediaSize As PageMediaSize = printDialog.PrintTicket.PageMediaSize
             If Page.WSPageSize.X > Page.WSPageSize.Y Then
-                printDialog.PrintTicket.PageOrientation = PageOrientation.Landscape
+                printDialog.PrintTicket.PageOrientation = System.Printing.PageOrientation.Landscape
                 pCanvas.Width = pMediaSize.Height * 0.97
                 pCanvas.Margin = New System.Windows.Thickness(-5, 0, 0, 0)
                 pCanvas.Height = pMediaSize.Width * 0.96
             Else
-                printDialog.PrintTicket.PageOrientation = PageOrientation.Portrait
+                printDialog.PrintTicket.PageOrientation = System.Printing.PageOrientation.Portrait
                 pCanvas.Width = pMediaSize.Width * 0.97
                 pCanvas.Margin = New System.Windows.Thickness(-5, 0, 0, 0)
                 pCanvas.Height = pMediaSize.Height * 0.97
@@ -243,9 +243,9 @@ Public Class WSPrinter
         ' starts as Unknown, so the first page always initializes the dialog; the STAPrint call
         ' before it sends nothing then.
         If Page.WSPageSize.X > Page.WSPageSize.Y Then
-            If Not m_PageOrientation = PageOrientation.Landscape Then
+            If Not m_PageOrientation = System.Printing.PageOrientation.Landscape Then
                 STAPrint()
-                Initialize(PageOrientation.Landscape)
+                Initialize(System.Printing.PageOrientation.Landscape)
             End If
             Dim pMediaSize As PageMediaSize = m_PrintDialog.PrintTicket.PageMediaSize
             ' The media size is read as portrait, so a landscape canvas takes its width from the
@@ -255,9 +255,9 @@ Public Class WSPrinter
             pCanvas.Margin = New System.Windows.Thickness(-5, 0, 0, 0)
             pCanvas.Height = pMediaSize.Width * 0.97
         Else
-            If Not m_PageOrientation = PageOrientation.Portrait Then
+            If Not m_PageOrientation = System.Printing.PageOrientation.Portrait Then
                 STAPrint()
-                Initialize(PageOrientation.Portrait)
+                Initialize(System.Printing.PageOrientation.Portrait)
             End If
             Dim pMediaSize As PageMediaSize = m_PrintDialog.PrintTicket.PageMediaSize
             pCanvas.Width = pMediaSize.Width * 0.97
