@@ -57,8 +57,8 @@ Public MustInherit Class CableAdapter
             Ids.UnionWith(Pages.GetCurrentPage.Children.OfType(Of WSPart).Select(Function(x) x.Id.Value))
             Pages.MoveNext()
         End While
-        For Each Item In Me
-            If Ids.Contains(Item.Id) Then Item.Drawn = True
+        For Each Cable In Me
+            If Ids.Contains(Cable.Id) Then Cable.Drawn = True
         Next
     End Sub
 

@@ -57,7 +57,7 @@ Public Class OutlookExtension
         Try
 
             ' Company names must match exactly, including case and spaces.
-            Return From ContactItem As Object In oNamespace.GetDefaultFolder(10).Items Where ContactItem.CompanyName = strCompany
+            Return From ContactItem As Object In CType(oNamespace.GetDefaultFolder(10).Items, IEnumerable) Where ContactItem.CompanyName = strCompany
 
         Catch e As Exception
 
@@ -112,6 +112,13 @@ Public Class OutlookExtension
 
     End Sub
 
+    ''' <summary>
+    ''' The name of the project's drawing folder, "&lt;ID&gt; - &lt;name&gt;".
+    ''' </summary>
+    Private Shared Function GetProjectFileName(Prj As Project) As String
+        Return IO.Path.GetFileName(Prj.DrawingPath)
+    End Function
+
     Public Shared Sub MailTo(Prj As Project, files As String())
 
 
@@ -123,7 +130,7 @@ Public Class OutlookExtension
         Try
 
             ' The recipient is the first contact whose last name appears inside Prj.Orderer.
-            Dim Found = From ContactItem As Object In oNamespace.GetDefaultFolder(10).Items Where ContactItem.LastName <> "" AndAlso Prj.Orderer.Contains(ContactItem.LastName)
+            Dim Found = From ContactItem As Object In CType(oNamespace.GetDefaultFolder(10).Items, IEnumerable) Where ContactItem.LastName <> "" AndAlso Prj.Orderer.Contains(ContactItem.LastName)
 
             Dim NewEmail As Object = MyOutlook.CreateItem(0)
 
@@ -170,7 +177,7 @@ Public Class OutlookExtension
 
         Try
 
-            Dim Found = From ContactItem As Object In oNamespace.GetDefaultFolder(10).Items Where ContactItem.LastName <> "" AndAlso Prj.Orderer.Contains(ContactItem.LastName)
+            Dim Found = From ContactItem As Object In CType(oNamespace.GetDefaultFolder(10).Items, IEnumerable) Where ContactItem.LastName <> "" AndAlso Prj.Orderer.Contains(ContactItem.LastName)
 
             Dim NewEmail As Object = MyOutlook.CreateItem(0)
 

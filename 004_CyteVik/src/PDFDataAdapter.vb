@@ -25,6 +25,6 @@ Public MustInherit Class PDFDataAdapter
         End Try
     End Sub
 
-    Protected MustOverride Sub Load(reader As PdfReader)
+    Protected MustOverride Overloads Sub Load(reader As PdfReader)
 
 End Class

@@ -30,6 +30,7 @@ Public Module SerializerExtension
 		End Try
 	End Function
 
+	<System.Runtime.CompilerServices.Extension()> _
 	Public Function Deserialize(Of T As New)(XMLData As String) As T
 		Dim returnValue As New T
 		' Nothing input and any parse failure below both return a new T.
