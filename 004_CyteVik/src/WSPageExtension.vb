@@ -97,7 +97,7 @@ Namespace Extensions
         <Extension()>
         Public Function GetWireAndWireText(ByVal Page As WSPage, ByVal Value As String) As IEnumerable(Of ISelectable)
             Dim Result As New List(Of ISelectable)
-            For Each Text In Page.Children.OfType(Of WSWireText).Where(Function(x) x.Value = Value)
+            For Each Text As WSWireText In Page.Children.OfType(Of WSWireText).Where(Function(x) x.Value = Value)
                 Result.Add(Text)
                 Dim TextPosition As WSPoint = Text.Position
                 Result.AddRange(Wires(Page).Where(Function(x) IsNearWire(x, TextPosition)))

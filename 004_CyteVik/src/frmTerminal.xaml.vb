@@ -113,7 +113,7 @@ Public Class frmTerminal
             Dim Page As CadLib.WSPage = CadLib.WSPage.CreateNew()
             ' The clipboard gets the whole strip as a single drawing page.
             Page.Children.Add(term)
-            Clip.WriteClipboard(Page.ToArray())
+            CyteVik.Clip.WriteClipboard(Page.ToArray())
 
         Catch ex As Exception
             ErrorMsg.Show(ex, "Datenbankverbindung konnte nicht hergestellt werden")

@@ -1,0 +1,49 @@
+Imports Teldatra.CadLib
+
+''' <summary>
+''' Reads the parts of a project's drawing pages, as the material list and the measurement sheets
+''' need them.
+''' </summary>
+Public Class CadAutomatics
+
+    ''' <summary>
+    ''' One row for each listed part (see WSPart.IsListed) on the pages of the file group
+    ''' FilePattern ("Plan.*"), in page order. Id is the full id with the page's AOK ranges, Path the
+    ''' page with the part's position, State the material kind: terminals Filter_Terminal, wire
+    ''' parts Filter_Pin (their name holds the wire size), every other part 1. Nothing when the
+    ''' project has no drawing folder.
+    ''' </summary>
+    Public Shared Function GetComponentsFromDrawing(Prj As Project, FilePattern As String) As List(Of MaterialDataRow)
+        If Prj Is Nothing OrElse Not IO.Directory.Exists(Prj.DrawingPath) Then Return Nothing
+        Dim Result As New List(Of MaterialDataRow)
+        Dim pEnum As PageEnumerator = Prj.DrawingSource.GetPageEnumerator(FilePattern)
+        pEnum.MoveFirst()
+        While pEnum.Current IsNot Nothing
+            Dim Page As WSPage = pEnum.GetCurrentPage
+            Dim Ranges As List(Of AOKRange) = Page.GetAOKRanges
+            For Each Part In Page.Children.OfType(Of WSPart).Where(Function(x) x.IsListed)
+                Dim Row As New MaterialDataRow With {.Id = Part.Id.FullId(Ranges), .Name = Part.Name.Value}
+                Row.Article = GetText(Part, WSDataObject.TextParameters.Article)
+                Row.Text1 = GetText(Part, WSDataObject.TextParameters.Text1)
+                Select Case Part.Mode
+                    Case WSDataObject.PartMode.Terminal : Row.State = MaterialState.Filter_Terminal
+                    Case WSDataObject.PartMode.CableWire : Row.State = MaterialState.Filter_Pin
+                    Case Else : Row.State = 1
+                End Select
+                Row.Path = Page.Id
+                Row.Path.Point = Part.Position
+                Row.Sort = BuildIdSort(Row.Id.ToString)
+                Result.Add(Row)
+            Next
+            If Not pEnum.MoveNext Then Exit While
+        End While
+        Return Result
+    End Function
+
+    Private Shared Function GetText(Part As WSPart, Parameter As WSDataObject.TextParameters) As String
+        Dim Text As WSText = Part.GetTextParameter(Parameter)
+        If Text Is Nothing Then Return String.Empty
+        Return Text.Value
+    End Function
+
+End Class
