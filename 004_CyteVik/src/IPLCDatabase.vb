@@ -22,7 +22,7 @@ Public Interface IPLCDatabase
     ''' </summary>
     Sub WritePLCDataToDB(Data As List(Of PLCData), Ranges As List(Of AOKRange))
     ''' <summary>
-    ''' Writes the PLC texts of a part to the data points of the main part Id.
+    ''' Fills the PLC texts of a part from the data points of the main part Id.
     ''' </summary>
     Sub WritePLCDataToPart(Id As String, Data As List(Of PLCData))
     ''' <summary>

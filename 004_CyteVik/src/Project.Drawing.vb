@@ -15,7 +15,7 @@ Partial Public Class Project
     Public ReadOnly Property DrawingSource As FileSystemSource(Of IPLCDatabase)
         Get
             If m_DrawingSource Is Nothing OrElse m_DrawingSource.Directory <> DrawingPath Then
-                m_DrawingSource = New FileSystemSource(Of IPLCDatabase)(DrawingPath)
+                m_DrawingSource = New ProjectFileSource(DrawingPath)
             End If
             Return m_DrawingSource
         End Get
