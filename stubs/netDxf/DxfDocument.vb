@@ -35,6 +35,15 @@ Namespace netDxf
         End Sub
 
         ''' <summary>
+        ''' The texts added so far, in order.
+        ''' </summary>
+        Public ReadOnly Property MTexts As IEnumerable(Of MText)
+            Get
+                Return m_Entities
+            End Get
+        End Property
+
+        ''' <summary>
         ''' Writes the drawing as an ASCII DXF file (AutoCAD 2000 group codes).
         ''' </summary>
         Public Function Save(file As String) As Boolean

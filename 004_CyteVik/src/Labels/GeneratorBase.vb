@@ -144,7 +144,7 @@ Namespace Labels
                     Rect.Point2 = ToPreview(m_Label.StartPoint.X + Item.Position + Item.Width, Bottom)
                     Page.Children.Add(Rect)
                 Next
-                For Each Text In CreateDocument(Strip, TextWriter, StripWriter).MTexts
+                For Each Text As netDxf.Entities.MText In CreateDocument(Strip, TextWriter, StripWriter).MTexts
                     ' DXF counts Y upwards from the strip's start point.
                     Dim t As New WSText(ToPreview(Text.Position.X, Bottom - (Text.Position.Y - m_Label.StartPoint.Y)), Text.Value)
                     t.FontSize = CByte(Math.Max(1, Math.Min(255, Text.Height * cPreviewScale)))

@@ -71,7 +71,7 @@ Namespace Labels
         <XmlIgnore> Public ReadOnly Property Font As netDxf.Tables.TextStyle
             Get
                 If String.IsNullOrEmpty(FontName) Then Return Nothing
-                Return New netDxf.Tables.TextStyle(FontName)
+                Return New netDxf.Tables.TextStyle(IO.Path.GetFileNameWithoutExtension(FontName), FontName)
             End Get
         End Property
 

@@ -21,7 +21,7 @@ Namespace MultiPage
             End Get
         End Property
 
-        Public ReadOnly Property Template As List(Of MacroBase)
+        Public ReadOnly Property Templates As List(Of MacroBase)
             Get
                 Return m_Template
             End Get
