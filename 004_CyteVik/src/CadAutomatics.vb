@@ -40,6 +40,34 @@ Public Class CadAutomatics
         Return Result
     End Function
 
+    ''' <summary>
+    ''' The pages of the file group FileGroup ("Plan.*" or "plan") in page order. With a StartPage,
+    ''' the list starts at that page number; with Wrap the pages before it follow at the end, so a
+    ''' search from StartPage goes once round the whole group.
+    ''' </summary>
+    Public Shared Function Parse(Prj As Project, FileGroup As String, Optional StartPage As WSDataObject.PageUri = Nothing, Optional Wrap As Boolean = False) As List(Of PageFile)
+        Dim Pages As New List(Of PageFile)
+        Dim pEnum As PageEnumerator = Prj.DrawingSource.GetPageEnumerator(FileGroup)
+        pEnum.MoveFirst()
+        While pEnum.Current IsNot Nothing
+            Pages.Add(New PageFile(pEnum.Current))
+            If Not pEnum.MoveNext Then Exit While
+        End While
+        Dim StartNumber As Integer = StartPage.GetPageNumber
+        Dim Start As Integer = Pages.FindIndex(Function(x) x.Id.GetPageNumber >= StartNumber)
+        If Start < 0 Then Start = Pages.Count
+        Dim Result = Pages.Skip(Start).ToList
+        If Wrap Then Result.AddRange(Pages.Take(Start))
+        Return Result
+    End Function
+
+    ''' <summary>
+    ''' The parts of every page of the file groups, one list per page.
+    ''' </summary>
+    Public Shared Function Parse(Prj As Project, FileGroups As String()) As List(Of List(Of WSPart))
+        Return FileGroups.SelectMany(Function(g) Parse(Prj, g)).Select(Function(x) x.Page.Children.OfType(Of WSPart).ToList).ToList
+    End Function
+
     Private Shared Function GetText(Part As WSPart, Parameter As WSDataObject.TextParameters) As String
         Dim Text As WSText = Part.GetTextParameter(Parameter)
         If Text Is Nothing Then Return String.Empty
