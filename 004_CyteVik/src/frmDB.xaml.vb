@@ -61,6 +61,22 @@ Public Class frmDB
         FillList()
     End Sub
 
+    ''' <summary>
+    ''' The AOK groups of the list split anew by page ranges; the list is read again after.
+    ''' </summary>
+    Private Sub btnSplit_Click(sender As Object, e As RoutedEventArgs) Handles btnSplit.Click
+        Dim Dlg As New frmSplit With {.Owner = Me}
+        If Dlg.ShowDialog() AndAlso Dlg.Col.WriteSplitting() Then Refresh()
+    End Sub
+
+    Private Sub btnTerminals_Click(sender As Object, e As RoutedEventArgs) Handles btnTerminals.Click
+        frmTerminal.Instance(If(CStr(cmbAOK.SelectedValue), "")).Show()
+    End Sub
+
+    Private Sub btnInlets_Click(sender As Object, e As RoutedEventArgs) Handles btnInlets.Click
+        Call New frmInlets(Project, If(CStr(cmbAOK.SelectedValue), "")).Show()
+    End Sub
+
     Private Sub Me_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         m_Instance = Nothing
     End Sub
