@@ -22,9 +22,20 @@ Public Class InletViewModel
     ''' name such as "M20", else 0 until it is typed into the grid; 0 places no hole).
     ''' </summary>
     Public Class InletType
+        Implements INotifyPropertyChanged
+        Private m_Diameter As Double
+        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
         Public Property Name As String
         Public Property Count As Integer
         Public Property Diameter As Double
+            Get
+                Return m_Diameter
+            End Get
+            Set(value As Double)
+                m_Diameter = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Diameter)))
+            End Set
+        End Property
     End Class
 
     Public Class InletPlate
@@ -117,7 +128,10 @@ Public Class InletViewModel
                     Dim Name As String = Reader("Name").ToString
                     Dim Size As Double = 0
                     If Name.StartsWith("M") Then Double.TryParse(Name.Substring(1), Size)
-                    InletTypes.Add(New InletType With {.Name = Name, .Count = CInt(Reader("Stk")), .Diameter = Size})
+                    Dim Item As New InletType With {.Name = Name, .Count = CInt(Reader("Stk")), .Diameter = Size}
+                    ' A diameter typed into the grid lays the holes out again.
+                    AddHandler Item.PropertyChanged, Sub() CreateInlets()
+                    InletTypes.Add(Item)
                 End While
             End Using
         End Using
