@@ -152,6 +152,8 @@ namespace Teldatra.CadLib
             ComponentList = 0x010C,
             AssisTags = 0x010D,
             PdfPage = 0x0206,
+            // The drawing of a single symbol (part), as the board shows it for editing.
+            Symbol = 0x0207,
         }
 
         /// <summary>
@@ -222,6 +224,9 @@ namespace Teldatra.CadLib
 
             // Other names for the parameters above.
             None = Standard,
+            Ref = WireTarget,
+            Pin = ContactTarget,
+            Tabl = SubBlockTarget,
             Text = Standard,
             PageId = PageNr,
             LastPage = PageCt,
@@ -523,6 +528,12 @@ namespace Teldatra.CadLib
                     b[3] = v[1];
                     m_Value = BitConverter.ToUInt64(b, 0);
                 }
+            }
+
+            /// <summary>X of the point (bytes 0-1).</summary>
+            public Int16 X
+            {
+                get { return Point.X; }
             }
 
             public PageUri GetNextPage()

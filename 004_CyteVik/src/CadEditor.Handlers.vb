@@ -215,8 +215,8 @@ Partial Public Class CadEditor
                 Dim Other As WSPage = File.Page
                 Dim Changed As Boolean = False
                 For Each Value In Values
-                    For Each Text In Other.GetWSTexts(Value.Id).Where(Function(x) x.Value <> Value.Text.Value)
-                        Text.Value = Value.Text.Value
+                    For Each OtherText In Other.GetWSTexts(Value.Id).Where(Function(x) x.Value <> Value.Text.Value)
+                        OtherText.Value = Value.Text.Value
                         Changed = True
                     Next
                 Next
@@ -458,10 +458,10 @@ Partial Public Class CadEditor
     End Sub
 
     Private Sub SetMouseTool_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        If TypeOf e.Parameter Is MouseTool Then
-            preview.MouseMode = DirectCast(e.Parameter, MouseTool)
+        If TypeOf e.Parameter Is WSCDrawBoard.MouseTool Then
+            preview.MouseMode = DirectCast(e.Parameter, WSCDrawBoard.MouseTool)
         ElseIf e.Parameter IsNot Nothing Then
-            Dim Tool As MouseTool
+            Dim Tool As WSCDrawBoard.MouseTool
             If [Enum].TryParse(e.Parameter.ToString, True, Tool) Then preview.MouseMode = Tool
         End If
         preview.Focus()

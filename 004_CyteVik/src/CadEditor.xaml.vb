@@ -86,7 +86,7 @@ Partial Public Class CadEditor
                     ' linear position before grouping, so groups come up in drawing order.
                     Dim agbutton = (From x As WSPart In preview.ViewModel.Page.Children.OfType(Of WSPart)() _
                                     Where x.GetTextParameter(WSDataObject.TextParameters.Bennenung) IsNot Nothing _
-                                    Order By x.Position.ToLinear()).GroupBy(Of WSPart, String)(m_DelGroup)
+                                    Order By x.Position.ToLinear()).GroupBy(Of String)(m_DelGroup)
 
                     ' The enumerator is kept across events: each closed text box advances it by
                     ' one group, so the groups are labelled one at a time in this order.

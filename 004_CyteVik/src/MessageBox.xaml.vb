@@ -28,6 +28,7 @@ Partial Public Class MessageBox
         ''' Displays Yes, Yes To All, No, No To All buttons
         ''' </summary>
         All = HasYes Or HasYesToAll Or HasNo Or HasNoToAll
+        YesNo = HasYes Or HasNo
         ''' <summary>
         ''' Displays OK button
         ''' </summary>

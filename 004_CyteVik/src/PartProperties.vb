@@ -62,9 +62,9 @@ Public Class PartProperties
         MyBase.OnPreviewKeyDown(e)
         ' Function keys (F2, F12 ...) are the board's commands; they are run on the board.
         If CommandTarget IsNot Nothing AndAlso e.Key >= Key.F1 AndAlso e.Key <= Key.F12 Then
-            For Each Command In GetType(DrawboardCommands).GetProperties.Select(Function(p) TryCast(p.GetValue(Nothing), RoutedUICommand)).Where(Function(c) c IsNot Nothing)
-                If Command.InputGestures.OfType(Of KeyGesture).Any(Function(g) g.Matches(Nothing, e)) AndAlso Command.CanExecute(Nothing, CommandTarget) Then
-                    Command.Execute(Nothing, CommandTarget)
+            For Each BoardCommand In GetType(DrawboardCommands).GetProperties.Select(Function(p) TryCast(p.GetValue(Nothing), RoutedUICommand)).Where(Function(c) c IsNot Nothing)
+                If BoardCommand.InputGestures.OfType(Of KeyGesture).Any(Function(g) g.Matches(Nothing, e)) AndAlso BoardCommand.CanExecute(Nothing, CommandTarget) Then
+                    BoardCommand.Execute(Nothing, CommandTarget)
                     e.Handled = True
                     Exit For
                 End If

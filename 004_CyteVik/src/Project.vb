@@ -44,6 +44,12 @@ Partial Public Class Project
     Public Property State As ProjectState
 
     ''' <summary>
+    ''' Who ordered the project; a project mail goes to the contact whose last name it contains. No
+    ''' project store holds it, so it is empty unless set.
+    ''' </summary>
+    Public Property Orderer As String = String.Empty
+
+    ''' <summary>
     ''' The drawing folder. Without one it is the path the folder would have, which does not exist.
     ''' </summary>
     Public ReadOnly Property DrawingPath As String

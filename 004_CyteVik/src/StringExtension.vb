@@ -477,6 +477,16 @@ Public Module StringExtension
     End Function
 
     ''' <summary>
+    ''' The value of the first numeric part of a Text, so "-12K3" gives 12; 0 when it has none.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension> _
+    Public Function GetIntValue(Text As String) As Integer
+        If String.IsNullOrEmpty(Text) Then Return 0
+        Dim Digits As New String(Text.SkipWhile(Function(c) c < "0"c OrElse c > "9"c).TakeWhile(Function(c) c >= "0"c AndAlso c <= "9"c).ToArray)
+        Return If(Digits.Length = 0, 0, Integer.Parse(Digits))
+    End Function
+
+    ''' <summary>
     ''' Liefert die letzte Nummer des Textes. Wird keine gefunden, wird String.Empty zurück gegeben.
     ''' </summary>
     ''' <param name="Text"></param>

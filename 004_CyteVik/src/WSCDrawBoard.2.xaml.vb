@@ -80,7 +80,7 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
     End Sub
 
     Public Sub [Delete](ByVal Obj As WSDataObject)
-        m_VM.SelectionSource.Delete(Obj)
+        m_VM.SelectionSource.Delete(CType(Obj, WSDataObject.ISelectable))
         CalculatePartSize()
         m_VM.Render()
     End Sub
@@ -93,7 +93,7 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
         ' CInt(True) is -1 in VB, so wires sort before all other objects and are deleted first;
         ' parts and other objects keep their relative order after them.
         For Each o As WSDataObject In Obj.OrderBy(Function(x) CInt(TypeOf x Is WSWire))
-            m_VM.SelectionSource.Delete(o)
+            m_VM.SelectionSource.Delete(CType(o, WSDataObject.ISelectable))
 
             If TypeOf o Is WSPart Then
                 If AutoConnect Then DisconnectPart(m_VM.Page, o)
@@ -346,7 +346,7 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
                 Dim p As WSPage = Page.ShallowCopy
 
                 Dim Ranges As List(Of AOKRange) = p.GetAOKRanges
-                Dim fullID As String = Part.Id.FullId(Ranges)
+                Dim fullID As String = Part.Id.FullId(Ranges).ToString
                 p.Children.RemoveAt(Page.Children.IndexOf(Part))
 
                 Return CadAutomatics.Parse(Project, {Config.CadDefaultCabinetFile, Config.CadDefaultFile}). _

@@ -40,7 +40,7 @@ Partial Public Class WSCDrawBoard
             Part.Move(OutsidePoint.Relative(New WSPoint(Part.Reference.X Mod 10, Part.Reference.Y Mod 10)))
             Page.Children.Add(Part)
             ' The new page is put on the clipboard before it is inserted.
-            Clip.PushClipboard(Page.ToArray)
+            CyteVik.Clip.PushClipboard(Page.ToArray)
             Insert(Page, Nothing)
         End If
     End Sub
@@ -172,7 +172,7 @@ Partial Public Class WSCDrawBoard
                                        .Select(Function(x) CType(x, IChangeable))
                     Work(Obj, RotationPoint)
                 Next
-                Clip.WriteClipboard(NewPage.ToArray)
+                CyteVik.Clip.WriteClipboard(NewPage.ToArray)
             Else
                 ' Id, name and pin texts are excluded. Every other split piece is replaced by
                 ' its main part, so the whole part is transformed.
@@ -185,7 +185,7 @@ Partial Public Class WSCDrawBoard
                     NewPage.Children.Add(Obj)
                     Work(Obj, RotationPoint)
                 Next
-                Clip.WriteClipboard(NewPage.ToArray)
+                CyteVik.Clip.WriteClipboard(NewPage.ToArray)
             End If
         End If
     End Sub
@@ -254,7 +254,7 @@ Partial Public Class WSCDrawBoard
                     Dim AOKList = m_VM.Page.GetAOKRanges
                     lst = m_VM.Page.Children.OfType(Of WSPart) _
                             .Where(Function(x) x.Id.Value.Length > 0) _
-                            .GroupBy(Function(x) New IdData(x)) _
+                            .GroupBy(Function(x) New IdData(x.Id)) _
                             .Where(Function(x) x.Count > 1) _
                             .SelectMany(Function(x) x.Skip(1)) _
                             .Select(Function(x) CType(x, ISelectable))

@@ -145,7 +145,7 @@ Partial Public Class WSCDrawBoard
                 Case MouseTool.DrawHalfCircle : Layer = New WSDrawHalfCircle(Me)
                 Case MouseTool.DrawQuarterCircle : Layer = New WSDrawQuarterCircle(Me)
                 Case MouseTool.Paste
-                    Dim Page As WSPage = Clip.ReadClipboard.FromArray
+                    Dim Page As WSPage = CyteVik.Clip.ReadClipboard.FromArray
                     If Page IsNot Nothing Then Layer = New WSOverlay(Me, Page)
             End Select
             If Layer IsNot Nothing Then
@@ -414,7 +414,7 @@ Partial Public Class WSCDrawBoard
 
 #Region "Popup"
     Private Sub CreatePopup()
-        m_PopupPanel = New StackPanel With {.Background = SystemColors.InfoBrush, .MinWidth = 120}
+        m_PopupPanel = New StackPanel With {.Background = System.Windows.SystemColors.InfoBrush, .MinWidth = 120}
         Dim Title As New TextBlock With {.FontWeight = FontWeights.Bold, .Margin = New Thickness(4)}
         Title.SetBinding(TextBlock.TextProperty, New Binding("Id.Value"))
         m_PopupPanel.Children.Add(Title)

@@ -270,7 +270,7 @@ Partial Public Class WSCDrawBoard
 
                 ' Every page child with the old Id is renamed, so all sub-parts of the PLC
                 ' keep one shared Id.
-                For Each Part As WSPart In From prt In m_VM.Page.Children Where (prt.Id.Value.Equals(OldID)) Select CType(prt, WSPart)
+                For Each Part As WSPart In From prt In m_VM.Page.Children.OfType(Of WSPart)() Where (prt.Id.Value.Equals(OldID)) Select CType(prt, WSPart)
                     Part.Id.Value = Value
                 Next
 

@@ -19,7 +19,7 @@ Partial Public Class WSCDrawBoard
         ' clipboard content rearranged below. Otherwise whatever is already on the clipboard is
         ' used.
         If Me.m_MouseMode = MouseTool.Mark AndAlso m_VM.LastSelection.OfType(Of WSPart).Any Then Me_Cut(sender, e)
-        Dim RePage = Clip.ReadClipboard.FromArray
+        Dim RePage = CyteVik.Clip.ReadClipboard.FromArray
         If RePage IsNot Nothing Then
             ' Parts are grouped by half their height with banker's rounding, so heights 20 and 21
             ' share a row (10 and 10.5 both give 10) while 22 starts another. Rows keep the order
@@ -55,17 +55,16 @@ Partial Public Class WSCDrawBoard
             If TypeOf (m_VM.SelectionSource) Is WSPage Then
                 Dim AOK = m_VM.Page.GetAOKRanges
                 If TypeOf (e.Parameter) Is IdData Then
-                    ' Ranges are inclusive at both ends, so Start 100 with Length 10 matches ids
-                    ' 100 through 110.
-                    m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) AOK.Any(Function(Range) Item.Id.GetIntValue >= Range.Start AndAlso Item.Id.GetIntValue <= Range.Start + Range.Length)))
+                    ' A part is taken when its position lies in the rectangle of an AOK range.
+                    m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) AOK.Any(Function(Range) Item.Position.IsInRange(Range.Point1, Range.Point2))))
                     SetSettings()
                     Return
                 Else
                     Dim CurrentSelection = m_VM.GetSelection
                     Dim SelectedPart = CurrentSelection.OfType(Of WSPart).FirstOrDefault
                     If SelectedPart IsNot Nothing Then
-                        If m_VM.Page.Type = ObjectTyp.Symbol Then
-                            Dim Guard = SelectedPart.Children.GetArray
+                        If m_VM.Page.Type = PageType.Symbol Then
+                            Dim Guard = SelectedPart.Children.ToArray
                             ' Matching is by reference, so only the very objects among the
                             ' selected part's children are selected.
                             m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) Guard.Any(Function(Part) Part Is Item)))
@@ -75,7 +74,7 @@ Partial Public Class WSCDrawBoard
                             Dim AOKValue As String = SelectedPart.Id.FullId(m_VM.Page).ToString
                             ' A part must also have an id no greater than the number read from the
                             ' selected part's full id before the first "+".
-                            m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) AOK.Any(Function(Range) Item.Id.GetIntValue >= Range.Start AndAlso Item.Id.GetIntValue <= Range.Start + Range.Length) AndAlso Item.Id.GetIntValue <= AOKValue.Split("+"c).First.GetIntValue))
+                            m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) AOK.Any(Function(Range) Item.Position.IsInRange(Range.Point1, Range.Point2)) AndAlso Item.Id.GetIntValue <= AOKValue.Split("+"c).First.GetIntValue))
                             SetSettings()
                             Return
                         End If
@@ -142,11 +141,11 @@ Partial Public Class WSCDrawBoard
         If SelectedItems.Any Then
             Dim CopyPage As WSPage = WSPage.CreateNew(m_VM.Page)
             If TypeOf m_VM.SelectionSource Is WSPage Then
-                Clip.WriteClipboard(CopyPage.ToArray(SelectedItems))
+                CyteVik.Clip.WriteClipboard(CopyPage.ToArray(SelectedItems))
             Else
                 ' Outside a page source, id, name and pin texts are left out, and each remaining
                 ' splittable item is copied as its main part.
-                Clip.WriteClipboard(CopyPage.ToArray((From Item In m_VM.LastSelection Where TypeOf (Item) Is WSDataObject.ISplitable _
+                CyteVik.Clip.WriteClipboard(CopyPage.ToArray((From Item In m_VM.LastSelection Where TypeOf (Item) Is WSDataObject.ISplitable _
                                                       AndAlso TypeOf (Item) IsNot WSSymbolIdText _
                                                       AndAlso TypeOf (Item) IsNot WSSymbolNameText _
                                                       AndAlso TypeOf (Item) IsNot WSPinNameText _
@@ -174,7 +173,7 @@ Partial Public Class WSCDrawBoard
                                              AndAlso TypeOf (Item) IsNot WSPinNrText
                                               Select DirectCast(DirectCast(Item, Object), WSDataObject.ISplitable).ToMainPart))
                 End If
-                Clip.WriteClipboard(CopyPage.ToArray)
+                CyteVik.Clip.WriteClipboard(CopyPage.ToArray)
                 ' This removes the selected items themselves, not the main parts written to the
                 ' clipboard.
                 Delete(SelectedItems)

@@ -19,7 +19,7 @@ Public Class WSDrawRectangle
     Public Sub New(ByVal Parent As WSCDrawBoard)
         MyBase.New(Parent)
         wsc.Load(WSPage.CreateNew(Parent.ViewModel.Page))
-        Fill = SystemColors(Color)
+        Fill = WSDataObject.SystemColors(Color)
         Cursor = System.Windows.Input.Cursors.Pen
         wsc.MouseRect = Parent.ViewModel.MouseRect
         ' This is the centre of MouseRect, given as a fraction of the content size.
@@ -42,7 +42,7 @@ Public Class WSDrawRectangle
         OpacityMask = Brush
         m_StartVisual = New Ellipse()
         m_StartVisual.StrokeThickness = 2.0
-        m_StartVisual.Stroke = SystemColors(ColorType.DarkBlue)
+        m_StartVisual.Stroke = WSDataObject.SystemColors(ColorType.DarkBlue)
         m_StartVisual.Width = m_Radius * 2
         m_StartVisual.Height = m_Radius * 2
         wsc.Content.Children.Add(m_StartVisual)
@@ -105,7 +105,7 @@ Public Class WSDrawRectangle
         m_Line = WSFactory.CreateWSRect(m_Parent.LineStyle, Thick, Color)
         m_Visual = New Rectangle()
         m_Visual.StrokeThickness = Thick
-        m_Visual.Stroke = SystemColors(WSDataObject.ColorType.White)
+        m_Visual.Stroke = WSDataObject.SystemColors(WSDataObject.ColorType.White)
         wsc.Content.Children.Add(m_Visual)
         ' The start marker is hidden while a preview exists. Every path that clears m_Visual
         ' puts it back.

@@ -7,6 +7,11 @@ Public Module WSSymbolIdTextExtension
     End Function
 
     <Runtime.CompilerServices.Extension>
+    Function GetIntValue(IdText As WSSymbolIdText) As Integer
+        Return IdText.Value.GetIntValue
+    End Function
+
+    <Runtime.CompilerServices.Extension>
     Function FullId(IdText As WSSymbolIdText, AOKRanges As List(Of AOKRange)) As IdData
         Return New IdData(IdText, AOKRanges)
     End Function

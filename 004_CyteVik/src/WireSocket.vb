@@ -10,6 +10,31 @@ Public Class WireSocket
     Public Property Part As WSPart
 
     ''' <summary>
+    ''' The socket takes the pins at a part's top edge: its ends face Down, with the wires coming
+    ''' from above (FromWSPart gives those pins Down).
+    ''' </summary>
+    Public ReadOnly Property IsInput As Boolean
+        Get
+            Return Direction = Controls.ExpandDirection.Down
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Which free sockets are taken (InsertNextDP): IsOutputOnly takes only sockets whose wires
+    ''' lead to outputs (DO, AO); MatchY only sockets whose signal kind could be read.
+    ''' </summary>
+    Public Class FilterInfo
+        Public IsOutputOnly As Boolean
+        Public MatchY As Boolean
+
+        Public ReadOnly Property Matches As Func(Of WireSocket, Boolean)
+            Get
+                Return Function(x) (Not IsOutputOnly OrElse x.Name = "DO" OrElse x.Name = "AO") AndAlso (Not MatchY OrElse Not String.IsNullOrEmpty(x.Name))
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
     ''' Classifies an open end as DI, DO, AI or AO, or returns an empty string. Only an Output part
     ''' continues the walk, from its first pin, and the walk gives up after five hops.
     ''' </summary>
