@@ -103,6 +103,18 @@ Partial Public Class Project
     End Sub
 
     ''' <summary>
+    ''' Who ordered the project: the sender of the earliest mail kept in the project folder, or ""
+    ''' without one.
+    ''' </summary>
+    Public ReadOnly Property Orderer As String
+        Get
+            Dim First = GetMsgList().Where(Function(m) m.Sender IsNot Nothing).OrderBy(Function(m) m.SentOn).FirstOrDefault
+            If First Is Nothing Then Return ""
+            Return First.Sender.DisplayName & " " & First.Sender.Email
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Every mail (.msg) kept in the project folder and its subfolders.
     ''' </summary>
     Public Function GetMsgList() As List(Of MsgReader.Outlook.Storage.Message)
