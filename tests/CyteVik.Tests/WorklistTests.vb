@@ -4,7 +4,6 @@ Imports Xunit
 
 ' The wiring worklist of a project workbook (sheet W01_02_VERDRAHTUNG, rows from 21 to the marker
 ' "Nachfolgende Zeilen nur für Bestellung") through the spreadsheet program, and cable rows.
-<Collection("DataBase")>
 Public Class WorklistTests
 
     Private Const Marker As String = "Nachfolgende Zeilen nur für Bestellung"
