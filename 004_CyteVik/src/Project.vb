@@ -44,12 +44,6 @@ Partial Public Class Project
     Public Property State As ProjectState
 
     ''' <summary>
-    ''' Who ordered the project; a project mail goes to the contact whose last name it contains. No
-    ''' project store holds it, so it is empty unless set.
-    ''' </summary>
-    Public Property Orderer As String = String.Empty
-
-    ''' <summary>
     ''' The drawing folder. Without one it is the path the folder would have, which does not exist.
     ''' </summary>
     Public ReadOnly Property DrawingPath As String
@@ -107,6 +101,18 @@ Partial Public Class Project
             m_CurrentFile = Folder.GetFiles(Config.CadDefaultFile).OrderByDescending(Function(f) f.LastWriteTime).FirstOrDefault
         End If
     End Sub
+
+    ''' <summary>
+    ''' Who ordered the project: the sender of the earliest mail kept in the project folder, or ""
+    ''' without one.
+    ''' </summary>
+    Public ReadOnly Property Orderer As String
+        Get
+            Dim First = GetMsgList().Where(Function(m) m.Sender IsNot Nothing).OrderBy(Function(m) m.SentOn).FirstOrDefault
+            If First Is Nothing Then Return ""
+            Return First.Sender.DisplayName & " " & First.Sender.Email
+        End Get
+    End Property
 
     ''' <summary>
     ''' Every mail (.msg) kept in the project folder and its subfolders.

@@ -78,7 +78,8 @@ Namespace My
         End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
-         Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.SettingsSerializeAsAttribute(Global.System.Configuration.SettingsSerializeAs.Xml)>  _
         Public Property WindowConfig() As Global.CyteVik.WindowConfigList
             Get
                 Return CType(Me("WindowConfig"),Global.CyteVik.WindowConfigList)
