@@ -317,7 +317,7 @@ Public Module WSImageExtension
         graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
         graphics.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality
 
-        Dim wrapMode As System.Drawing.Imaging.ImageAttributes = New Drawing.Imaging.ImageAttributes
+        Dim wrapMode As System.Drawing.Imaging.ImageAttributes = New System.Drawing.Imaging.ImageAttributes
         wrapMode.SetWrapMode(System.Drawing.Drawing2D.WrapMode.TileFlipXY)
         graphics.DrawImage(image, destRect, 0, 0, image.Width, image.Height, System.Drawing.GraphicsUnit.Pixel, wrapMode)
         wrapMode.Dispose()
