@@ -78,6 +78,13 @@ Partial Public Class CadEditor
             Bar.AddHandler(UIElement.PreviewMouseRightButtonDownEvent, New MouseButtonEventHandler(AddressOf Toolbar_MouseRightButtonDown))
         Next
         cmdToolbar.AddHandler(Primitives.ButtonBase.ClickEvent, New RoutedEventHandler(AddressOf CmdButton_Click))
+        AddHandler DirectCast(FindName("mnuStickers"), MenuItem).Click, AddressOf mnuStickers_Click
+        AddHandler DirectCast(FindName("mnuArticle"), MenuItem).Click, AddressOf mnuArticle_Click
+        AddHandler DirectCast(FindName("mnuSelectionInfo"), MenuItem).Click, AddressOf mnuSelectionInfo_Click
+        For Each MenuName In {"mnuMultiPage", "mnuClicknDraw"}
+            DirectCast(FindName(MenuName), MenuItem).ItemsSource = MPResources.GetXamlFiles()
+            AddHandler DirectCast(FindName(MenuName), MenuItem).Click, AddressOf mnuMultiPage_Click
+        Next
         AddHandler Activated, Sub() m_LastActive = Me
         AddHandler Closed, AddressOf CadEditor_Closed
         AddHandler Loaded, AddressOf CadEditor_Loaded
@@ -160,6 +167,53 @@ Partial Public Class CadEditor
         Catch ex As Exception
             ErrorMsg.Show(ex, "Die Symbolleisten konnten nicht gespeichert werden.")
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A page template of the menus "Seiten erzeugen" (the pages it makes go into the project at
+    ''' this editor's page) and "Seitenvorlage bearbeiten" (the template in its editor).
+    ''' </summary>
+    Private Sub mnuMultiPage_Click(sender As Object, e As RoutedEventArgs)
+        Dim File = TryCast(DirectCast(e.OriginalSource, FrameworkElement).DataContext, ResFile)
+        If File Is Nothing Then Exit Sub
+        Try
+            If sender Is FindName("mnuClicknDraw") Then
+                Call New MultiPage.ClicknDraw(File.FileName).Show()
+            Else
+                MultiPage.XamlAdapter.Create(File.FileName, m_Project)?.SaveToDrawing()
+            End If
+        Catch ex As Exception
+            ErrorMsg.Show(ex, "Seitenvorlage")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Stickers for the listed parts of this file group (Sticker.xml, Filter.xml), one printed
+    ''' sheet per visual.
+    ''' </summary>
+    Private Sub mnuStickers_Click(sender As Object, e As RoutedEventArgs)
+        Dim Parts = New WSCParser().GetSmallParts(m_Project.DrawingPath, m_FileGroup)
+        Dim Dialog As New PrintDialog
+        If Parts Is Nothing OrElse Not Dialog.ShowDialog().GetValueOrDefault Then Exit Sub
+        For Each Sheet In New StickerPage(New Sticker(Parts)).Draw()
+            Dialog.PrintVisual(Sheet, "Etiketten")
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The first selected part goes into the part drawings (Drawings table) under its name and
+    ''' article.
+    ''' </summary>
+    Private Sub mnuArticle_Click(sender As Object, e As RoutedEventArgs)
+        Dim Part = preview.ViewModel.LastSelection.OfType(Of WSPart).FirstOrDefault
+        If Part IsNot Nothing Then Call New ArticleEditor(ArticleEditor.EditorMode.Insert) With {.Owner = Me}.ShowDialog(New ArticleViewModel(Part))
+    End Sub
+
+    ''' <summary>
+    ''' The board's selection as a list: a click selects the item again, Shift+click unselects it.
+    ''' </summary>
+    Private Sub mnuSelectionInfo_Click(sender As Object, e As RoutedEventArgs)
+        Call New Window With {.Owner = Me, .Title = "Auswahl", .SizeToContent = SizeToContent.WidthAndHeight, .Content = New SelectionInfo With {.DataContext = preview}}.Show()
     End Sub
 
 #End Region

@@ -29,6 +29,10 @@ Public Class MainWindow
         End With
 
         lstProjects.ItemsSource = Project.GetProjects
+        ' The shortcuts of Shortcuts.xml, each opened by mnuShortcuts_Click.
+        Dim Shortcuts As New FileViewModelList
+        Shortcuts.Load()
+        mnuShortcuts.ItemsSource = Shortcuts
     End Sub
 
     Private Sub lstProjects_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lstProjects.SelectionChanged
@@ -37,6 +41,42 @@ Public Class MainWindow
 
     Private Sub mnuConfig_Click(sender As Object, e As RoutedEventArgs) Handles mnuConfig.Click
         Call New frmConfig With {.Owner = Me}.ShowDialog()
+    End Sub
+
+    ''' <summary>
+    ''' The windows of the project chosen in the list; without a chosen project they stay closed
+    ''' (the label print opens with empty labels).
+    ''' </summary>
+    Private Sub mnuMail_Click(sender As Object, e As RoutedEventArgs) Handles mnuMail.Click
+        If TypeOf lstProjects.SelectedItem Is Project Then Call New frmMail(DirectCast(lstProjects.SelectedItem, Project)).Show()
+    End Sub
+
+    Private Sub mnuCable_Click(sender As Object, e As RoutedEventArgs) Handles mnuCable.Click
+        If TypeOf lstProjects.SelectedItem Is Project Then Call New frmCable(DirectCast(lstProjects.SelectedItem, Project)).Show()
+    End Sub
+
+    Private Sub mnuCert_Click(sender As Object, e As RoutedEventArgs) Handles mnuCert.Click
+        Call New frmCert(TryCast(lstProjects.SelectedItem, Project)).Show()
+    End Sub
+
+    ''' <summary>
+    ''' The project's link as a QR code, in the form of frmQRView's sample link.
+    ''' </summary>
+    Private Sub mnuQRCode_Click(sender As Object, e As RoutedEventArgs) Handles mnuQRCode.Click
+        If TypeOf lstProjects.SelectedItem Is Project Then Call New frmQRView("cad://company.example/?Id=" & DirectCast(lstProjects.SelectedItem, Project).ID) With {.Owner = Me}.ShowDialog()
+    End Sub
+
+    ''' <summary>
+    ''' A shortcut opens its file or folder in its program.
+    ''' </summary>
+    Private Sub mnuShortcuts_Click(sender As Object, e As RoutedEventArgs) Handles mnuShortcuts.Click
+        Dim Item = TryCast(DirectCast(e.OriginalSource, FrameworkElement).DataContext, FileViewModel)
+        If Item Is Nothing Then Exit Sub
+        Try
+            Process.Start(Item.Path)
+        Catch ex As Exception
+            ErrorMsg.Show(ex, "Verknüpfung")
+        End Try
     End Sub
 
     ''' <summary>

@@ -91,4 +91,11 @@ Public Class PLCClipboard
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' The data points of the chosen module, as read from the clipboard.
+    ''' </summary>
+    Private Sub btnDataPoints_Click(sender As Object, e As RoutedEventArgs) Handles btnDataPoints.Click
+        If TypeOf lstModules.SelectedItem Is PLCModule Then Call New XMLDataPointsWindow With {.Owner = Me, .DataContext = DirectCast(lstModules.SelectedItem, PLCModule).DataSource}.Show()
+    End Sub
+
 End Class
