@@ -43,6 +43,18 @@ Public Class MainWindow
         Call New frmConfig With {.Owner = Me}.ShowDialog()
     End Sub
 
+    Private Sub mnuUpdate_Click(sender As Object, e As RoutedEventArgs) Handles mnuUpdate.Click
+        Updater.StartUpdate()
+    End Sub
+
+    Private Sub mnuOnlineUpdate_Click(sender As Object, e As RoutedEventArgs) Handles mnuOnlineUpdate.Click
+        Updater.StartOnlineUpdate()
+    End Sub
+
+    Private Sub mnuPreviousVersion_Click(sender As Object, e As RoutedEventArgs) Handles mnuPreviousVersion.Click
+        Updater.GetPreviousVersion()
+    End Sub
+
     ''' <summary>
     ''' The windows of the project chosen in the list; without a chosen project they stay closed
     ''' (the label print opens with empty labels).
