@@ -168,7 +168,7 @@ Public Class CyteVikCommands
     Public Shared Sub OpenPLCEditor_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
         If TypeOf e.Parameter Is Project Then
             Dim Editor As New PLCClipboard(DirectCast(e.Parameter, Project))
-            Editor.Show()
+            Editor.ShowDialog()
         End If
     End Sub
 

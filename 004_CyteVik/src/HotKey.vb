@@ -42,11 +42,11 @@ Public Class HotKey
 
     ''' <summary>
     ''' Lets the compiled scripts add their hot keys and registers them for Window. False when the
-    ''' scripts added none.
+    ''' scripts did not compile (or there are none) or added no key.
     ''' </summary>
     Public Shared Function StartUp(Window As Window) As Boolean
         Dim KeyList As New List(Of HotKey)
-        If m_Compiler Is Nothing Then Return False
+        If m_Compiler Is Nothing OrElse m_Compiler.Result Is Nothing Then Return False
         m_Compiler.StartUp(KeyList, Window)
         For Each k In KeyList
             k.Register(Window)

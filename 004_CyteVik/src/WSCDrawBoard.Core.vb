@@ -79,6 +79,7 @@ Partial Public Class WSCDrawBoard
 
         AddHandler MouseMove, AddressOf WSCDrawBoard_MouseMove
         AddHandler PreviewKeyDown, AddressOf TTBox_PreviewKeyDown
+        AddHandler m_DoubleKeyHandler.KeyDoublePressed, AddressOf m_DoubleKeyHandler_DoubleKey
         AddBindings()
         CurrentTool = New SelectionTool
     End Sub
