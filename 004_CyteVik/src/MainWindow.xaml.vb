@@ -39,6 +39,16 @@ Public Class MainWindow
         Viewer.CurrentProject = TryCast(lstProjects.SelectedItem, Project)
     End Sub
 
+    ''' <summary>
+    ''' Opens the chosen project's drawing in an editor, at the page saved last.
+    ''' </summary>
+    Private Sub mnuEdit_Click(sender As Object, e As RoutedEventArgs) Handles mnuEdit.Click, lstProjects.MouseDoubleClick
+        Dim Prj = TryCast(lstProjects.SelectedItem, Project)
+        If Prj IsNot Nothing AndAlso Prj.CurrentFile IsNot Nothing Then
+            Call New CadEditor(Prj, IO.Path.GetFileNameWithoutExtension(Prj.CurrentFile.Name), New Teldatra.CadLib.WSDataObject.PageUri(Prj.CurrentFile.Extension)).Show()
+        End If
+    End Sub
+
     Private Sub mnuConfig_Click(sender As Object, e As RoutedEventArgs) Handles mnuConfig.Click
         Call New frmConfig With {.Owner = Me}.ShowDialog()
     End Sub
