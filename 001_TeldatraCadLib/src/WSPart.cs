@@ -16,7 +16,8 @@ namespace Teldatra.CadLib
     ///   Id string, font size, padding, Int16 orientation (WSSymbolIdText).
     /// The rest is this library's own definition, as the order and count of the lists are not
     /// given: Int16 count of sub-primitives followed by them in sub-part form, Int16 count of pins,
-    /// Int16 flags (bit 0: pins in the long layout, bit 1: Id locked), then the pins.
+    /// Int16 flags (bit 0: pins in the long layout, bit 1: Id locked), then the pins. A record
+    /// whose rest does not read so is kept as read after the Id block.
     /// </summary>
     public class WSPart : WSDataObject, WSDataObject.ISelectable, WSDataObject.IChangeable, WSDataObject.ISplitable, WSDataObject.ISelectionSource
     {
@@ -25,6 +26,8 @@ namespace Teldatra.CadLib
 
         private byte m_Sub;
         private short m_Unknown10;
+        // The bytes after the Id block of a record not in the layout below, or null.
+        private byte[] m_Rest;
 
         public WSDataObjectList Children { get; private set; }
         public WSPinList Pins { get; private set; }
@@ -131,27 +134,47 @@ namespace Teldatra.CadLib
             // The Id text leaves pos before its font size, padding and orientation.
             pos += 4;
 
-            // Records written by others may end here.
+            // Records written by others may end here or go on in another layout: unless the lists
+            // fill the record exactly, the bytes after the Id block are kept as read and written
+            // back unchanged.
+            int lists = pos;
+            bool read;
+            try { read = ReadLists(ref bytes, ref pos, end) && pos == end; }
+            catch (SystemException) { read = false; }
+            if (!read)
+            {
+                Children.Clear();
+                Pins.Clear();
+                IsIdLocked = false;
+                m_Rest = new byte[Math.Max(end - lists, 0)];
+                Buffer.BlockCopy(bytes, lists, m_Rest, 0, m_Rest.Length);
+                pos = end;
+            }
+        }
+
+        private bool ReadLists(ref byte[] bytes, ref int pos, int end)
+        {
             if (pos + 2 > end)
-                return;
+                return false;
             int count = BitConverter.ToInt16(bytes, pos);
             pos += 2;
-            for (int i = 0; i < count; i++)
+            for (int i = 0; i < count && pos < end; i++)
             {
                 WSDataObject Obj = CreateSubPart(Position, ref bytes, ref pos);
                 if (Obj == null)
-                    return;
+                    return false;
                 Children.Add(Obj);
             }
 
             if (pos + 4 > end)
-                return;
+                return false;
             count = BitConverter.ToInt16(bytes, pos);
             short flags = BitConverter.ToInt16(bytes, pos + 2);
             IsIdLocked = (flags & cIdLocked) != 0;
             pos += 4;
-            for (int i = 0; i < count; i++)
+            for (int i = 0; i < count && pos < end; i++)
                 Pins.Add(new WSPin(Position, Size, ref bytes, ref pos, (flags & cLongPins) != 0));
+            return true;
         }
 
         /// <summary>
@@ -245,6 +268,14 @@ namespace Teldatra.CadLib
             writer.Write(m_Unknown10);
             Name.WriteSubPart(writer, Mode, Size, Reference);
             Id.WriteSubPart(writer);
+
+            // A part read in another layout and not given lists of its own keeps its bytes.
+            if (m_Rest != null && Children.Count == 0 && Pins.Count == 0 && !IsIdLocked)
+            {
+                writer.Write(m_Rest);
+                writer.Flush();
+                return m_Stream.ToArray();
+            }
 
             writer.Write((Int16)Children.Count);
             foreach (WSDataObject Obj in Children)
@@ -461,8 +492,16 @@ namespace Teldatra.CadLib
             return Contents().Concat(new WSDataObject[] { Name, Id }).OfType<ISelectable>();
         }
 
+        /// <summary>
+        /// The object comes in the coordinates of its own reference (the page's for objects drawn
+        /// while the part is edited); its reference is moved to the part, so it stays in place
+        /// and is written relative to the part.
+        /// </summary>
         public bool Insert(ISelectable Obj)
         {
+            WSDataObject Item = Obj as WSDataObject;
+            if (Item != null && Obj is IMeasurePartBorder)
+                ((IMeasurePartBorder)Obj).MoveReference(AbsolutePosition.Relative(Item.AbsolutePosition.Relative(Item.Position)));
             if (Obj is WSPin)
                 Pins.Add((WSPin)Obj);
             else
