@@ -87,6 +87,8 @@ namespace Teldatra.CadLib
                             FileStream f = new FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                             int cnt = f.Read(bytes, 0, 65536);
                             int siz = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 20) << 16);
+                            // The merged header takes the first page's version, so pins are read in its layout.
+                            if (m.Length == 0 && cnt >= 4) { m.Seek(0, SeekOrigin.Begin); m.Write(bytes, 0, 4); m.Seek(256, SeekOrigin.Begin); }
                             if (cnt > 0)
                             {
                                 int first = Math.Min(cnt, siz) - 256;

@@ -184,11 +184,14 @@ namespace Teldatra.CadLib
         {
             byte[] bytes = ToArray();
             Str.Write(bytes, 0, bytes.Length);
+            // An existing file or zip entry written over ends with the page, not with its old tail.
+            if (Str.CanSeek && Str.CanWrite)
+                Str.SetLength(Str.Position);
         }
 
         public override int Length
         {
-            get { return cHeaderSize + Body(Children).Length; }
+            get { return cHeaderSize + Body(Children).Length + m_Tail.Length; }
         }
 
         /// <summary>
@@ -299,8 +302,8 @@ namespace Teldatra.CadLib
 
         /// <summary>
         /// Combines the page into one part whose origin is the top left corner of the drawing.
-        /// Parts are taken apart into it with their pins; wires, dots and images have no sub-part
-        /// form and are left out.
+        /// Parts are taken apart into it with their pins; wires become lines (their ToSubPart is the
+        /// line's), and dots and images have no sub-part form and are left out.
         /// </summary>
         public WSPart ToWSPart()
         {
