@@ -30,12 +30,13 @@ Public Class GlobalSearch
             Exit Sub
         End If
         Dim Found = Function(s As Object) s IsNot DBNull.Value AndAlso CStr(s).IndexOf(Text, StringComparison.CurrentCultureIgnoreCase) >= 0
+        ' Empty cells (DBNull) are shown as empty text.
         Dim Result As New List(Of Tuple(Of String, String, String, DataRow))
         For Each Row As DataRow In m_Macros.Rows
-            If Found(Row("Name")) OrElse Found(Row("Path")) Then Result.Add(Tuple.Create("Makro", CStr(Row("Name")), CStr(Row("Path")), Row))
+            If Found(Row("Name")) OrElse Found(Row("Path")) Then Result.Add(Tuple.Create("Makro", Row("Name").ToString, Row("Path").ToString, Row))
         Next
         For Each Row As DataRow In m_Drawings.Rows
-            If Found(Row("Name")) OrElse Found(Row("Article")) Then Result.Add(Tuple.Create("Zeichnung", CStr(Row("Name")), Row("Article").ToString, Row))
+            If Found(Row("Name")) OrElse Found(Row("Article")) Then Result.Add(Tuple.Create("Zeichnung", Row("Name").ToString, Row("Article").ToString, Row))
         Next
         dgResult.ItemsSource = Result
     End Sub

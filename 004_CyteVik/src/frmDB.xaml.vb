@@ -73,8 +73,12 @@ Public Class frmDB
         frmTerminal.Instance(If(CStr(cmbAOK.SelectedValue), "")).Show()
     End Sub
 
+    ''' <summary>
+    ''' Modal: the inlet window's OK button is a cancel button (IsCancel), which closes only a
+    ''' dialog.
+    ''' </summary>
     Private Sub btnInlets_Click(sender As Object, e As RoutedEventArgs) Handles btnInlets.Click
-        Call New frmInlets(Project, If(CStr(cmbAOK.SelectedValue), "")).Show()
+        Call New frmInlets(Project, If(CStr(cmbAOK.SelectedValue), "")) With {.Owner = Me}.ShowDialog()
     End Sub
 
     Private Sub Me_Closed(sender As Object, e As EventArgs) Handles Me.Closed
