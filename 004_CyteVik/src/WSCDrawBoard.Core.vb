@@ -80,6 +80,8 @@ Partial Public Class WSCDrawBoard
         AddHandler MouseMove, AddressOf WSCDrawBoard_MouseMove
         AddHandler PreviewKeyDown, AddressOf TTBox_PreviewKeyDown
         AddHandler m_DoubleKeyHandler.KeyDoublePressed, AddressOf m_DoubleKeyHandler_DoubleKey
+        AddHandler m_VM.PropertyChanged, AddressOf VM_PropertyChanged
+        AddHandler m_VM.Rendered, Sub() UpdateSelectionBorder()
         AddBindings()
         CurrentTool = New SelectionTool
     End Sub
@@ -151,6 +153,8 @@ Partial Public Class WSCDrawBoard
             End Select
             If Layer IsNot Nothing Then
                 m_VM.ClearSelectionRect()
+                ' A mixed (-1) style of the old selection would give the new shapes none.
+                ResetSettings()
                 m_MouseMode = value
                 m_Overlay = Layer
                 ShowOverlay()
@@ -198,6 +202,19 @@ Partial Public Class WSCDrawBoard
             m_SmartScreen.Config = value
             If m_SmartScreenOn Then m_SmartScreen.Update(m_VM.Page)
             OnPropertyChanged("SmartScreenConfig")
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' After a submitted text edit the next text of its kind opens (ManageContinueEdit).
+    ''' </summary>
+    Public Property ContinueEdit As Boolean
+        Get
+            Return m_ContinueEdit
+        End Get
+        Set(value As Boolean)
+            m_ContinueEdit = value
+            OnPropertyChanged("ContinueEdit")
         End Set
     End Property
 
@@ -419,7 +436,7 @@ Partial Public Class WSCDrawBoard
         Dim Title As New TextBlock With {.FontWeight = FontWeights.Bold, .Margin = New Thickness(4)}
         Title.SetBinding(TextBlock.TextProperty, New Binding("Id.Value"))
         m_PopupPanel.Children.Add(Title)
-        Dim Article As New Hyperlink(New Run("Artikel...")) With {.Command = DrawboardCommands.SetArticle, .CommandTarget = Me}
+        Dim Article As New Hyperlink(New Run("Artikel...")) With {.Command = DrawboardCommands.SetArticlePopup, .CommandTarget = Me}
         m_PopupPanel.Children.Add(New TextBlock(Article) With {.Margin = New Thickness(4)})
         PartList = New ItemsControl
         Dim Tile As New FrameworkElementFactory(GetType(Button))
@@ -439,17 +456,26 @@ Partial Public Class WSCDrawBoard
     End Sub
 
     ''' <summary>
-    ''' Fills the popup for the part under the mouse: its page view and a file or web link text.
+    ''' Fills the popup for the part under the mouse: a view of a copy of its page (the board's own
+    ''' page objects keep their selection and drawing), the part selected there as OpenNewWindow
+    ''' needs it, and a file or web link text.
     ''' </summary>
     Private Sub PopupPanel_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
         Dim Part As WSPart = TryCast(e.NewValue, WSPart)
         PartList.ItemsSource = Nothing
         m_Link.Visibility = Visibility.Collapsed
         If Part Is Nothing OrElse m_VM.Page Is Nothing Then Exit Sub
-        Dim View As New WSCViewModel With {.Background = WSDataObject.SystemColors(9)}
-        View.Load(m_VM.Page)
-        View.SetViewPort(Part, 100)
-        PartList.ItemsSource = {View}
+        Dim Index As Integer = m_VM.Page.Children.IndexOf(Part)
+        Dim Copy As WSPage = m_VM.Page.ToArray.FromArray
+        If Copy IsNot Nothing AndAlso Index >= 0 AndAlso Index < Copy.Children.Count Then
+            Copy.Name = m_VM.Page.Name
+            Copy.Id = m_VM.Page.Id
+            Dim View As New WSCViewModel With {.Background = WSDataObject.SystemColors(9)}
+            View.Load(Copy)
+            View.SetViewPort(Copy.Children(Index), 100)
+            View.SetSelection(Copy.Children.Skip(Index).Take(1).OfType(Of ISelectable))
+            PartList.ItemsSource = {View}
+        End If
         Dim Link = Part.Children.OfType(Of WSText).Select(Function(x) x.Value).FirstOrDefault(Function(x) x.StartsWith("http", StringComparison.OrdinalIgnoreCase) OrElse x.StartsWith("www.", StringComparison.OrdinalIgnoreCase) OrElse x.Contains(":\") OrElse x.StartsWith("\\"))
         If Link IsNot Nothing Then
             DirectCast(m_Link.Header, TextBlock).Text = Link
@@ -500,12 +526,13 @@ Partial Public Class WSCDrawBoard
     Protected Overrides Sub OnMouseLeftButtonDown(e As MouseButtonEventArgs)
         MyBase.OnMouseLeftButtonDown(e)
         RaiseEvent OnLeftButtonDown(Me, e)
-        Focus()
+        ' With an overlay the focus stays where the tool put it (its measure box).
         If m_Overlay IsNot Nothing Then
             If TypeOf m_Overlay Is WSOverlay Then m_Overlay.Submit((Keyboard.Modifiers And ModifierKeys.Control) <> 0)
             AfterChange()
             Exit Sub
         End If
+        Focus()
         If m_MouseMode <> MouseTool.Mark OrElse m_VM.Page Is Nothing Then Exit Sub
         ClosePopup()
         Dim P As Point = e.GetPosition(Me)
@@ -590,6 +617,17 @@ Partial Public Class WSCDrawBoard
         SyncLayers()
         UpdateSelectionBorder()
         e.Handled = True
+    End Sub
+
+    ''' <summary>
+    ''' Every change of the view (zoom, SetViewPort, a loaded page) moves the overlays and the
+    ''' selection frame with it; each render (a changed page or selection) redraws the frame.
+    ''' </summary>
+    Private Sub VM_PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        If e.PropertyName = "MouseRect" Then
+            SyncLayers()
+            UpdateSelectionBorder()
+        End If
     End Sub
 
     Private Sub SyncLayers()

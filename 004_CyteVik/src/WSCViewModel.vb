@@ -31,6 +31,10 @@ Public Class WSCViewModel
     Private m_ShowGrid As Boolean
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    ''' <summary>
+    ''' Raised after each Render, when the page or the selection may have changed.
+    ''' </summary>
+    Public Event Rendered As EventHandler
 
     Public Sub New()
         m_Content.Background = WSDataObject.SystemColors(9)
@@ -273,6 +277,7 @@ Public Class WSCViewModel
             WSText.ShowInvisible = OldInvisible
         End Try
         UpdateLayout()
+        RaiseEvent Rendered(Me, EventArgs.Empty)
     End Sub
 
     ''' <summary>
@@ -360,24 +365,26 @@ Public Class WSCViewModel
 
 #Region "Hit test"
     ''' <summary>
-    ''' The topmost selectable object at a relative position, optionally of one type; a part is
-    ''' searched for a sub-object of that type. The selection is left as it was.
+    ''' The topmost selectable object at a relative position, optionally of one type; the texts of
+    ''' a part (which may stand outside its outline) and of its pins are searched for that type.
+    ''' The selection is left as it was.
     ''' </summary>
     Public Function GetObjectByRelativePosition(ByVal Relative As Point, Optional ByVal ObjectType As Type = Nothing) As ISelectable
         If m_Page Is Nothing OrElse SelectionSource Is Nothing Then Return Nothing
-        Dim Position As WSPoint = ToWSPoint(Relative)
-        For Each Obj In SelectionSource.GetSelectionSource.Reverse
-            Dim WasSelected As Boolean = Obj.Selected
-            Dim Hit As Boolean = Obj.IsSelected(Position)
-            Obj.Selected = WasSelected
-            If Not Hit Then Continue For
-            If ObjectType Is Nothing OrElse ObjectType.IsInstanceOfType(Obj) Then Return Obj
-            If TypeOf Obj Is WSPart OrElse TypeOf Obj Is WSPin Then
+        Return FindAt(SelectionSource.GetSelectionSource, ToWSPoint(Relative), ObjectType)
+    End Function
+
+    Private Shared Function FindAt(ByVal Items As IEnumerable(Of ISelectable), ByVal Position As WSPoint, ByVal ObjectType As Type) As ISelectable
+        For Each Obj In Items.Reverse
+            If ObjectType Is Nothing OrElse ObjectType.IsInstanceOfType(Obj) Then
+                Dim WasSelected As Boolean = Obj.Selected
+                Dim Hit As Boolean = Obj.IsSelected(Position)
+                Obj.Selected = WasSelected
+                If Hit Then Return Obj
+            Else
                 Dim Inner As ISelectable = Nothing
-                Try
-                    Inner = CObj(Obj).GetObjectByRelativePosition(Position, ObjectType)
-                Catch ex As MissingMemberException
-                End Try
+                If TypeOf Obj Is WSPart Then Inner = FindAt(DirectCast(Obj, WSPart).GetSelectionSource, Position, ObjectType)
+                If TypeOf Obj Is WSPin Then Inner = FindAt({DirectCast(Obj, WSPin).GetNameText, DirectCast(Obj, WSPin).GetNumberText}.OfType(Of ISelectable), Position, ObjectType)
                 If Inner IsNot Nothing Then Return Inner
             End If
         Next

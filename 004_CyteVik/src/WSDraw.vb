@@ -123,7 +123,7 @@ Public Class WSDrawCircle : Inherits WSLayerBase
       Dim dY As Double = (m_MousePosition.Y - m_SelStart.Y)
       ' CShort rounds and throws above 32767. A zero radius keeps the first click pending instead
       ' of committing a shape.
-      Dim dr As Short = CShort(Math.Max(Math.Abs(dX), Math.Abs(dY)))
+      Dim dr As Short = CShort(Math.Max(Math.Abs(dX), Math.Abs(dY)) / WSLayerBase.cCoordFactor)
       If dr = 0 Then Return Nothing
       m_Line.Radius = dr
       Return m_Line
@@ -430,7 +430,7 @@ Public Class WSDrawEllipsis : Inherits WSLayerBase
         ' Both offsets must be non-zero. Negative values place the second corner left of or above
         ' the start.
         If r.X <> 0 AndAlso r.Y <> 0 Then
-          m_Line.Position2 = m_Line.Position.Absolute(New CadLib.WSDataObject.WSPoint(r))
+          m_Line.Position2 = m_Line.Position.Absolute(New CadLib.WSDataObject.WSPoint(CShort(r.X), CShort(r.Y)))
           m_Parent.ViewModel.AddAndRender(m_Line)
           wsc.Content.Children.Remove(m_Visual)
           m_StartVisual.Margin = New Thickness(m_MousePosition.X - m_Radius, m_MousePosition.Y - m_Radius, 0, 0)

@@ -144,7 +144,7 @@ Public Class WSDrawArc
     Dim P2 As Point = m_Line.Position2.Relative(m_Line.Position).ToPoint
     Dim P3 As Point = New WSPoint(m_MousePosition).Relative(m_Line.Position).ToPoint
 
-    Dim Radius As Double = m_Line.Radius
+    Dim Radius As Double = m_Line.Radius * cCoordFactor
     If Radius = 0.0 Then Exit Function
 
     ' Q1 and Q2 are each point's distance from the centre in radii, and dividing by them
@@ -337,7 +337,7 @@ Public Class WSDrawArc
             RemoveMeasureBox()
           Else
             ' Before that, the typed value is the radius point relative to the centre.
-            m_Line.Position2 = m_Line.Position.Absolute(New WSDataObject.WSPoint(P))
+            m_Line.Position2 = m_Line.Position.Absolute(New WSDataObject.WSPoint(CShort(P.X), CShort(P.Y)))
             If m_Line.Position = m_Line.Position2 Then
               Cancel()
             Else

@@ -179,7 +179,7 @@ Public Class WSDrawRectangle
             ' A zero in either coordinate would give a flat rectangle. The box is cleared
             ' instead, and the drawing stays in progress.
             If Not Coords.X = 0 AndAlso Not Coords.Y = 0 Then
-                m_Line.Point2 = m_Line.Point1.Absolute(New WSPoint(Coords))
+                m_Line.Point2 = m_Line.Point1.Absolute(New WSPoint(CShort(Coords.X), CShort(Coords.Y)))
                 m_Parent.ViewModel.AddAndRender(m_Line)
                 wsc.Content.Children.Remove(m_Visual)
                 m_StartVisual.Margin = New Thickness(m_MousePosition.X - m_Radius, m_MousePosition.Y - m_Radius, 0, 0)

@@ -235,6 +235,7 @@ Public Class WSDrawWire
     Protected m_Radius As Double = 5
     Protected m_Line As WSWire
     Protected m_Visual As Polyline
+    Private m_Orthogonal As Boolean
 
     Public Sub New(ByVal Parent As WSCDrawBoard)
         MyBase.New(Parent)
@@ -251,6 +252,7 @@ Public Class WSDrawWire
         Set(value As Point)
             m_MousePosition = SnapPoint(value)
             If m_Visual IsNot Nothing Then
+                If m_Orthogonal Then KeepOrthogonal()
                 m_Visual.Points(m_Visual.Points.Count - 1) = m_MousePosition
             Else
                 m_StartVisual.Margin = New Thickness(m_MousePosition.X - m_Radius, m_MousePosition.Y - m_Radius, 0, 0)
@@ -282,17 +284,25 @@ Public Class WSDrawWire
     End Sub
 
     ''' <summary>
-    ''' Keeps the segment under the cursor horizontal or vertical, whichever is longer.
+    ''' The board sets MousePosition only after this preview handler has run, so the handler
+    ''' switches the orthogonal segments on and the setter keeps them; a tool that detaches it
+    ''' (the measure tool) draws free segments.
     ''' </summary>
     Protected Sub WSDrawLine_PreviewMouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles Me.PreviewMouseMove
-        If m_Visual Is Nothing OrElse m_Visual.Points.Count < 2 Then Exit Sub
+        m_Orthogonal = True
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the segment under the cursor horizontal or vertical, whichever is longer.
+    ''' </summary>
+    Private Sub KeepOrthogonal()
+        If m_Visual.Points.Count < 2 Then Exit Sub
         Dim Last As Point = m_Visual.Points(m_Visual.Points.Count - 2)
         If Math.Abs(m_MousePosition.X - Last.X) > Math.Abs(m_MousePosition.Y - Last.Y) Then
             m_MousePosition.Y = Last.Y
         Else
             m_MousePosition.X = Last.X
         End If
-        m_Visual.Points(m_Visual.Points.Count - 1) = m_MousePosition
     End Sub
 
     Private Sub Commit()
