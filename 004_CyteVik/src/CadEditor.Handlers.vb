@@ -81,7 +81,7 @@ Partial Public Class CadEditor
             If Text Is Nothing AndAlso Not New UserInput(Me).ShowDialog("Gehe zu", "Seite:", Page.Id.GetPageId, Text, UserInput.UserInputOptions.Default).GetValueOrDefault Then Exit Sub
             Try
                 Target = New PageUri(Text.Trim)
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 Exit Sub
             End Try
         End If
@@ -124,7 +124,7 @@ Partial Public Class CadEditor
             End While
         End If
         If Found IsNot Nothing Then
-            preview.ViewModel.SetSelection(Found)
+            preview.ViewModel.SetSelection(New ISelectable() {Found})
             preview.ViewModel.SetViewPort(Found)
         End If
     End Sub
@@ -165,19 +165,19 @@ Partial Public Class CadEditor
     ''' <summary>
     ''' Puts pages right of the current page, in the given order: a copy of each file, or an empty
     ''' page of this page's format for Nothing. The pages after move on; the first new page is
-    ''' shown.
+    ''' shown. The files are read first, as the pages they name may be among those that move on.
     ''' </summary>
     Private Sub InsertPages(Files As IEnumerable(Of String))
         If Not TrySave() Then Exit Sub
         Try
             Dim Number As Integer = CurrentNumber
-            For Each File In Files
+            For Each Source As Byte() In Files.Select(Function(f) If(f Is Nothing, Nothing, IO.File.ReadAllBytes(f))).ToList
                 Dim Last As Integer = PageFile.GetPages(m_CurrentFile).Max(Function(x) x.Id.GetPageNumber)
                 Dim NewPath As String = PageFile.GetPath(m_CurrentFile, Last + 1)
-                If File Is Nothing Then
+                If Source Is Nothing Then
                     WSPage.CreateNew(Page).Save(NewPath)
                 Else
-                    IO.File.Copy(File, NewPath)
+                    IO.File.WriteAllBytes(NewPath, Source)
                 End If
                 Number += 1
                 PageFile.MovePage(NewPath, Number)
@@ -410,7 +410,9 @@ Partial Public Class CadEditor
         Dim Box As Rect = preview.ViewModel.GetSelectionRect
         Dim Printer As New WSPrinter
         If Box.Width > 0 AndAlso Box.Height > 0 Then
-            Printer.Print(Page, Box)
+            ' The selection is in screen units, the printer's view box in page units.
+            Dim TopLeft As New WSPoint(Box.TopLeft), BottomRight As New WSPoint(Box.BottomRight)
+            Printer.Print(Page, New Rect(New Point(TopLeft.X, TopLeft.Y), New Point(BottomRight.X, BottomRight.Y)))
         Else
             Printer.Print(Page)
         End If

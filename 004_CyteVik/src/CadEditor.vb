@@ -69,7 +69,7 @@ Partial Public Class CadEditor
             {"btnAddPart", AddressOf btnAddPart_Click}, {"btnAddSubPart", AddressOf btnAddSubPart_Click},
             {"btnDeleteItem", AddressOf btnDeleteItem_Click}, {"btnMoveItemUp", AddressOf btnMoveItemUp_Click},
             {"btnMoveItemDown", AddressOf btnMoveItemDown_Click}}
-        For Each Key In {"CmdMenu", "MacroMenu", "PartMenu"}
+        For Each Key In {"CmdMenu", "MacroMenu", "PartMenu", "CmdBarMenu", "PartBarMenu"}
             For Each Item In DirectCast(Resources(Key), ContextMenu).Items.OfType(Of MenuItem)()
                 AddHandler Item.Click, MenuHandlers(CStr(Item.Tag))
             Next

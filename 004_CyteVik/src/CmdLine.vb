@@ -4,12 +4,18 @@
 ''' </summary>
 Public Class CmdLine
     Inherits TextBox
+    Implements ComponentModel.INotifyPropertyChanged
 
     Private m_Interpreter As InterpreterBase
     Private m_History As New List(Of String)
     Private m_HistoryIndex As Integer
 
     Public Event Output(Text As String)
+
+    ''' <summary>
+    ''' Raised for Interpreter, so the editor's interpreter button shows the new name.
+    ''' </summary>
+    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
     Public ReadOnly Property Interpreter As InterpreterBase
         Get
@@ -45,6 +51,7 @@ Public Class CmdLine
         If NewInterpreter Is Nothing Then Throw New ArgumentException("Der Interpreter '" & Name & "' ist nicht vorhanden.")
         If m_Interpreter IsNot Nothing Then NewInterpreter.DataContext = m_Interpreter.DataContext
         m_Interpreter = NewInterpreter
+        RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Interpreter)))
     End Sub
 
     ''' <summary>
