@@ -275,12 +275,12 @@ namespace Teldatra.CadLib
         }
 
         /// <summary>
-        /// Writes the number into every text with this Id, e.g. the page number when printing.
+        /// Writes the value into every text with this Id, e.g. the page id ("12a") when printing.
         /// </summary>
-        public void SetNumberedVariable(TextParameters Parameter, int Value)
+        public void SetNumberedVariable(TextParameters Parameter, string Value)
         {
             foreach (WSText Txt in GetWSTexts(Parameter))
-                Txt.Value = Value.ToString();
+                Txt.Value = Value;
         }
 
         /// <summary>

@@ -130,7 +130,7 @@ Public Class PageFile
         Return (From f In IO.Directory.GetFiles(Folder, IO.Path.GetFileNameWithoutExtension(File) & ".*")
                 Let Ext = IO.Path.GetExtension(f)
                 Where Ext.Length > 3 AndAlso Char.IsDigit(Ext(1)) AndAlso Char.IsDigit(Ext(2)) AndAlso Char.IsDigit(Ext(3))
-                Order By Ext.PadLeft(6, "."c)
+                Order By Ext.PadLeft(5, "."c)
                 Select New PageFile(f)).ToList
     End Function
 End Class

@@ -72,7 +72,9 @@ Public Class EditorPageTests
         Dim First As String = MakeGroup(10, 2, 1)
         File.WriteAllText(Path.Combine(m_Folder, "plan.txt"), "x")
         File.WriteAllText(Path.Combine(m_Folder, "other.0003"), "x")
-        Assert.Equal({"plan.0001", "plan.0002", "plan.0010"}, PageFile.GetPages(First).Select(Function(x) x.Name).ToArray)
+        ' A page with letters follows its number, as in the editor's page order.
+        File.WriteAllText(Path.Combine(m_Folder, "plan.0002a"), "x")
+        Assert.Equal({"plan.0001", "plan.0002", "plan.0002a", "plan.0010"}, PageFile.GetPages(First).Select(Function(x) x.Name).ToArray)
     End Sub
 
     <Fact>
