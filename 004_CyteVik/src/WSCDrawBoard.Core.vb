@@ -78,7 +78,6 @@ Partial Public Class WSCDrawBoard
         m_VM.Load(WSPage.CreateNew)
 
         AddHandler MouseMove, AddressOf WSCDrawBoard_MouseMove
-        AddHandler PreviewKeyDown, AddressOf TTBox_PreviewKeyDown
         AddHandler m_DoubleKeyHandler.KeyDoublePressed, AddressOf m_DoubleKeyHandler_DoubleKey
         AddHandler m_VM.PropertyChanged, AddressOf VM_PropertyChanged
         AddHandler m_VM.Rendered, Sub() UpdateSelectionBorder()

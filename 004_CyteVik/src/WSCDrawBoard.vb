@@ -372,6 +372,7 @@ Partial Public Class WSCDrawBoard
         CloseTextBox(False)
         m_VM.ClearSelectionRect(False)
         Dim rBox As New RecentBox
+        AddHandler rBox.PreviewKeyDown, AddressOf TTBox_PreviewKeyDown
         ' Symbol ids and pin numbers each get their own input history. Other texts keep the
         ' default.
         If TypeOf (Obj) Is WSSymbolIdText Then
