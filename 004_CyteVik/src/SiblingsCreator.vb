@@ -17,8 +17,10 @@ Public Class SiblingsCreator
             While pEnum.Current IsNot Nothing
                 Dim Other As WSPage = pEnum.GetCurrentPage
                 Dim Ranges As List(Of AOKRange) = Other.GetAOKRanges
+                ' The page enumerator gives lower-cased file names, so the part's own page is found
+                ' regardless of case.
                 AddRange(Other.Children.OfType(Of WSPart).Where(Function(x) x.Id.Value.Length > 0 AndAlso x.Id.FullId(Ranges).ToString = FullId AndAlso
-                                                                   Not (Page IsNot Nothing AndAlso Other.Name = Page.Name AndAlso x.Position = Part.Position)))
+                                                                   Not (Page IsNot Nothing AndAlso String.Equals(Other.Name, Page.Name, StringComparison.OrdinalIgnoreCase) AndAlso x.Position = Part.Position)))
                 If Not pEnum.MoveNext Then Exit While
             End While
         Next

@@ -88,7 +88,8 @@ Namespace Labels
             Dim Current As Strip = Nothing
             Dim Pos As Double
             For Each Item In m_Labels
-                Dim Margin = m_Label.GetMargin(Strips.Count)
+                ' The margin of the strip the label would join (the first strip before any exists).
+                Dim Margin = m_Label.GetMargin(Math.Max(0, Strips.Count - 1))
                 If Current Is Nothing OrElse (Not m_Label.ScaleToFit AndAlso Pos + Item.Width + m_Label.Distance + Margin.Right > m_Label.StripLength AndAlso Current.Any) Then
                     Current = New Strip(m_Label)
                     Strips.Add(Current)
