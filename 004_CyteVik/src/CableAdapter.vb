@@ -49,14 +49,13 @@ Public MustInherit Class CableAdapter
     ''' Marks the cables that stand as parts on the project's drawings as drawn.
     ''' </summary>
     Public Sub ConnectArticles()
-        If m_Project Is Nothing Then Return
+        If m_Project Is Nothing OrElse Not IO.Directory.Exists(m_Project.DrawingPath) Then Return
         Dim Ids As New HashSet(Of String)
-        Dim Pages = m_Project.DrawingSource.GetPageEnumerator("*")
-        Pages.MoveFirst()
-        While Pages.Current IsNot Nothing
-            Ids.UnionWith(Pages.GetCurrentPage.Children.OfType(Of WSPart).Select(Function(x) x.Id.Value))
-            Pages.MoveNext()
-        End While
+        ' Page by page within each file group: one enumerator over all groups ("*") keys pages by
+        ' their number alone, so two groups with a page .001 collide.
+        For Each Parts In CadAutomatics.Parse(m_Project, {Config.CadDefaultCabinetFile, Config.CadDefaultFile})
+            Ids.UnionWith(Parts.Select(Function(x) x.Id.Value))
+        Next
         For Each Cable In Me
             If Ids.Contains(Cable.Id) Then Cable.Drawn = True
         Next

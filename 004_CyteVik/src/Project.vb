@@ -108,9 +108,17 @@ Partial Public Class Project
     ''' </summary>
     Public ReadOnly Property Orderer As String
         Get
-            Dim First = GetMsgList().Where(Function(m) m.Sender IsNot Nothing).OrderBy(Function(m) m.SentOn).FirstOrDefault
-            If First Is Nothing Then Return ""
-            Return First.Sender.DisplayName & " " & First.Sender.Email
+            Dim Messages = GetMsgList()
+            Try
+                Dim First = Messages.Where(Function(m) m.Sender IsNot Nothing).OrderBy(Function(m) m.SentOn).FirstOrDefault
+                If First Is Nothing Then Return ""
+                Return First.Sender.DisplayName & " " & First.Sender.Email
+            Finally
+                ' Each message holds its file open until it is disposed.
+                For Each Message In Messages
+                    Message.Dispose()
+                Next
+            End Try
         End Get
     End Property
 

@@ -95,7 +95,8 @@ Public Class PLCFileDatabase
     Public Function DisconnectParts(Page As WSPage, Ranges As List(Of AOKRange)) As Boolean Implements IPLCDatabase.DisconnectParts
         Dim Freed As Boolean = False
         Dim PageId As String = Page.Id.GetPageId
-        For Each Data As PLCData In Page.GetPLCData
+        ' GetPLCData gives Nothing for a page without PLC parts (e.g. only plain parts deleted).
+        For Each Data As PLCData In If(Page.GetPLCData, New List(Of PLCData))
             Dim Id As String = Data.Part.Id.FullId(Ranges).ToString
             For Each Pin In Data.Pins
                 Dim Point = Find(Id, Pin.Name)
