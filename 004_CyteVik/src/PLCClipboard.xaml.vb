@@ -37,6 +37,25 @@ Public Class PLCClipboard
 
         End If
     End Sub
+    ''' <summary>
+    ''' Writes the module definition of a PLC signal list (a PDF or workbook of the chosen PLC system)
+    ''' into the SPS folder, where Open finds it once its Library and WSName values are filled in.
+    ''' </summary>
+    Private Sub btnSignalList_Click(sender As Object, e As RoutedEventArgs) Handles btnSignalList.Click
+        Dim Sys As PLCSystem = Nothing
+        Dim SelectDlg As New Selector(Of PLCSystem)
+        If Not SelectDlg.ShowDialog("SPS-System auswählen", PLCSystem.CreateList(), Sys, "Name") OrElse Sys Is Nothing Then Return
+        Dim Dlg = Sys.GetOpenFileDialog()
+        If Dlg Is Nothing OrElse Not Dlg.ShowDialog(Me) Then Return
+        Dim XMLFile = System.IO.Path.Combine(Config.ApplicationPath, "SPS", System.IO.Path.GetFileNameWithoutExtension(Dlg.FileName) & ".xml")
+        If System.IO.Path.GetExtension(Dlg.FileName).ToLower = ".pdf" Then
+            PLCModule.WriteXMLfromPDF(Sys, Dlg.FileName, XMLFile)
+        Else
+            PLCModule.WriteXMLfromXLS(Sys, Dlg.FileName, XMLFile)
+        End If
+        MsgBox("Moduldefinition geschrieben: " & XMLFile, MsgBoxStyle.Information, Title)
+    End Sub
+
     Private Sub Save_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         e.CanExecute = Grid IsNot Nothing AndAlso Grid.ItemsSource IsNot Nothing
     End Sub
