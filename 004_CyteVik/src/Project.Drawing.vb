@@ -22,8 +22,8 @@ Partial Public Class Project
     End Property
 
     ''' <summary>
-    ''' Replaces the Components of the material database with the parts of this project's
-    ''' drawing, in one transaction. False when the drawing cannot be read or the database not
+    ''' Replaces the Components of the material database with this project's row and the parts of
+    ''' its drawing, in one transaction. False when the drawing cannot be read or the database not
     ''' written; the old list then stays.
     ''' </summary>
     Public Function ImportMaterialEx() As Boolean
@@ -36,6 +36,10 @@ Partial Public Class Project
             Dim Cmd As SQLiteCommand = SQL.Provider.GetMaterialImportEx1Command(Conn) : Cmd.Transaction = Transaction
             Cmd.ExecuteNonQuery()
             Cmd = SQL.Provider.GetMaterialImport2Command(Conn) : Cmd.Transaction = Transaction
+            ' The project row (Path -1) that ProjectTableAdapter reads for frmDB's title; State 0 keeps it out of the lists.
+            Cmd.Parameters(0).Value = "" : Cmd.Parameters(1).Value = "" : Cmd.Parameters(2).Value = Name
+            Cmd.Parameters(3).Value = "" : Cmd.Parameters(4).Value = 0 : Cmd.Parameters(5).Value = -1
+            Cmd.ExecuteNonQuery()
             For Each Part As MaterialDataRow In Parts
                 ' BMKZ is the part's Id and AOK its AK and OK joined, as DB.DeleteComponents reads them.
                 Cmd.Parameters(0).Value = Part.Id.Id

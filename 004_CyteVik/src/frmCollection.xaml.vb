@@ -11,7 +11,7 @@ Public Class frmCollection
 
     Private Shared m_Instance As frmCollection
     Private m_Adapter As New treeTableAdapters.FilterTableAdapter
-    Private m_Table As New tree.FilterDataTable
+    Private dragStartPoint As Point
 
     ''' <summary>
     ''' The one window of this kind; after it was closed a new one is made.
@@ -38,8 +38,20 @@ Public Class frmCollection
     Private Sub tvPaths_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles tvPaths.SelectedItemChanged
         Dim Item = TryCast(tvPaths.SelectedItem, TreeViewItem)
         If Item Is Nothing Then Exit Sub
-        m_Adapter.Fill(m_Table, Item.Tag.ToString)
-        dgMacros.ItemsSource = m_Table.DefaultView
+        ' A table of its own per folder, so the rows that open script editors hold stay attached.
+        dgMacros.ItemsSource = m_Adapter.GetData(Item.Tag.ToString).DefaultView
+    End Sub
+
+    ''' <summary>
+    ''' Renames the chosen folder. Rename reads the tree again, which leaves no folder chosen; the
+    ''' macros shown, whose rows hold the old path, then go too.
+    ''' </summary>
+    Private Sub mnuRename_Click(sender As Object, e As RoutedEventArgs)
+        Dim Item = TryCast(tvPaths.SelectedItem, TreeViewItem)
+        Dim NewName As String = Nothing
+        If Item IsNot Nothing Then Call New UserInputEx(Me).ShowDialog("Ordner umbenennen", "Neuer Name:", Item.Header.ToString, NewName)
+        tvPaths.Rename(Item, NewName)
+        If tvPaths.SelectedItem Is Nothing Then dgMacros.ItemsSource = Nothing
     End Sub
 
     Private Sub dgMacros_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles dgMacros.MouseDoubleClick
@@ -47,6 +59,24 @@ Public Class frmCollection
         If Row Is Nothing Then Exit Sub
         Dim Editor As New frmScriptEdit(Row.Row, m_Adapter) With {.Owner = Me}
         Editor.Show()
+    End Sub
+
+    Private Sub dgMacros_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles dgMacros.PreviewMouseLeftButtonDown
+        dragStartPoint = e.GetPosition(Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' A macro row dragged onto the editor's macro bar becomes a button there
+    ''' (CadEditor.MacroToolbar_Drop takes its tree.FilterRow as "WSCData").
+    ''' </summary>
+    Private Sub dgMacros_PreviewMouseMove(sender As Object, e As MouseEventArgs) Handles dgMacros.PreviewMouseMove
+        Dim Row = TryCast(TryCast(e.OriginalSource, FrameworkElement)?.DataContext, DataRowView)
+        Dim diff As Vector = e.GetPosition(Nothing) - dragStartPoint
+        If e.LeftButton = MouseButtonState.Pressed AndAlso Row IsNot Nothing AndAlso
+           (Math.Abs(diff.X) > SystemParameters.MinimumHorizontalDragDistance OrElse Math.Abs(diff.Y) > SystemParameters.MinimumVerticalDragDistance) Then
+            DragDrop.DoDragDrop(dgMacros, New DataObject("WSCData", Row.Row), DragDropEffects.Copy)
+            e.Handled = True
+        End If
     End Sub
 
 End Class

@@ -13,7 +13,8 @@ Public Class frmDB
     Private m_Adapter As New MatDataTableAdapters.MaterialTableAdapter
 
     ''' <summary>
-    ''' The project whose list is shown.
+    ''' The project chosen when the window was opened; the title names the project whose list was
+    ''' imported (its row with Path -1).
     ''' </summary>
     Public Shared Property Project As Project
 
@@ -34,7 +35,7 @@ Public Class frmDB
     Public Shared Sub Refresh()
         If m_Instance Is Nothing Then Exit Sub
         With m_Instance
-            If Project IsNot Nothing Then .Title = "Materialliste " & Project.Name
+            .Title = "Materialliste " & New MatDataTableAdapters.ProjectTableAdapter().GetData.Select(Function(r) r.Name).FirstOrDefault
             .cmbAOK.ItemsSource = New MatDataTableAdapters.AOKTableAdapter().GetData.DefaultView
             .FillList()
         End With
@@ -55,6 +56,14 @@ Public Class frmDB
 
     Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' The BMKZ of the chosen part, under the state filter and AOK group its row was read with.
+    ''' </summary>
+    Private Sub dgMaterial_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles dgMaterial.SelectionChanged
+        Dim Row = TryCast(TryCast(dgMaterial.SelectedItem, DataRowView)?.Row, MatData.MaterialRow)
+        dgDetails.ItemsSource = If(Row Is Nothing, Nothing, New MatDataTableAdapters.DetailsTableAdapter().GetData(Row.Name, Row.Article, Row.Filt, Row.AOKF).DefaultView)
     End Sub
 
     Private Sub cmbAOK_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cmbAOK.SelectionChanged

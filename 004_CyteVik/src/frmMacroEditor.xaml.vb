@@ -33,7 +33,7 @@ Public Class frmMacroEditor
 
     Private Sub btnSave_Click(sender As Object, e As RoutedEventArgs) Handles btnSave.Click
         Try
-            dgDrawings.CommitEdit()
+            dgDrawings.CommitEdit(Controls.DataGridEditingUnit.Row, True)
             m_Adapter.Update(m_Table)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Datenbankfehler")
