@@ -89,6 +89,43 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
+    ''' The figures of the chosen project's workbook, one line each.
+    ''' </summary>
+    Private Sub mnuExcelInfo_Click(sender As Object, e As RoutedEventArgs) Handles mnuExcelInfo.Click
+        Dim Prj = TryCast(lstProjects.SelectedItem, Project)
+        If Prj Is Nothing Then Exit Sub
+        Dim Items = XLProjectData.GetExcelInfo(Prj)
+        Dim Text As String = If(Items Is Nothing, "Die Arbeitsmappe des Projekts konnte nicht gelesen werden.", String.Join(vbNewLine, Items.Values.Select(Function(x) x.Data & ": " & x.Value & " " & x.Unit)))
+        Call New MessageBox(Me).ShowDialog("Kennwerte - " & Prj.Name, Text, MessageBox.MessageBoxOptions.OKOnly)
+    End Sub
+
+    ''' <summary>
+    ''' The circuit list of a workbook the user picks becomes pages of the chosen project's drawing.
+    ''' </summary>
+    Private Sub mnuCircuits_Click(sender As Object, e As RoutedEventArgs) Handles mnuCircuits.Click
+        If TypeOf lstProjects.SelectedItem IsNot Project Then Exit Sub
+        Try
+            Dim Adapter As New CircuitAdapter(DirectCast(lstProjects.SelectedItem, Project))
+            Dim Dialog = Adapter.GetOpenFileDialog
+            If Not Dialog.ShowDialog(Me).GetValueOrDefault Then Exit Sub
+            Adapter.Load(Dialog.FileName)
+            Adapter.SaveToDrawing()
+        Catch ex As Exception
+            ErrorMsg.Show(ex, "Seiten aus Stromkreisliste")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Appends the macros and drawings of another database file to the program's database.
+    ''' </summary>
+    Private Sub mnuImportDB_Click(sender As Object, e As RoutedEventArgs) Handles mnuImportDB.Click
+        Dim Dialog As New Microsoft.Win32.OpenFileDialog With {.Filter = "Datenbank (*.db)|*.db"}
+        If Not Dialog.ShowDialog(Me).GetValueOrDefault Then Exit Sub
+        Dim Text As String = If(SQL.DB.ImportDB(Dialog.FileName), "Die Datenbank wurde importiert.", "Die Datenbank konnte nicht importiert werden.")
+        Call New MessageBox(Me).ShowDialog("Datenbank importieren", Text, MessageBox.MessageBoxOptions.OKOnly)
+    End Sub
+
+    ''' <summary>
     ''' A shortcut opens its file or folder in its program.
     ''' </summary>
     Private Sub mnuShortcuts_Click(sender As Object, e As RoutedEventArgs) Handles mnuShortcuts.Click

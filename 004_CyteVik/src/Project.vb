@@ -44,7 +44,8 @@ Partial Public Class Project
     Public Property State As ProjectState
 
     ''' <summary>
-    ''' The drawing folder. Without one it is the path the folder would have, which does not exist.
+    ''' The drawing folder or drawing PDF. Without either it is the path the folder would have,
+    ''' which does not exist.
     ''' </summary>
     Public ReadOnly Property DrawingPath As String
         Get
@@ -54,7 +55,7 @@ Partial Public Class Project
 
     ''' <summary>
     ''' The page saved last among the pages matching Config.CadDefaultFile, or Nothing when the
-    ''' folder has none.
+    ''' folder has none; in a drawing PDF, that page group.
     ''' </summary>
     Public ReadOnly Property CurrentFile As FileInfo
         Get
@@ -93,6 +94,16 @@ Partial Public Class Project
         If Folder Is Nothing Then
             m_DrawingPath = Path.Combine(DrawingsRoot, m_ID.ToString)
             m_Name = m_ID.ToString
+            ' A drawing kept as "<ID> - <name>.pdf" (its pages in the zip the PDF embeds) is read
+            ' through PdfFileSource, which DrawingSource keeps while its path is DrawingPath; the
+            ' editor opens the group of Config.CadDefaultFile at its first page.
+            Dim Pdf As FileInfo = If(Directory.Exists(DrawingsRoot), New DirectoryInfo(DrawingsRoot).GetFiles(m_ID & " - *.pdf").FirstOrDefault, Nothing)
+            If Pdf IsNot Nothing Then
+                m_DrawingPath = Pdf.FullName
+                m_Name = Path.GetFileNameWithoutExtension(Pdf.Name).Substring(m_ID.ToString.Length + 3)
+                m_DrawingSource = New PdfFileSource(m_DrawingPath)
+                m_CurrentFile = New FileInfo(Path.Combine(m_DrawingPath, Path.GetFileNameWithoutExtension(Config.CadDefaultFile)))
+            End If
         Else
             m_DrawingPath = Folder.FullName
             ' "12345 - Halle 2 - Umbau" gives "Halle 2 - Umbau".
@@ -149,13 +160,13 @@ Partial Public Class Project
     End Function
 
     ''' <summary>
-    ''' All projects that have a drawing folder, in the order of their numbers.
+    ''' All projects that have a drawing folder or drawing PDF, in the order of their numbers.
     ''' </summary>
     Public Shared Function GetProjects() As List(Of Project)
         Dim Result As New List(Of Project)
         Dim Root As New DirectoryInfo(DrawingsRoot)
         If Root.Exists Then
-            For Each Folder In Root.GetDirectories
+            For Each Folder In Root.GetDirectories.Cast(Of FileSystemInfo).Concat(Root.GetFiles("* - *.pdf"))
                 Dim Number As String = New String(Folder.Name.TakeWhile(Function(c) Char.IsDigit(c)).ToArray)
                 Dim Id As Integer
                 If Integer.TryParse(Number, Id) AndAlso Not Result.Any(Function(p) p.ID = Id) Then Result.Add(New Project(Id))

@@ -131,7 +131,8 @@ Namespace Labels
 
         ''' <summary>
         ''' Writes the DXF strips of the current template, one set per included file, into the
-        ''' folder OutputPath. Returns the number of files written.
+        ''' folder OutputPath. Returns the number of files written. With CreatePDF the strips of each
+        ''' file are also kept as a page there ("&lt;template&gt;.0001", ...) and printed (PrintStrips).
         ''' </summary>
         Public Function SaveToDxf(OutputPath As String) As Integer
             If m_CurrentConfiguration Is Nothing Then Return 0
@@ -143,17 +144,43 @@ Namespace Labels
                 Progress.Value = 0
                 Dim Id As Integer = 1
                 Dim Generator = GeneratorBase.Create(m_CurrentConfiguration, OutputPath)
+                Dim StripPages As New List(Of PageFile)
                 For Each f In Included
                     Dim Page = WSPage.Open(f.File.FullName, False)
                     Generator.LoadTexts(Page.GetSelectionSource, m_Project)
                     Id = Generator.SaveToDxf(Id)
+                    If CreatePDF Then
+                        ' Read again, as laying out the strips scales the labels in place (ScaleToFit).
+                        Generator.LoadTexts(Page.GetSelectionSource, m_Project)
+                        StripPages.Add(New PageFile(IO.Path.Combine(OutputPath, String.Format("{0}.{1:0000}", m_CurrentConfiguration.Name, StripPages.Count + 1))))
+                        Generator.CreatePreview().Save(StripPages.Last.Path)
+                    End If
                     Progress.Value += 1
                 Next
+                If CreatePDF Then PrintStrips(StripPages)
                 Return Id - 1
             Finally
                 NotInProgress = True
             End Try
         End Function
+
+        ''' <summary>
+        ''' Prints the strips' pages through the editor's print path on a printer the user picks
+        ''' (e.g. one that writes Pdf files): one job with MergePDF, else one job per file.
+        ''' </summary>
+        Private Sub PrintStrips(StripPages As List(Of PageFile))
+            If MergePDF Then
+                Dim Printer As New WSPrinter
+                If Printer.ChoosePrinter() Then Printer.Print(m_Project, StripPages)
+            Else
+                ' A printer sends all it has collected as one job, so each file takes its own.
+                For Each StripPage In StripPages
+                    Dim Printer As New WSPrinter
+                    If Not Printer.ChoosePrinter() Then Exit For
+                    Printer.Print(m_Project, {StripPage})
+                Next
+            End If
+        End Sub
 
         ''' <summary>
         ''' The output folder: "Labels" beside the project's drawings, else the templates folder.
