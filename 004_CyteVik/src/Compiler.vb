@@ -158,9 +158,8 @@ Public Class Compiler
             If m_Result.Errors.HasErrors Then Exit Sub
             Dim ASM As System.Reflection.Assembly = m_Result.CompiledAssembly
             Dim objT As Type = ASM.GetType("HotkeyFunctions")
-            Dim oM As MethodInfo = objT.GetMethod("RegisterHotKeys")
-            ' A script without RegisterHotKeys is skipped quietly. A missing HotkeyFunctions type
-            ' ends up in the Catch.
+            Dim oM As MethodInfo = objT?.GetMethod("RegisterHotKeys")
+            ' Scripts without HotkeyFunctions or without RegisterHotKeys are skipped quietly.
             If oM Is Nothing Then Exit Sub
             DirectCast([Delegate].CreateDelegate(GetType(Action(Of List(Of HotKey), Windows.Window)), oM), Action(Of List(Of HotKey), Windows.Window))(KeyList, Handle)
         Catch ex As Exception

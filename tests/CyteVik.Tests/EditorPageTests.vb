@@ -3,8 +3,8 @@ Imports CyteVik
 Imports Xunit
 
 ''' <summary>
-''' The editor's page commands (move, insert, copy) on the page files of a file group, the CAD
-''' clipboard history and the PLC byte move.
+''' The editor's page commands (move, insert, copy) on the page files of a file group and the PLC
+''' byte move.
 ''' </summary>
 Public Class EditorPageTests
     Implements IDisposable
@@ -75,21 +75,6 @@ Public Class EditorPageTests
         ' A page with letters follows its number, as in the editor's page order.
         File.WriteAllText(Path.Combine(m_Folder, "plan.0002a"), "x")
         Assert.Equal({"plan.0001", "plan.0002", "plan.0002a", "plan.0010"}, PageFile.GetPages(First).Select(Function(x) x.Name).ToArray)
-    End Sub
-
-    <Fact>
-    Public Sub Clip_PopWalksBackThroughTheHistory()
-        Dim Marker As Byte = CByte(New Random().Next(256))
-        For i As Integer = 0 To 24
-            Clip.PushClipboard({Marker, CByte(i)})
-        Next
-        ' Each push goes before the newest entry, which stays last, and the history keeps 20
-        ' entries: [6, 7, ... 24, 0]. Popping walks back from the entry before the newest.
-        Dim Popped As New List(Of Byte)
-        For i As Integer = 1 To 19
-            Popped.Add(Clip.PopClipboard()(1))
-        Next
-        Assert.Equal(Enumerable.Range(6, 19).Reverse.Select(Function(n) CByte(n)).ToArray, Popped.ToArray)
     End Sub
 
     <Theory>

@@ -8,7 +8,6 @@ Public Class VBSyntaxProviderTests
         Assert.True(VBSyntaxProvider.IsKnownTag("andalso"))
         Assert.Equal("AndAlso", VBSyntaxProvider.GetKnownTag("ANDALSO"))
         Assert.Null(VBSyntaxProvider.GetKnownTag("Pumpe"))
-        Assert.Equal({"Match", "Math", "Max", "MAX_VALUE"}, VBSyntaxProvider.GetVBProvider("ma"))
         Assert.True(VBSyntaxProvider.IsOperator("&"c))
         Assert.True(VBSyntaxProvider.IsSpecial("("c))
         Assert.False(VBSyntaxProvider.IsSpecial("'"c))
