@@ -10,12 +10,12 @@ Partial Public Class Project
     Private m_DrawingSource As FileSystemSource(Of IPLCDatabase)
 
     ''' <summary>
-    ''' The drawing folder as page source; made again when Refresh has moved the folder.
+    ''' The drawing folder, or the drawing PDF, as page source; made again when Refresh has moved it.
     ''' </summary>
     Public ReadOnly Property DrawingSource As FileSystemSource(Of IPLCDatabase)
         Get
             If m_DrawingSource Is Nothing OrElse m_DrawingSource.Directory <> DrawingPath Then
-                m_DrawingSource = New ProjectFileSource(DrawingPath)
+                If DrawingPath.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then m_DrawingSource = New PdfFileSource(DrawingPath) Else m_DrawingSource = New ProjectFileSource(DrawingPath)
             End If
             Return m_DrawingSource
         End Get

@@ -95,13 +95,12 @@ Partial Public Class Project
             m_DrawingPath = Path.Combine(DrawingsRoot, m_ID.ToString)
             m_Name = m_ID.ToString
             ' A drawing kept as "<ID> - <name>.pdf" (its pages in the zip the PDF embeds) is read
-            ' through PdfFileSource, which DrawingSource keeps while its path is DrawingPath; the
-            ' editor opens the group of Config.CadDefaultFile at its first page.
+            ' through PdfFileSource (DrawingSource); the editor opens the group of
+            ' Config.CadDefaultFile at its first page.
             Dim Pdf As FileInfo = If(Directory.Exists(DrawingsRoot), New DirectoryInfo(DrawingsRoot).GetFiles(m_ID & " - *.pdf").FirstOrDefault, Nothing)
             If Pdf IsNot Nothing Then
                 m_DrawingPath = Pdf.FullName
                 m_Name = Path.GetFileNameWithoutExtension(Pdf.Name).Substring(m_ID.ToString.Length + 3)
-                m_DrawingSource = New PdfFileSource(m_DrawingPath)
                 m_CurrentFile = New FileInfo(Path.Combine(m_DrawingPath, Path.GetFileNameWithoutExtension(Config.CadDefaultFile)))
             End If
         Else
