@@ -317,11 +317,12 @@ namespace Teldatra.CadLib
 
         #region Text parameters
         /// <summary>
-        /// The first child text with this Id, or null.
+        /// The first child text with this Id, the Silent flag aside (Text | Silent finds a Text), or
+        /// null.
         /// </summary>
         public WSText GetTextParameter(TextParameters Parameter)
         {
-            return Children.OfType<WSText>().FirstOrDefault(x => x.Id == Parameter);
+            return Children.OfType<WSText>().FirstOrDefault(x => (x.Id & ~TextParameters.Silent) == (Parameter & ~TextParameters.Silent));
         }
 
         /// <summary>
@@ -495,10 +496,13 @@ namespace Teldatra.CadLib
         /// <summary>
         /// The object comes in the coordinates of its own reference (the page's for objects drawn
         /// while the part is edited); its reference is moved to the part, so it stays in place
-        /// and is written relative to the part.
+        /// and is written relative to the part. Dots, parts and unknown records have no sub-part
+        /// record, so they are refused and the part stays writable.
         /// </summary>
         public bool Insert(ISelectable Obj)
         {
+            if (Obj is WSDot || Obj is WSPart || Obj is WSUnknown)
+                return false;
             WSDataObject Item = Obj as WSDataObject;
             if (Item != null && Obj is IMeasurePartBorder)
                 ((IMeasurePartBorder)Obj).MoveReference(AbsolutePosition.Relative(Item.AbsolutePosition.Relative(Item.Position)));

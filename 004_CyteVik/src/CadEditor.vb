@@ -180,7 +180,12 @@ Partial Public Class CadEditor
             If sender Is FindName("mnuClicknDraw") Then
                 Call New MultiPage.ClicknDraw(File.FileName).Show()
             Else
-                MultiPage.XamlAdapter.Create(File.FileName, m_Project)?.SaveToDrawing()
+                Dim Adapter = MultiPage.XamlAdapter.Create(File.FileName, m_Project)
+                If Adapter IsNot Nothing Then
+                    ' The pages go to this editor's file group, not config.xml's default one.
+                    Adapter.FileGroup = m_FileGroup
+                    Adapter.SaveToDrawing()
+                End If
             End If
         Catch ex As Exception
             ErrorMsg.Show(ex, "Seitenvorlage")
@@ -298,7 +303,7 @@ Partial Public Class CadEditor
     ''' </summary>
     Public Function Save() As Boolean
         Try
-            preview.CloseTextBox(True)
+            preview.SubmitTextBox()
             m_Project.DrawingSource.Save(Page)
             preview.CurrentCRC = Page.CalculateCRC32
             m_Enumerator = Nothing

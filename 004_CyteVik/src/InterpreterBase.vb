@@ -279,8 +279,9 @@ Partial Public Class InterpreterBase
                 ColumnEndX = Math.Max(ColumnEndX, Part.AbsolutePosition.X + Part.Size.X)
             Next
             ' The column is widened by 5 on each side and spans the full selection height, so the
-            ' intersection selection also catches elements that touch its edges.
-            PartBounds.Add(New Rect(New Point(ColumnStartX - 5, SelectionRect.Top), New Point(ColumnEndX + 5, SelectionRect.Bottom)))
+            ' intersection selection also catches elements that touch its edges. Its page units are
+            ' turned into the screen units of SelectionRect, which New WSPoint(Point) turns back.
+            PartBounds.Add(New Rect(New Point((ColumnStartX - 5) * WSCViewModel.cCoordFactor, SelectionRect.Top), New Point((ColumnEndX + 5) * WSCViewModel.cCoordFactor, SelectionRect.Bottom)))
         Next
         If StretchValue > 0 Then
             Dim Index As Integer = PartBounds.Count - 1
@@ -309,8 +310,8 @@ Partial Public Class InterpreterBase
         End If
 
         ' The whole selection is selected again, with its right edge widened by the total shift of
-        ' the rightmost column.
-        ViewModel.SetSelectionRect(New WSPoint(SelectionRect.TopLeft), New WSPoint(CShort(SelectionRect.Right + ((PartBounds.Count - 1) * StretchValue)), CShort(SelectionRect.Bottom)), SelectionMode.Intersection)
+        ' the rightmost column (in page units, added after the corner is turned into them).
+        ViewModel.SetSelectionRect(New WSPoint(SelectionRect.TopLeft), New WSPoint(SelectionRect.BottomRight).Absolute(New WSPoint(CShort((PartBounds.Count - 1) * StretchValue), CShort(0))), SelectionMode.Intersection)
 
         ViewModel.Render()
         GetDrawboard.Focus()

@@ -544,7 +544,7 @@ Partial Public Class WSCDrawBoard
         End If
         If (Keyboard.Modifiers And ModifierKeys.Control) <> 0 Then
             Dim Target As WSText = TryCast(m_VM.GetObjectByRelativePosition(Rel, GetType(WSText)), WSText)
-            If Target IsNot Nothing AndAlso (Target.Id = TextParameters.Ref OrElse Target.Id = TextParameters.Pin OrElse Target.Id = TextParameters.Tabl OrElse TypeOf Target Is WSWireText) Then
+            If Target IsNot Nothing AndAlso (Target.Id = TextParameters.Ref OrElse Target.Id = TextParameters.Pin OrElse Target.Id = TextParameters.Tabl) Then
                 RaiseEvent TargetClicked(Me, New TargetClickedEventArgs(Target))
                 e.Handled = True
                 Exit Sub

@@ -184,11 +184,15 @@ Partial Public Class WSCDrawBoard
 
         Select Case e.Key
             Case Key.PageUp
-                ' The key is not marked handled, so the textbox still receives it after the
-                ' page command runs.
+                ' The typed text is applied and the box closed, as Tab does, before the page turns;
+                ' handled, the key turns no second page from the board, which now has the focus.
+                SubmitTextBox()
                 CadEditorCommands.Previous.Execute(Nothing, Me)
+                e.Handled = True
             Case Key.PageDown
+                SubmitTextBox()
                 CadEditorCommands.Next.Execute(Nothing, Me)
+                e.Handled = True
         End Select
     End Sub
     Private Sub MoveSelection(moveX As Integer, moveY As Integer, e As KeyEventArgs)
@@ -436,6 +440,16 @@ Partial Public Class WSCDrawBoard
                 CloseTextBox(False)
             End If
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Writes the open box's text into its object and closes the box, as Tab does, for a save or a
+    ''' page turn; a box that continue-edit opens next is closed again unchanged.
+    ''' </summary>
+    Public Sub SubmitTextBox()
+        If m_Textbox IsNot Nothing AndAlso TypeOf (m_Textbox.Tag) Is WSText Then ChangeTextValue(CType(m_Textbox.Tag, WSText), m_Textbox.Submit())
+        CloseTextBox(True)
+        CloseTextBox(False)
     End Sub
 
     Public Sub CloseTextBox(ByVal Submit As Boolean)

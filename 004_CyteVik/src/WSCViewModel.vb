@@ -525,10 +525,12 @@ Public Class WSCViewModel
             For Each Line In Moved.OfType(Of WSLine)
                 Ends.AddRange(Line.Points)
             Next
+            ' Each wire point is tested against the old pin ends only, so it moves at most once.
             For Each Wire In m_Page.Children.OfType(Of WSLine).Where(Function(x) Not x.Selected).ToList
-                For Each P In Ends.Distinct
-                    Wire.MovePartial(Delta, P, P)
+                For i = 0 To Wire.Points.Count - 1
+                    If Ends.Contains(Wire.Points(i)) Then Wire.Points(i) = Wire.Points(i).Absolute(Delta)
                 Next
+                If Ends.Contains(Wire.Position) Then Wire.Position = Wire.Position.Absolute(Delta)
             Next
         End If
         For Each Obj In Moved
