@@ -221,12 +221,12 @@ namespace Teldatra.CadLib
         }
 
         /// <summary>
-        /// Returns the page id of the highest extension by string order, or null when the group has
+        /// Returns the page id of the highest extension by page number, or null when the group has
         /// no pages.
         /// </summary>
         public string GetLastNumber()
         {
-            var result = ScanDirectory().OrderByDescending(x => x.Key).Select(x => x.Key).FirstOrDefault();
+            var result = ScanDirectory().OrderByDescending(x => x.Key.PadLeft(5, '.')).Select(x => x.Key).FirstOrDefault();
             if (result != null)
             {
                 WSDataObject.PageUri pageUri = new WSDataObject.PageUri(result);
