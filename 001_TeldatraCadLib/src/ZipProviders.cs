@@ -140,7 +140,17 @@ namespace Teldatra.CadLib
         }
         public override void SaveToZip(string FileName)
         {
-            File.Copy(m_Directory,FileName);
+            bool wasOpen = m_Archive != null;
+            Close();
+            try
+            {
+                File.Copy(m_Directory,FileName);
+            }
+            finally
+            {
+                if (wasOpen)
+                    Open();
+            }
         }
         private System.IO.Compression.ZipArchive m_Archive;
     }
