@@ -118,6 +118,21 @@ namespace Teldatra.CadLib.Tests
         }
 
         [Fact]
+        public void OpenZipProjectIsCopiedAndStaysOpen()
+        {
+            string zip = MakeZip("Plan.001");
+            string copy = Path.Combine(m_Dir, "Copy.zip");
+            var source = new ZipFileSource<object>(zip);
+            source.Open();
+
+            source.SaveToZip(copy);
+
+            Assert.True(File.Exists(copy));
+            Assert.True(source.FileExists("Plan.001"));
+            source.Close();
+        }
+
+        [Fact]
         public void Crc32GivesTheStandardCheckValue()
         {
             Assert.Equal(0xCBF43926u, Crc32.Crc32Algorithm.Compute(Encoding.ASCII.GetBytes("123456789")));
