@@ -1,34 +1,53 @@
-Imports System.Windows.Media.Imaging
-Imports System.Reflection
-Imports System.Windows.Media
 Imports System.Windows
+Imports System.Windows.Media.Imaging
+Imports ZXing.QrCode.Internal
 
-Public Module QRExtension
+Public Class QRExtension
+
     ''' <summary>
-    ''' Liefert ein BitmapImage das als QR-Code den übergebenen Link enthält
+    ''' Frees the GDI bitmap handle that GetHbitmap creates.
     ''' </summary>
-    <System.Runtime.CompilerServices.Extension()> _
-    Public Function GetQRImage(ByVal Value As String) As BitmapImage
-        Dim qrCodeWriter As New ZXing.BarcodeWriter()
-        qrCodeWriter.Format = ZXing.BarcodeFormat.QR_CODE
-
-        Dim result = qrCodeWriter.Write(New Link(Value).Value)
-
-        Dim barcodeBitmap = New System.Drawing.Bitmap(result)
-        Using memory = New IO.MemoryStream()
-            barcodeBitmap.Save(memory, System.Drawing.Imaging.ImageFormat.Png)
-            ' Rewind after saving, otherwise the decoder starts reading at the end of the stream.
-            memory.Position = 0
-
-            Dim bitmapImage = New BitmapImage()
-            bitmapImage.BeginInit()
-            bitmapImage.StreamSource = memory
-            ' OnLoad decodes the whole stream during EndInit, so the image stays usable after the
-            ' Using block disposes the stream.
-            bitmapImage.CacheOption = BitmapCacheOption.OnLoad
-            bitmapImage.EndInit()
-
-            Return bitmapImage
-        End Using
+    <Runtime.InteropServices.DllImport("gdi32")> _
+    Private Shared Function DeleteObject(ByVal o As IntPtr) As Integer
     End Function
-End Module
+
+    Public Shared Function GetQRImage(Value As String) As BitmapSource
+        Return LoadBitmap(CalculateQRCode(Value))
+    End Function
+
+    Public Shared Function GetQRImage(Value As String, PixelSize As Integer) As BitmapSource
+        Return LoadBitmap(CalculateQRCode(Value, PixelSize))
+    End Function
+
+    Public Shared Function CalculateQRCode(Value As String) As System.Drawing.Bitmap
+        ' At 1000 pixels the default margin is kept.
+        Return CalculateQRCode(Value, 1000)
+    End Function
+
+    Public Shared Function CalculateQRCode(Value As String, PixelSize As Integer) As System.Drawing.Bitmap
+        Dim qrCodeWriter = New ZXing.BarcodeWriter()
+        ' Below 1000 pixels the quiet zone is dropped so small images use every pixel for modules.
+        If PixelSize < 1000 Then qrCodeWriter.Options.Margin = 0
+        qrCodeWriter.Options.Height = PixelSize
+        qrCodeWriter.Options.Width = PixelSize
+        qrCodeWriter.Format = ZXing.BarcodeFormat.QR_CODE
+        ' Level Q keeps the code readable with about a quarter of it damaged.
+        qrCodeWriter.Options.Hints.Add(ZXing.EncodeHintType.ERROR_CORRECTION, ErrorCorrectionLevel.Q)
+        Return qrCodeWriter.Write(Value)
+    End Function
+
+    Private Shared Function LoadBitmap(source As System.Drawing.Bitmap) As BitmapSource
+        ' This handle is not freed by garbage collection; the Finally releases it even when the
+        ' conversion throws.
+        Dim ip As IntPtr = source.GetHbitmap()
+        Dim bs As BitmapSource
+        Try
+            bs = Interop.Imaging.CreateBitmapSourceFromHBitmap(ip, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+        Finally
+            DeleteObject(ip)
+        End Try
+
+        Return bs
+    End Function
+
+End Class
