@@ -33,7 +33,7 @@ namespace Teldatra.CadLib
             PathFigure pathFigure = new PathFigure();
             // Position is stored relative to Zero, so for a subpart the drawn point is shifted by
             // its reference point. For a main part Zero is its own base.
-            Point āPositionPos = Position.ToPoint(Zero);
+            Point center = Position.ToPoint(Zero);
             // Radius is stored in file units and is scaled by the same factor that ToPoint applies
             // to coordinates, so arc size and arc ends stay in the same screen units.
             double dblRadius = Radius * WSDataObject.cCoordFactor;
@@ -47,8 +47,8 @@ namespace Teldatra.CadLib
                 {
                     // The end points lie straight above and below Position. A clockwise sweep
                     // bulges toward positive X, which is the side where Position2 lies.
-                    pathFigure.StartPoint = new Point(āPositionPos.X, āPositionPos.Y - dblRadius);
-                    pathFigure.Segments.Add(new ArcSegment(new Point(āPositionPos.X, āPositionPos.Y + dblRadius),
+                    pathFigure.StartPoint = new Point(center.X, center.Y - dblRadius);
+                    pathFigure.Segments.Add(new ArcSegment(new Point(center.X, center.Y + dblRadius),
                                                                         new Size(dblRadius, dblRadius), 180,
                                                                         false, SweepDirection.Clockwise, true));
                 }
@@ -56,8 +56,8 @@ namespace Teldatra.CadLib
                 {
                     // Same chord as the branch above, swept the other way so the bulge faces
                     // negative X, again the side of Position2.
-                    pathFigure.StartPoint = new Point(āPositionPos.X, āPositionPos.Y - dblRadius);
-                    pathFigure.Segments.Add(new ArcSegment(new Point(āPositionPos.X, āPositionPos.Y + dblRadius),
+                    pathFigure.StartPoint = new Point(center.X, center.Y - dblRadius);
+                    pathFigure.Segments.Add(new ArcSegment(new Point(center.X, center.Y + dblRadius),
                                                                         new Size(dblRadius, dblRadius), 180,
                                                                         false, SweepDirection.Counterclockwise, true));
                 }
@@ -70,8 +70,8 @@ namespace Teldatra.CadLib
                     // The end points lie to the left and right of Position. With Position2 below
                     // in screen coordinates (greater Y), a counterclockwise sweep from left to
                     // right bulges toward it.
-                    pathFigure.StartPoint = new Point(āPositionPos.X - dblRadius, āPositionPos.Y);
-                    pathFigure.Segments.Add(new ArcSegment(new Point(āPositionPos.X + dblRadius, āPositionPos.Y),
+                    pathFigure.StartPoint = new Point(center.X - dblRadius, center.Y);
+                    pathFigure.Segments.Add(new ArcSegment(new Point(center.X + dblRadius, center.Y),
                                                                         new Size(dblRadius, dblRadius), 180,
                                                                         false, SweepDirection.Counterclockwise, true));
                 }
@@ -79,8 +79,8 @@ namespace Teldatra.CadLib
                 {
                     // Same chord with the opposite sweep, so the bulge faces upward toward the
                     // smaller Position2.Y.
-                    pathFigure.StartPoint = new Point(āPositionPos.X - dblRadius, āPositionPos.Y);
-                    pathFigure.Segments.Add(new ArcSegment(new Point(āPositionPos.X + dblRadius, āPositionPos.Y),
+                    pathFigure.StartPoint = new Point(center.X - dblRadius, center.Y);
+                    pathFigure.Segments.Add(new ArcSegment(new Point(center.X + dblRadius, center.Y),
                                                                         new Size(dblRadius, dblRadius), 180,
                                                                         false, SweepDirection.Clockwise, true));
                 }
