@@ -135,7 +135,7 @@ namespace Teldatra.CadLib
             Position2 = new WSPoint(BitConverter.ToInt16(bytes, 8), BitConverter.ToInt16(bytes, 10));
             // Radius is read as a signed 16-bit value. Anything above 32767 in the file becomes
             // negative.
-            Radius = (Int16)BitConverter.ToInt16(bytes, 12);
+            Radius = BitConverter.ToInt16(bytes, 12);
         }
 
         /// <summary>
