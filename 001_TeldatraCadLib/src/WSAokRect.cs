@@ -103,7 +103,7 @@ namespace Teldatra.CadLib
         {
             // Field order here must mirror the constructors exactly, or reloading misreads every
             // later record.
-            writer.Write((Byte)10);
+            writer.Write((Byte)ObjectType.AOKRect);
             writer.Write((Byte)0);
             writer.Write((Int16)this.Length);
             writer.Write((Int16)Reserved1);
