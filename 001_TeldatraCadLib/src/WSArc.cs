@@ -150,7 +150,7 @@ namespace Teldatra.CadLib
         {
             // The field order must match the offsets the constructors read: 12 Position2, 16
             // Position3, 20 Radius, 22 Reserved2.
-            writer.Write((byte)13);
+            writer.Write((byte)ObjectType.Arc);
             writer.Write(Style);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
@@ -171,7 +171,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public override void WriteSubPart(BinaryWriter writer)
         {
-            writer.Write((byte)13);
+            writer.Write((byte)ObjectType.Arc);
             writer.Write(Style);
             writer.Write(Reserved1);
             writer.Write((byte)Color);
