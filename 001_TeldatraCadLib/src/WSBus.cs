@@ -80,7 +80,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public override void Write(BinaryWriter writer)
         {
-            writer.Write((byte)0x21);
+            writer.Write((byte)ObjectType.Bus);
             writer.Write(Style);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
@@ -99,7 +99,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public override void WriteSubPart(BinaryWriter writer)
         {
-            writer.Write((byte)0x21);
+            writer.Write((byte)ObjectType.Bus);
             writer.Write(Style);
             writer.Write(Reserved1);
             writer.Write((byte)Color);
