@@ -126,7 +126,7 @@ namespace Teldatra.CadLib
         public override void Write(BinaryWriter writer)
         {
             // The field order must match the offsets read by the constructors.
-            writer.Write((byte)0x13);
+            writer.Write((byte)ObjectType.Circle);
             writer.Write(Style);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
@@ -139,7 +139,7 @@ namespace Teldatra.CadLib
 
         public override void WriteSubPart(BinaryWriter writer)
         {
-            writer.Write((byte)0x13);
+            writer.Write((byte)ObjectType.Circle);
             writer.Write(Style);
             writer.Write(Reserved1);
             writer.Write((byte)Color);
