@@ -1252,7 +1252,7 @@ namespace Teldatra.CadLib
                         // Type 0 marks the end of the records.
                         case 0:
                             return null;
-                        case 0x0F:
+                        case (byte)ObjectType.Part:
                             return new WSSmallPart(desc, size, Str);
                         default:
                             Str.Seek(size - 4, SeekOrigin.Current);
@@ -1282,7 +1282,7 @@ namespace Teldatra.CadLib
                     {
                         case 0:
                             return null;
-                        case 0x0F:
+                        case (byte)ObjectType.Part:
                             return new WSPart(desc, size, Str);
                         default:
                             // Unlike CreateSmallParts, the size check applies only to skipped
