@@ -59,7 +59,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public override void Write(BinaryWriter writer)
         {
-            writer.Write((byte)0x07);
+            writer.Write((byte)ObjectType.Dot);
             writer.Write((byte)0x00);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
