@@ -64,7 +64,7 @@ namespace Teldatra.CadLib
 		/// </summary>
 		public override void Write(BinaryWriter writer)
 		{
-			writer.Write((byte)0x23);
+			writer.Write((byte)ObjectType.Ellipse);
 			writer.Write(Style);
 			writer.Write((Int16)Length);
 			writer.Write(Reserved1);
@@ -78,7 +78,7 @@ namespace Teldatra.CadLib
 
 		public override void WriteSubPart(BinaryWriter writer)
 		{
-			writer.Write((byte)0x23);
+			writer.Write((byte)ObjectType.Ellipse);
 			writer.Write(Style);
 			writer.Write(Reserved1);
 			writer.Write((byte)Color);
