@@ -41,7 +41,7 @@ namespace Teldatra.CadLib
 		{
 			// The record type is 0x22. Apart from that, the layout is the same as the ellipse
 			// record.
-			writer.Write((byte)0x22);
+			writer.Write((byte)ObjectType.FilledRect);
 			writer.Write(Style);
 			writer.Write((Int16)Length);
 			writer.Write(Reserved1);
@@ -55,7 +55,7 @@ namespace Teldatra.CadLib
 
 		public override void WriteSubPart(BinaryWriter writer)
 		{
-			writer.Write((byte)0x22);
+			writer.Write((byte)ObjectType.FilledRect);
 			writer.Write(Style);
 			writer.Write(Reserved1);
 			writer.Write((byte)Color);
