@@ -556,7 +556,7 @@ namespace Teldatra.CadLib
 		/// <param name="writer">Schreibstrom</param>
 		public override void Write(BinaryWriter writer)
 		{
-			writer.Write((byte) 0x0E);
+			writer.Write((byte) ObjectType.FreeText);
 			writer.Write((byte) this.Id);
 			// The length is cast to short, so a record longer than 32767 bytes would not be stored
 			// correctly. Length has to match the bytes actually written by GetBytes and
@@ -588,7 +588,7 @@ namespace Teldatra.CadLib
 		{
 			// The sub-part record has no length field: the id is followed directly by Reserved1.
 			// ToSubPart depends on exactly this 2-byte gap.
-			writer.Write((byte) 0x0E);
+			writer.Write((byte) ObjectType.FreeText);
 			writer.Write((byte) this.Id);
 			writer.Write((short) this.Reserved1);
 			writer.Write((byte) this.Color);
