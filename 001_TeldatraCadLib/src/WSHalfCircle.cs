@@ -189,7 +189,7 @@ namespace Teldatra.CadLib
         {
             // Type code 0x14 marks a half circle. The order of the fields below must match the
             // readers' offsets byte for byte.
-            writer.Write((byte)0x14);
+            writer.Write((byte)ObjectType.HalfCircle);
             writer.Write(Style);
             // The length written here must equal the bytes actually emitted. The array reader
             // skips the record by this value.
@@ -212,7 +212,7 @@ namespace Teldatra.CadLib
         {
             // Subpart layout is the main layout without the 2-byte length field. Readers of
             // subparts derive the size from the type instead.
-            writer.Write((byte)0x14);
+            writer.Write((byte)ObjectType.HalfCircle);
             writer.Write(Style);
             writer.Write(Reserved1);    //Dummy
             writer.Write((byte)Color);
