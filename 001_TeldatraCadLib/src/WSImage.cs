@@ -329,7 +329,7 @@ namespace Teldatra.CadLib
         {
             // The image type is written as a full 16-bit word instead of a type byte plus a style
             // byte.
-            writer.Write((Int16)9);
+            writer.Write((Int16)ObjectType.Image);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
             writer.Write((Int16)m_DataType);
@@ -360,7 +360,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public override void WriteSubPart(BinaryWriter writer)
         {
-            writer.Write((Int16)9);
+            writer.Write((Int16)ObjectType.Image);
             writer.Write(Reserved1);
             writer.Write((Int16)m_DataType);
             writer.Write(Size.X);
