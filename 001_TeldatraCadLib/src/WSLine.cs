@@ -218,7 +218,7 @@ namespace Teldatra.CadLib
         /// <param name="writer">Memory Stream writer object</param>
         public override void Write(BinaryWriter writer)
         {
-            writer.Write((byte)0x31);
+            writer.Write((byte)ObjectType.Line);
             writer.Write(Style);
             writer.Write((Int16)Length); // length
             writer.Write(Reserved1);    //Dummy
@@ -240,7 +240,7 @@ namespace Teldatra.CadLib
         /// <param name="writer">Memory Stream writer object</param>
         public override void WriteSubPart(BinaryWriter writer)
         {
-            writer.Write((byte)0x31);
+            writer.Write((byte)ObjectType.Line);
             writer.Write(Style);
             writer.Write(Reserved1);    //Dummy
             writer.Write((byte)Color);
