@@ -88,7 +88,7 @@ namespace Teldatra.CadLib
     public override void Write(System.IO.BinaryWriter writer)
     {
       // Type 0x15; the style goes into the high byte of the record type.
-      writer.Write((byte)0x15);
+      writer.Write((byte)ObjectType.QuarterCircle);
       writer.Write(Style);
 
       writer.Write((Int16)Length);
@@ -110,7 +110,7 @@ namespace Teldatra.CadLib
     /// </summary>
     public override void WriteSubPart(System.IO.BinaryWriter writer)
     {
-      writer.Write((byte)0x15);
+      writer.Write((byte)ObjectType.QuarterCircle);
       writer.Write(Style);
 
       writer.Write(Reserved1);
