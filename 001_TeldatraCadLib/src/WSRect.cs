@@ -153,7 +153,7 @@ namespace Teldatra.CadLib
 
     public override void Write(BinaryWriter writer)
     {
-      writer.Write((byte)0x12);
+      writer.Write((byte)ObjectType.Rectangle);
       writer.Write(Style);
 
       writer.Write((Int16)Length);
@@ -170,7 +170,7 @@ namespace Teldatra.CadLib
 
     public override void WriteSubPart(System.IO.BinaryWriter writer)
     {
-      writer.Write((byte)0x12);
+      writer.Write((byte)ObjectType.Rectangle);
       writer.Write(Style);
 
       writer.Write(Reserved1);
