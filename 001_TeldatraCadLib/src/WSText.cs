@@ -578,7 +578,7 @@ namespace Teldatra.CadLib
         public override void Write(BinaryWriter writer)
         {
             // 38 is the text record type; Length is written so the reader can skip the record.
-            writer.Write((byte)38);
+            writer.Write((byte)ObjectType.Text);
             writer.Write((byte)Id);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
@@ -598,7 +598,7 @@ namespace Teldatra.CadLib
         /// </summary>
         public override void WriteSubPart(BinaryWriter writer)
         {
-            writer.Write((byte)38);
+            writer.Write((byte)ObjectType.Text);
             writer.Write((byte)Id);
             writer.Write(Reserved1);
             writer.Write((byte)FontSize);
