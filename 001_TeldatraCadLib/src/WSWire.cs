@@ -47,7 +47,7 @@ namespace Teldatra.CadLib
 
         public override void Write(BinaryWriter writer)
         {
-            writer.Write((byte)0x11);
+            writer.Write((byte)ObjectType.Wire);
             writer.Write(Style);
             writer.Write((short) Length);
             writer.Write(Reserved1);
@@ -79,7 +79,7 @@ namespace Teldatra.CadLib
         }
         public override void Write(BinaryWriter writer)
         {
-            writer.Write((byte)0x16);
+            writer.Write((byte)ObjectType.WireText);
             writer.Write((byte)Id);
             writer.Write((short)Length);
             writer.Write(Reserved1);
