@@ -215,7 +215,7 @@ namespace Teldatra.CadLib
         {
             if (m_Text != null)
             {
-                var tColor = ((SolidColorBrush)SystemColors[9]).Color;
+                var tColor = ((SolidColorBrush)SystemColors[(int)ColorType.Background]).Color;
                 // The caret uses the inverse of a system color so it stays visible over a
                 // transparent box.
                 Box.CaretBrush = new SolidColorBrush(System.Windows.Media.Color.FromArgb(255, (byte)(255 - tColor.R), (byte)(255 - tColor.G), (byte)(255 - tColor.B)));
