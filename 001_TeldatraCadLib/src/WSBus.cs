@@ -35,7 +35,7 @@ namespace Teldatra.CadLib
                 line.StrokeThickness = Thickness != 0 ? (double)Thickness : 1;
                 LineStyle(line, Style);
                 // The stroke uses Colors[3] whatever the stored Color is.
-                line.Stroke = m_RenderBlack || m_DoHighlight ? MonochromeBrush : Colors[3];
+                line.Stroke = m_RenderBlack || m_DoHighlight ? MonochromeBrush : Colors[(int)ColorType.Bus];
                 List.Add(line);
                 // MinPoint and MaxPoint are widened as the segments are drawn.
                 MinPoint.X = Math.Min(MinPoint.X, Math.Min(line.X1, line.X2));
