@@ -131,7 +131,7 @@ namespace Teldatra.CadLib
             Obj.LayoutTransform = null;
             Obj.Measure(new Size(double.PositiveInfinity, double.PositiveInfinity));
             Point drawhere = Position.ToPoint(Zero);
-            if (Orientation == 0)
+            if (Orientation == TextOrientation.Horizontal)
             {
                 switch (Padding)
                 {
@@ -697,7 +697,7 @@ namespace Teldatra.CadLib
         public void FlipY(WSPoint FlipPoint)
         {
             Position = Position.FlipY(FlipPoint);
-            if (Orientation == 0)
+            if (Orientation == TextOrientation.Horizontal)
                 switch (Padding)
                 {
                     case TextPadding.LeftTop: Padding = TextPadding.RightTop; break;
