@@ -582,7 +582,7 @@ namespace Teldatra.CadLib
             writer.Write((byte)Id);
             writer.Write((Int16)Length);
             writer.Write(Reserved1);
-            writer.Write((byte)FontSize);
+            writer.Write(FontSize);
             writer.Write((byte)Padding);
             writer.Write((Int16)Orientation);
             writer.Write(Position.X);
@@ -601,7 +601,7 @@ namespace Teldatra.CadLib
             writer.Write((byte)ObjectType.Text);
             writer.Write((byte)Id);
             writer.Write(Reserved1);
-            writer.Write((byte)FontSize);
+            writer.Write(FontSize);
             writer.Write((byte)Padding);
             writer.Write((Int16)Orientation);
             writer.Write(Position.X);
@@ -665,14 +665,14 @@ namespace Teldatra.CadLib
                     var tl = tt.Max(x => x.Length);
                     switch (Padding)
                     {
-                        case TextPadding.LeftTop: Position = Position.Absolute(new WSPoint((short)(-tl * (int)FontSize), (short)(tt.Length * FontSize))); break;
-                        case TextPadding.RightTop: Position = Position.Absolute(new WSPoint((short)(tl * (int)FontSize), (short)(tt.Length * FontSize))); break;
-                        case TextPadding.CenterTop: Position = Position.Absolute(new WSPoint((short)0, (short)(tt.Length * FontSize))); break;
-                        case TextPadding.LeftBottom: Position = Position.Absolute(new WSPoint((short)(-tl * (int)FontSize), (short)0)); break;
-                        case TextPadding.RightBottom: Position = Position.Absolute(new WSPoint((short)(tl * (int)FontSize), (short)0)); break;
-                        case TextPadding.LeftMiddle: Position = Position.Absolute(new WSPoint((short)(-tl * (int)FontSize), (short)(tt.Length * FontSize))); break;
-                        case TextPadding.RightMiddle: Position = Position.Absolute(new WSPoint((short)(tl * (int)FontSize), (short)(tt.Length * FontSize))); break;
-                        case TextPadding.CenterMiddle: Position = Position.Absolute(new WSPoint((short)0, (short)(tt.Length * FontSize))); break;
+                        case TextPadding.LeftTop: Position = Position.Absolute(new WSPoint((short)(-tl * FontSize), (short)(tt.Length * FontSize))); break;
+                        case TextPadding.RightTop: Position = Position.Absolute(new WSPoint((short)(tl * FontSize), (short)(tt.Length * FontSize))); break;
+                        case TextPadding.CenterTop: Position = Position.Absolute(new WSPoint(0, (short)(tt.Length * FontSize))); break;
+                        case TextPadding.LeftBottom: Position = Position.Absolute(new WSPoint((short)(-tl * FontSize), 0)); break;
+                        case TextPadding.RightBottom: Position = Position.Absolute(new WSPoint((short)(tl * FontSize), 0)); break;
+                        case TextPadding.LeftMiddle: Position = Position.Absolute(new WSPoint((short)(-tl * FontSize), (short)(tt.Length * FontSize))); break;
+                        case TextPadding.RightMiddle: Position = Position.Absolute(new WSPoint((short)(tl * FontSize), (short)(tt.Length * FontSize))); break;
+                        case TextPadding.CenterMiddle: Position = Position.Absolute(new WSPoint(0, (short)(tt.Length * FontSize))); break;
                     }
                     break;
             }
