@@ -206,7 +206,7 @@ namespace Teldatra.CadLib
         m_Orientation = (PinOrientation)bytes[pos - 2];
       }
 
-      WSPoint Foo = Position.Absolute(Zero);
+      WSPoint PinPos = Position.Absolute(Zero);
       // Zero means Auto, so the text orientation is derived from where the pin sits on the part
       // outline.
       if ((byte)m_Orientation == 0)
@@ -217,33 +217,33 @@ namespace Teldatra.CadLib
           // Pin on the left side
           if (NrRel.Y < 0)
           {
-            m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
-            m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+            m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+            m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
           }
           else
           {
-            m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Left, ref bytes, ref pos, this);
-            m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Left, ref bytes, ref pos, this);
+            m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Left, ref bytes, ref pos, this);
+            m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Left, ref bytes, ref pos, this);
           }
         }
         else if (Position.X == partsize.X)
         {
           // Pin on the right side
-          m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
-          m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+          m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+          m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
         }
         else if (Position.Y == 0)
         {
           // Pin on the top
           if (NrRel.Y < 0)
           {
-            m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Top, ref bytes, ref pos, this);
-            m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Top, ref bytes, ref pos, this);
+            m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Top, ref bytes, ref pos, this);
+            m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Top, ref bytes, ref pos, this);
           }
           else
           {
-            m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
-            m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+            m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+            m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
           }
         }
         else if (Position.Y == partsize.Y)
@@ -251,27 +251,27 @@ namespace Teldatra.CadLib
           // Pin at the bottom
           if (NrRel.X < 0)
           {
-            m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Bottom, ref bytes, ref pos, this);
-            m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Bottom, ref bytes, ref pos, this);
+            m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Bottom, ref bytes, ref pos, this);
+            m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Bottom, ref bytes, ref pos, this);
           }
           else
           {
-            m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
-            m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+            m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
+            m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Right, ref bytes, ref pos, this);
           }
         }
         else
         {
           // Pin in the middle, the texts determine the orientation from their positions
-          m_Number = new WSPinNrText(Foo, NrRel, WSPin.PinOrientation.Auto, ref bytes, ref pos, this);
-          m_Name = new WSPinNameText(Foo, NameRel, WSPin.PinOrientation.Auto, ref bytes, ref pos, this);
+          m_Number = new WSPinNrText(PinPos, NrRel, WSPin.PinOrientation.Auto, ref bytes, ref pos, this);
+          m_Name = new WSPinNameText(PinPos, NameRel, WSPin.PinOrientation.Auto, ref bytes, ref pos, this);
         }
       }
       else
       {
         // A stored orientation is passed to both texts as is.
-        m_Number = new WSPinNrText(Foo, NrRel, m_Orientation, ref bytes, ref pos, this);
-        m_Name = new WSPinNameText(Foo, NameRel, m_Orientation, ref bytes, ref pos, this);
+        m_Number = new WSPinNrText(PinPos, NrRel, m_Orientation, ref bytes, ref pos, this);
+        m_Name = new WSPinNameText(PinPos, NameRel, m_Orientation, ref bytes, ref pos, this);
       }
     }
 
