@@ -209,7 +209,7 @@ namespace Teldatra.CadLib
       WSPoint PinPos = Position.Absolute(Zero);
       // Zero means Auto, so the text orientation is derived from where the pin sits on the part
       // outline.
-      if ((byte)m_Orientation == 0)
+      if (m_Orientation == PinOrientation.Auto)
       {
         // The pin has no orientation set, we need to guess
         if (Position.X == 0)
