@@ -303,7 +303,7 @@ namespace Teldatra.CadLib
         else
         {
           writer.Write((byte)Unknown1);
-          writer.Write((byte)(short)Mode);
+          writer.Write((byte)Mode);
         }
 
         writer.Write((byte)m_Orientation);
@@ -326,7 +326,7 @@ namespace Teldatra.CadLib
         else
         {
           writer.Write((byte)Unknown1);
-          writer.Write((byte)(short)Mode);
+          writer.Write((byte)Mode);
         }
 
         writer.Write((byte)m_Orientation);
