@@ -365,10 +365,9 @@ namespace Teldatra.CadLib
     /// </summary>
     public ISelectable GetObjectByRelativePosition(WSPoint WSPosition, Type ObjectType)
     {
-      WSPoint a = WSPosition;
-      if (ObjectType.IsAssignableFrom(m_Name.GetType()) && m_Name.IsSelected(a))
+      if (ObjectType.IsAssignableFrom(m_Name.GetType()) && m_Name.IsSelected(WSPosition))
         return m_Name;
-      else if (ObjectType.IsAssignableFrom(m_Number.GetType()) && m_Number.IsSelected(a))
+      else if (ObjectType.IsAssignableFrom(m_Number.GetType()) && m_Number.IsSelected(WSPosition))
         return m_Number;
       else
         return null;
