@@ -436,9 +436,9 @@ namespace Teldatra.CadLib
       Part.Size = new WSPoint(20, 20);
       Part.Name.Value = "Pin";
       Part.Name.Visible = false;
-      var ParsedPart = 0;
+      var pos = 0;
       var MyBytes = Part.ToArray();
-      return new WSPart(ref MyBytes, ref ParsedPart);
+      return new WSPart(ref MyBytes, ref pos);
     }
 
     public void Rotate(WSPoint RotationPoint)
