@@ -143,7 +143,7 @@ namespace Teldatra.CadLib
                     {
                         break;
                     }
-                    else if (((short)w.Mode == 0) || (w.Mode == WSDataObject.PartMode.Coil) || (w.Mode == WSDataObject.PartMode.MainBlock))
+                    else if ((w.Mode == WSDataObject.PartMode.Standard) || (w.Mode == WSDataObject.PartMode.Coil) || (w.Mode == WSDataObject.PartMode.MainBlock))
                     {
                         if (w.IsListed)
                             Parts.Add(w);
@@ -172,7 +172,7 @@ namespace Teldatra.CadLib
                     {
                         break;
                     }
-                    else if (((short)w.Mode == 0) || (w.Mode == WSDataObject.PartMode.Coil) || (w.Mode == WSDataObject.PartMode.MainBlock))
+                    else if ((w.Mode == WSDataObject.PartMode.Standard) || (w.Mode == WSDataObject.PartMode.Coil) || (w.Mode == WSDataObject.PartMode.MainBlock))
                     {
                         Parts.Add(w);
                     }
