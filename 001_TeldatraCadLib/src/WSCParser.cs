@@ -129,7 +129,6 @@ namespace Teldatra.CadLib
         private List<WSSmallPart> SmallParts(Stream str)
         {
             List<WSSmallPart> Parts = new List<WSSmallPart>();
-            long length = str.Length;
             byte[] bytes = new byte[256];
             if (str.Read(bytes, 0, 256) == 256)
             {
@@ -156,7 +155,6 @@ namespace Teldatra.CadLib
         private List<WSPart> Parts(Stream str)
         {
             List<WSPart> Parts = new List<WSPart>();
-            long length = str.Length;
             byte[] bytes = new byte[256];
             if (str.Read(bytes, 0, 256) == 256)
             {
