@@ -20,7 +20,7 @@ namespace Teldatra.CadLib
                 {
                     MemoryStream m = new MemoryStream(100000000);
                     byte[] bytes = new byte[65536];
-                    m.Seek(256, SeekOrigin.Begin);
+                    m.Seek(WSPage.cHeaderSize, SeekOrigin.Begin);
                     do
                     {
                         string fileName = pageEnumerator.Current;
@@ -33,9 +33,9 @@ namespace Teldatra.CadLib
                             {
                                 if (cnt > 0)
                                 {
-                                    int first = Math.Min(cnt, siz) - 256;
+                                    int first = Math.Min(cnt, siz) - WSPage.cHeaderSize;
                                     if (first > 0)
-                                        m.Write(bytes, 256, first);
+                                        m.Write(bytes, WSPage.cHeaderSize, first);
                                     siz -= cnt;
                                     cnt = f.Read(bytes, 0, 65536);
                                 }
@@ -78,7 +78,7 @@ namespace Teldatra.CadLib
                 {
                     MemoryStream m = new MemoryStream(100000000);
                     byte[] bytes = new byte[65536];
-                    m.Seek(256, SeekOrigin.Begin);
+                    m.Seek(WSPage.cHeaderSize, SeekOrigin.Begin);
                     do
                     {
                         string fileName = pageEnumerator.Current;
@@ -88,12 +88,12 @@ namespace Teldatra.CadLib
                             int cnt = f.Read(bytes, 0, 65536);
                             int siz = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 20) << 16);
                             // The merged header takes the first page's version, so pins are read in its layout.
-                            if (m.Length == 0 && cnt >= 4) { m.Seek(0, SeekOrigin.Begin); m.Write(bytes, 0, 4); m.Seek(256, SeekOrigin.Begin); }
+                            if (m.Length == 0 && cnt >= 4) { m.Seek(0, SeekOrigin.Begin); m.Write(bytes, 0, 4); m.Seek(WSPage.cHeaderSize, SeekOrigin.Begin); }
                             if (cnt > 0)
                             {
-                                int first = Math.Min(cnt, siz) - 256;
+                                int first = Math.Min(cnt, siz) - WSPage.cHeaderSize;
                                 if (first > 0)
-                                    m.Write(bytes, 256, first);
+                                    m.Write(bytes, WSPage.cHeaderSize, first);
                                 siz -= cnt;
                                 cnt = f.Read(bytes, 0, 65536);
                             }
@@ -129,8 +129,8 @@ namespace Teldatra.CadLib
         private List<WSSmallPart> SmallParts(Stream str)
         {
             List<WSSmallPart> Parts = new List<WSSmallPart>();
-            byte[] bytes = new byte[256];
-            if (str.Read(bytes, 0, 256) == 256)
+            byte[] bytes = new byte[WSPage.cHeaderSize];
+            if (str.Read(bytes, 0, WSPage.cHeaderSize) == WSPage.cHeaderSize)
             {
                 Version = BitConverter.ToInt32(bytes, 0);
                 Size = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 0x14) << 16);
@@ -155,8 +155,8 @@ namespace Teldatra.CadLib
         private List<WSPart> Parts(Stream str)
         {
             List<WSPart> Parts = new List<WSPart>();
-            byte[] bytes = new byte[256];
-            if (str.Read(bytes, 0, 256) == 256)
+            byte[] bytes = new byte[WSPage.cHeaderSize];
+            if (str.Read(bytes, 0, WSPage.cHeaderSize) == WSPage.cHeaderSize)
             {
                 Version = BitConverter.ToInt32(bytes, 0);
                 Size = BitConverter.ToUInt16(bytes, 4) + (BitConverter.ToUInt16(bytes, 0x14) << 16);
