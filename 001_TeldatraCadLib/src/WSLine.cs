@@ -111,7 +111,7 @@ namespace Teldatra.CadLib
             // The stream has already been positioned after the type and length words. This body
             // therefore starts at Reserved1.
             bytes = new byte[sSize - 4];
-            if (Str.Read(bytes, 0, (int)sSize - 4) == sSize - 4)
+            if (Str.Read(bytes, 0, sSize - 4) == sSize - 4)
             {
                 Reserved1 = BitConverter.ToInt16(bytes, 0);
                 Color = (ColorType)bytes[2];
@@ -272,7 +272,7 @@ namespace Teldatra.CadLib
 
             foreach (WSPoint itmTemp in Points)
             {
-                wslTemp.Points.Add((WSPoint)itmTemp.Relative(abspos));
+                wslTemp.Points.Add(itmTemp.Relative(abspos));
             }
             return wslTemp;
         }
