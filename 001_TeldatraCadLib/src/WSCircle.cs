@@ -67,7 +67,7 @@ namespace Teldatra.CadLib
         public WSCircle(ushort sTyp, ushort sSize, Stream Str)
         {
             bytes = new byte[sSize - 4];
-            if (Str.Read(bytes, 0, (Int32)sSize - 4) == (Int32)(sSize - 4))
+            if (Str.Read(bytes, 0, sSize - 4) == sSize - 4)
             {
                 // The style is carried in the high byte of the type word.
                 Style = (byte)(sTyp >> 8);
