@@ -186,10 +186,10 @@ namespace Teldatra.CadLib
                 slen++;                                 // extend string for even length
             }
             byte[] bytes = new byte[slen];
-            Str.Read(bytes, 0, (int)slen);              // read one long string at once
+            Str.Read(bytes, 0, slen);              // read one long string at once
             // Wraps the padded buffer with a fixed length, so DataLength and Length already
             // include the pad byte.
-            img.Data = new MemoryStream(bytes, 0, (int)slen);
+            img.Data = new MemoryStream(bytes, 0, slen);
 
             return img;
         }
@@ -259,7 +259,7 @@ namespace Teldatra.CadLib
             bytes = new byte[sSize - 4];
             // On a short read no fields are set and m_Data stays null. Later rendering or writing
             // would then fail.
-            if (Str.Read(bytes, 0, (int)sSize - 4) == sSize - 4)
+            if (Str.Read(bytes, 0, sSize - 4) == sSize - 4)
             {
                 Reserved1 = BitConverter.ToInt16(bytes, 0);
                 m_DataType = (ImageType)BitConverter.ToInt16(bytes, 2);
@@ -270,7 +270,7 @@ namespace Teldatra.CadLib
                 short len = BitConverter.ToInt16(bytes, 16);
                 // The picture bytes are used in place from the record buffer, 18 bytes into the
                 // body, without a copy.
-                m_Data = new MemoryStream(bytes, 18, (int)len);
+                m_Data = new MemoryStream(bytes, 18, len);
             }
         }
 
@@ -290,7 +290,7 @@ namespace Teldatra.CadLib
             Reserved2 = BitConverter.ToInt16(bytes, (pos + 16));
             Reserved3 = BitConverter.ToInt16(bytes, (pos + 18));
             short len = BitConverter.ToInt16(bytes, (pos + 20));
-            m_Data = new MemoryStream(bytes, pos + 22, (int)len);
+            m_Data = new MemoryStream(bytes, pos + 22, len);
             // Advances by the stored record length, which includes the header and padding.
             pos = pos + BitConverter.ToInt16(bytes, (pos + 2));
         }
@@ -315,7 +315,7 @@ namespace Teldatra.CadLib
             Reserved2 = BitConverter.ToInt16(bytes, (pos + 14));
             Reserved3 = BitConverter.ToInt16(bytes, (pos + 16));
             short len = BitConverter.ToInt16(bytes, pos + 18);
-            m_Data = new MemoryStream(bytes, pos + 20, (int)len);
+            m_Data = new MemoryStream(bytes, pos + 20, len);
             // 20 header bytes plus the data length. The padding is already counted in len.
             pos = pos + len + 20;
         }
