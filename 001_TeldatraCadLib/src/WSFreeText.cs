@@ -111,7 +111,7 @@ namespace Teldatra.CadLib
 			}
 			set
 			{
-				this.StretchY = (float) ((double) value / cPropFontFactor);
+				this.StretchY = (float) (value / cPropFontFactor);
 			}
 		}
 		/// <summary>
@@ -590,7 +590,7 @@ namespace Teldatra.CadLib
 			// ToSubPart depends on exactly this 2-byte gap.
 			writer.Write((byte) ObjectType.FreeText);
 			writer.Write((byte) this.Id);
-			writer.Write((short) this.Reserved1);
+			writer.Write(this.Reserved1);
 			writer.Write((byte) this.Color);
 			writer.Write((byte) this.Padding);
 			writer.Write((short) this.Orientation);
