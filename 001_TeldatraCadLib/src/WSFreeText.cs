@@ -417,11 +417,11 @@ namespace Teldatra.CadLib
 					// gives 17.5 * 1.66667, about 29.2. BlockLineHeight forces exactly this
 					// spacing whatever the font. These are set after ArrangeFreeText has already
 					// measured the block.
-					Double dvz = cPropFontFactor * StretchY * 1.66667;
+					Double lineHeight = cPropFontFactor * StretchY * 1.66667;
 
-					Obj.LineHeight = dvz;
+					Obj.LineHeight = lineHeight;
 					Obj.LineStackingStrategy = LineStackingStrategy.BlockLineHeight;
-					Obj.Padding = new Thickness(0, dvz * 0.1, 0, 0);
+					Obj.Padding = new Thickness(0, lineHeight * 0.1, 0, 0);
 
 					// The global drawing bounds are extended using the margin and the measured
 					// size, without the stretch transform.
