@@ -352,8 +352,8 @@ namespace Teldatra.CadLib
 
         public struct PageUri
         {
-            public const ulong cPageMultiplier = (ulong)0x0001000000000000;
-    	    public const ulong cPageFilter = (ulong)0xffff000000000000;
+            public const ulong cPageMultiplier = 0x0001000000000000;
+    	    public const ulong cPageFilter = 0xffff000000000000;
     	    
             private ulong m_Value;
 
@@ -551,10 +551,10 @@ namespace Teldatra.CadLib
                 // first is also a letter.
                 string s = WSText.m_Encoder.GetString(buffer, 4, 2);
                 int c = s[1];
-                if (c >= (int)'a' && c <= (int)'z')
+                if (c >= 'a' && c <= 'z')
                 {
                     c = s[0];
-                    if (c >= (int)'a' && c <= (int)'z')
+                    if (c >= 'a' && c <= 'z')
                         return (s[1]).ToString() + (s[0]).ToString();
                     else
                         return (s[1]).ToString();
@@ -953,7 +953,7 @@ namespace Teldatra.CadLib
                 if (m_DoHighlight)
                 {
                     Color c = (Colors[(int)WSDataObject.ColorType.Background] as SolidColorBrush).Color;
-                    MonochromeBrush = (Brush)new SolidColorBrush(System.Windows.Media.Color.FromArgb(255, (byte)(255 - c.R), (byte)(255 - c.G), (byte)(255 - c.B)));
+                    MonochromeBrush = new SolidColorBrush(System.Windows.Media.Color.FromArgb(255, (byte)(255 - c.R), (byte)(255 - c.G), (byte)(255 - c.B)));
                 }
             }
         }
