@@ -384,17 +384,17 @@ namespace Teldatra.CadLib
             {
                 byte[] buffer = new byte[] { 0, 0, 0, 0, 0xff, 0xff, 0xff, 0xff };
 
-                int retVal = Extension.Length;
-                if (retVal > 0)
+                int length = Extension.Length;
+                if (length > 0)
                 {
                     if (Extension[0] == '.')
                     {
                         // A leading dot takes a three- or four-digit page number, for example
                         // ".0012ab" gives page 12 with aux "ab". A dot followed by fewer than
                         // three digits leaves the buffer invalid.
-                        if (retVal > 3 && Char.IsDigit(Extension[1]) && Char.IsDigit(Extension[2]) && Char.IsDigit(Extension[3]))
+                        if (length > 3 && Char.IsDigit(Extension[1]) && Char.IsDigit(Extension[2]) && Char.IsDigit(Extension[3]))
                         {
-                            if (retVal > 4)
+                            if (length > 4)
                             {
                                 // The fifth character decides whether the number has four digits
                                 // or three, so ".123a" reads as page 123 with aux "a".
