@@ -21,8 +21,7 @@ namespace Teldatra.CadLib
                 Style = (byte)((sTyp >> 8));
                 for (Int32 ii = 6; ii + 3 <= bytes.GetUpperBound(0); ii += 4)
                 {
-                    WSDataObject.WSPoint pos = new WSDataObject.WSPoint(BitConverter.ToInt16(bytes, ii), BitConverter.ToInt16(bytes, ii + 2));
-                    Points.Add(pos);
+                    Points.Add(new WSDataObject.WSPoint(BitConverter.ToInt16(bytes, ii), BitConverter.ToInt16(bytes, ii + 2)));
                 }
                 Position = Points.First();
             }
@@ -36,8 +35,7 @@ namespace Teldatra.CadLib
             int pointCount = bytes[pos + 8];
             for (Int32 ii = 1; ii <= pointCount && pos + 10 + ii * 4 <= bytes.Length; ii++)
             {
-                WSDataObject.WSPoint pos2 = new WSDataObject.WSPoint(BitConverter.ToInt16(bytes, pos + 6 + ii * 4), BitConverter.ToInt16(bytes, pos + 8 + ii * 4));
-                Points.Add(pos2);
+                Points.Add(new WSDataObject.WSPoint(BitConverter.ToInt16(bytes, pos + 6 + ii * 4), BitConverter.ToInt16(bytes, pos + 8 + ii * 4)));
             }
             Position = Points.First();
             pos = pos + BitConverter.ToInt16(bytes, pos + 2);
