@@ -123,8 +123,7 @@ namespace Teldatra.CadLib
                 // at offsets 2 + 4i and 4 + 4i, straight after the count word.
                 for (int i = 1; i <= bytes[4]; i++)
                 {
-                    WSPoint pNew = new WSPoint(BitConverter.ToInt16(bytes, 2 + i * 4), BitConverter.ToInt16(bytes, 4 + i * 4));
-                    Points.Add(pNew);
+                    Points.Add(new WSPoint(BitConverter.ToInt16(bytes, 2 + i * 4), BitConverter.ToInt16(bytes, 4 + i * 4)));
                 }
                 // Throws when the count is zero.
                 Position = Points.First(); // Position of object is defined by the first point in the point set
@@ -142,8 +141,6 @@ namespace Teldatra.CadLib
         /// <param name="pos">current position in file contents byte array </param>
         public WSLine(ref byte[] bytes, ref int pos)
         {
-            WSPoint itmTemp;
-
             Reserved1 = BitConverter.ToInt16(bytes, (pos + 4));
             Color = (ColorType)bytes[(pos + 6)];
             Thickness = bytes[pos + 7];
@@ -151,8 +148,7 @@ namespace Teldatra.CadLib
             Style = bytes[pos + 1];
             for (int i = 1; i <= bytes[(pos + 8)]; i++)
             {
-                itmTemp = new WSPoint(BitConverter.ToInt16(bytes, (pos + 6 + i * 4)), BitConverter.ToInt16(bytes, (pos + 8 + i * 4)));
-                Points.Add(itmTemp);
+                Points.Add(new WSPoint(BitConverter.ToInt16(bytes, (pos + 6 + i * 4)), BitConverter.ToInt16(bytes, (pos + 8 + i * 4))));
             }
             Position = Points.First(); // Position of object is defined by the first point in the point set
 
@@ -186,8 +182,6 @@ namespace Teldatra.CadLib
         /// <param name="pos">position in byte array </param>
         public WSLine(WSPoint abspos, ref byte[] bytes, ref int pos)
         {
-            WSPoint itmTemp;
-
             Zero = abspos;
             Reserved1 = BitConverter.ToInt16(bytes, (pos + 2));
             Color = (ColorType)bytes[(pos + 4)];
@@ -197,8 +191,7 @@ namespace Teldatra.CadLib
             // Point i sits at offsets 4 + 4i and 6 + 4i, because subparts have no length field.
             for (int i = 1; i <= bytes[(pos + 6)]; i++)
             {
-                itmTemp = new WSPoint(BitConverter.ToInt16(bytes, (pos + 4 + i * 4)), BitConverter.ToInt16(bytes, (pos + 6 + i * 4)));
-                Points.Add(itmTemp);
+                Points.Add(new WSPoint(BitConverter.ToInt16(bytes, (pos + 4 + i * 4)), BitConverter.ToInt16(bytes, (pos + 6 + i * 4))));
             }
 
             Position = Points.First(); // Position of object is defined by the first point in the point set
