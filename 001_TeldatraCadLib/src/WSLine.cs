@@ -76,7 +76,7 @@ namespace Teldatra.CadLib
 
 
         /// <summary>
-        /// 精算LengthParameter Calculates and returns the length of the object
+        /// Calculates and returns the length of the object
         /// </summary>
         public override int Length
         {
