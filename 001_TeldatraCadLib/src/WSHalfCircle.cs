@@ -106,7 +106,7 @@ namespace Teldatra.CadLib
         }
 
         /// <summary>
-        /// 精算LengthParameter // Returns the length of the Circle object
+        /// Returns the length of the Circle object
         /// </summary>
         public override int Length
         {
