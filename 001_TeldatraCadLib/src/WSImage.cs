@@ -9,7 +9,7 @@ using System.Collections;
 namespace Teldatra.CadLib
 {
     /// <summary>
-    /// スタンプ Describes an image that has been inserted into the kataData
+    /// スタンプ Describes an image that has been inserted into the drawing
     ///  (supports JPG,GIF,BMP data only !!!!!)
     /// </summary>
     public class WSImage : WSDataObject, WSDataObject.ISelectable
