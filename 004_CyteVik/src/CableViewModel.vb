@@ -82,7 +82,7 @@ Public Class CableViewModel
             SourcePins.AddRange(FirstConnection.Pins.Select(Function(x) x.Number))
         End If
         If Not LastConnection Is Nothing Then
-            Dim TextParameter = LastConnection.Part.GetTextParameter(17)
+            Dim TextParameter = LastConnection.Part.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.FunText)
             If Not TextParameter Is Nothing Then
                 ' Order matters: hyphenated line breaks are removed first to rejoin split words,
                 ' then the remaining breaks become spaces. Reversed, a stray "- " would be left.
