@@ -84,13 +84,13 @@ Partial Public Class CadEditor
                 Try
                     ' Only parts that have a Bennenung parameter are taken. They are sorted by
                     ' linear position before grouping, so groups come up in drawing order.
-                    Dim agbutton = (From x As WSPart In preview.ViewModel.Page.Children.OfType(Of WSPart)() _
+                    Dim LabelGroups = (From x As WSPart In preview.ViewModel.Page.Children.OfType(Of WSPart)() _
                                     Where x.GetTextParameter(WSDataObject.TextParameters.Bennenung) IsNot Nothing _
                                     Order By x.Position.ToLinear()).GroupBy(Of String)(m_DelGroup)
 
                     ' The enumerator is kept across events: each closed text box advances it by
                     ' one group, so the groups are labelled one at a time in this order.
-                    m_Enumerator = agbutton.GetEnumerator
+                    m_Enumerator = LabelGroups.GetEnumerator
 
                     If m_Enumerator.MoveNext Then
                         ' Only the first part of a group positions the view and fills the text
