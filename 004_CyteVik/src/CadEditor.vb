@@ -263,9 +263,9 @@ Partial Public Class CadEditor
         preview.CurrentCRC = NewPage.CalculateCRC32
         m_CurrentFile = File
         If NewPage.Children.OfType(Of WSPart).Any(Function(x) x.GetTextParameter(TextParameters.Bennenung) IsNot Nothing) Then
-            m_DelGroup = Function(x) DirectCast(x, WSPart).Id.Value
+            m_GroupKey = Function(x) DirectCast(x, WSPart).Id.Value
         Else
-            m_DelGroup = Nothing
+            m_GroupKey = Nothing
         End If
         UpdateTitle()
         UpdateFileExplorer()

@@ -20,7 +20,7 @@ Partial Public Class CadEditor
     ''' <summary>
     ''' Used for the group attribute of the WSDataObjects.
     ''' </summary>
-    Private m_DelGroup As Func(Of WSDataObject, String)
+    Private m_GroupKey As Func(Of WSDataObject, String)
 
     ''' <summary>
     ''' CurrentFile
@@ -80,13 +80,13 @@ Partial Public Class CadEditor
         Me.Activate()
 
         If m_CurrentFile IsNot Nothing Then
-            If m_DelGroup IsNot Nothing Then
+            If m_GroupKey IsNot Nothing Then
                 Try
                     ' Only parts that have a Bennenung parameter are taken. They are sorted by
                     ' linear position before grouping, so groups come up in drawing order.
                     Dim LabelGroups = (From x As WSPart In preview.ViewModel.Page.Children.OfType(Of WSPart)() _
                                     Where x.GetTextParameter(WSDataObject.TextParameters.Bennenung) IsNot Nothing _
-                                    Order By x.Position.ToLinear()).GroupBy(Of String)(m_DelGroup)
+                                    Order By x.Position.ToLinear()).GroupBy(Of String)(m_GroupKey)
 
                     ' The enumerator is kept across events: each closed text box advances it by
                     ' one group, so the groups are labelled one at a time in this order.
