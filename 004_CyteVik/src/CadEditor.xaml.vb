@@ -513,17 +513,17 @@ Partial Public Class CadEditor
 #End Region 'LabelCreator
 
     Private Sub lstInterpreter_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lstInterpreter.SelectionChanged
-        Dim pti As InterpreterBase = txtInput.Interpreter
+        Dim ActiveInterpreter As InterpreterBase = txtInput.Interpreter
         Dim lst As ListBox = DirectCast(sender, ListBox)
 
         If lst.SelectedValue IsNot Nothing Then
             Dim selInterpreter As String = lst.SelectedValue.ToString
 
             ' Nothing is switched while no interpreter is loaded yet, or when the entry is empty.
-            If pti IsNot Nothing AndAlso Not String.IsNullOrEmpty(selInterpreter) Then
+            If ActiveInterpreter IsNot Nothing AndAlso Not String.IsNullOrEmpty(selInterpreter) Then
                 ' Selecting the active interpreter again does nothing here. The list closes
                 ' through MouseLeftButtonUp instead.
-                If selInterpreter <> pti.InterpreterName Then
+                If selInterpreter <> ActiveInterpreter.InterpreterName Then
                     ' Ein neuer Interpreter wurde in der Liste angeklickt.
                     Try
                         txtInput.SetInterpreter(selInterpreter, m_Compiler)
