@@ -117,8 +117,7 @@ Partial Public Class CadEditor
                 If Parts.Any Then
                     m_Pages.MoveTo(Search.CurrentKey)
                     LoadPage(m_Pages.Current)
-                    Dim Target As WSPart = Same(Page).ElementAt(If(Direction > 0, 0, Parts.Count - 1))
-                    Found = Target
+                    Found = Same(Page).ElementAt(If(Direction > 0, 0, Parts.Count - 1))
                     Exit While
                 End If
             End While
