@@ -127,7 +127,7 @@ Public Class AppControl
                 Dim wpfWindowHandle As System.Windows.Interop.WindowInteropHelper = New WindowInteropHelper(win)
                 ' The program is parented to the top-level WPF window, not to this panel, so the
                 ' positions below are relative to that window.
-                Dim Win32 As Long = SetParent(m_appWin, wpfWindowHandle.Handle)
+                SetParent(m_appWin, wpfWindowHandle.Handle)
 
                 ' This replaces the whole style with WS_VISIBLE alone, so the child loses its
                 ' caption and borders.
