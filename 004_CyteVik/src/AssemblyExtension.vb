@@ -14,8 +14,8 @@ Public Module AssemblyExtension
             Throw New Exception("Failed to get HINSTANCE.")
         End If
 
-        Dim i As Integer = Marshal.ReadInt32(hInstance, PeHeaderOffset)
-        Dim SecondsSince1970 As Integer = Marshal.ReadInt32(hInstance, i + LinkerTimestampOffset)
+        Dim PeHeaderStart As Integer = Marshal.ReadInt32(hInstance, PeHeaderOffset)
+        Dim SecondsSince1970 As Integer = Marshal.ReadInt32(hInstance, PeHeaderStart + LinkerTimestampOffset)
         Dim dt As New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
         dt = dt.AddSeconds(SecondsSince1970)
 
