@@ -20,7 +20,7 @@ Public Class BeckhoffDataAdapter
     Protected Overrides Sub Load(ByVal reader As PdfReader)
 
         Dim parser As New PdfReaderContentParser(reader)
-        Dim x As List(Of ChunkCollection) = New List(Of ChunkCollection)
+        Dim blocks As List(Of ChunkCollection) = New List(Of ChunkCollection)
         Dim tempChunkCollection As ChunkCollection = Nothing
         Dim capture As Boolean = False
         Dim haltCapture As Boolean = False
@@ -43,7 +43,7 @@ Public Class BeckhoffDataAdapter
                         If sa.GetUpperBound(0) >= 2 Then
                             capture = False
                             If tempChunkCollection IsNot Nothing Then
-                                x.Add(tempChunkCollection)
+                                blocks.Add(tempChunkCollection)
                             End If
                             tempChunkCollection = New ChunkCollection(New LocationTextExtractionStrategy.TextChunk(sa(2), chunk.Location.StartLocation, chunk.Location.EndLocation, chunk.CharSpaceWidth), Me)
                         Else
@@ -61,7 +61,7 @@ Public Class BeckhoffDataAdapter
                 ElseIf capture AndAlso CInt(chunk.Location.StartLocation(0)) - 94 <= 2 Then
                     capture = False
                     If tempChunkCollection IsNot Nothing Then
-                        x.Add(tempChunkCollection)
+                        blocks.Add(tempChunkCollection)
                     End If
                     tempChunkCollection = New ChunkCollection(chunk, Me)
                 End If
@@ -75,10 +75,10 @@ Public Class BeckhoffDataAdapter
         Next
 
         If tempChunkCollection IsNot Nothing Then
-            x.Add(tempChunkCollection)
+            blocks.Add(tempChunkCollection)
         End If
 
-        For Each chunkLine In x
+        For Each chunkLine In blocks
             Dim lineChunks As New List(Of ChunkCollection)
             For Each chunk In From x1 In chunkLine Where CInt(x1.Location.StartLocation(0)) - 52 <= 2 Select x1
                 lineChunks.Add(New ChunkCollection(chunk, Me))
