@@ -131,26 +131,26 @@ Public NotInheritable Class CMDParser
         m_Attributes = New CMDDictionary()
         m_Parameters = New ArrayList()
 
-        Dim I, sName As String
+        Dim sArg, sName As String
         Dim bGetExec As Boolean
 
         ' Element 0 of GetCommandLineArgs is the program itself. bGetExec starts False, so that
         ' first element is taken as the executable and never parsed as an option.
-        For Each I In Environment.GetCommandLineArgs()
+        For Each sArg In Environment.GetCommandLineArgs()
             If bGetExec Then
-                If I.StartsWith(cOptionChar) Then
+                If sArg.StartsWith(cOptionChar) Then
                     ' Looking like we have an Option or Attribute
-                    If I.IndexOf(cAttributeChar) > 0 Then
+                    If sArg.IndexOf(cAttributeChar) > 0 Then
                         ' The split happens at the first "=": "/out=a=b" gives name "OUT" and
                         ' value "a=b".
-                        sName = I.Substring(1, I.IndexOf(cAttributeChar) - 1).ToUpper()
+                        sName = sArg.Substring(1, sArg.IndexOf(cAttributeChar) - 1).ToUpper()
                         ' The first occurrence wins and later repeats are dropped silently. This
                         ' is also why the base Add never sees a duplicate key here.
                         If Not m_Attributes.Contains(sName) Then
-                            m_Attributes.Add(sName, I.Substring(I.IndexOf(cAttributeChar) + 1))
+                            m_Attributes.Add(sName, sArg.Substring(sArg.IndexOf(cAttributeChar) + 1))
                         End If
                     Else
-                        sName = I.Substring(1).ToUpper()
+                        sName = sArg.Substring(1).ToUpper()
                         If Not m_Options.Contains(sName) Then
                             ' A flag option has no value, so True just records its presence; test
                             ' it with Options.Contains.
@@ -159,12 +159,12 @@ Public NotInheritable Class CMDParser
                     End If
                 Else
                     ' Arguments without the "/" prefix are kept in order, duplicates included.
-                    m_Parameters.Add(I)
+                    m_Parameters.Add(sArg)
                 End If
             Else
                 ' First Command Line Parameter is the Executeable (Must be Separate to account for Options)
                 bGetExec = True
-                m_Exec = I
+                m_Exec = sArg
             End If
         Next
     End Sub
