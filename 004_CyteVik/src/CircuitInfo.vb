@@ -193,7 +193,6 @@ Public Class CircuitInfo
 
     Public ReadOnly Property CableIds As String
         Get
-            Dim sb As New System.Text.StringBuilder
             If Cables.Any Then
                 ' Grouping by Id drops duplicates while keeping first-seen order. For example,
                 ' cables W1, W2, W1 give "W1, W2".
