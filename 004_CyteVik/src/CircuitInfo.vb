@@ -119,12 +119,12 @@ Public Class CircuitInfo
     Public ReadOnly Property FuseText2 As String
         Get
             If Fuse IsNot Nothing Then
-                Dim cpe As Teldatra.CadLib.WSText = Fuse.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Text2)
-                If cpe IsNot Nothing Then
+                Dim TextParameter As Teldatra.CadLib.WSText = Fuse.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Text2)
+                If TextParameter IsNot Nothing Then
                     ' CrLf becomes a space so multi-line text fits one list cell. For example,
                     ' "Motor" & CrLf & "Pumpe" gives "Motor Pumpe". A lone Lf is left
                     ' unchanged.
-                    Return cpe.Value.Replace(ControlChars.CrLf, " ")
+                    Return TextParameter.Value.Replace(ControlChars.CrLf, " ")
                 Else
                     Return String.Empty
                 End If
@@ -136,9 +136,9 @@ Public Class CircuitInfo
     Public ReadOnly Property FuseArticle As String
         Get
             If Fuse IsNot Nothing Then
-                Dim cpe As Teldatra.CadLib.WSText = Fuse.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Article)
-                If cpe IsNot Nothing Then
-                    Return cpe.Value.Replace(ControlChars.CrLf, " ")
+                Dim TextParameter As Teldatra.CadLib.WSText = Fuse.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Article)
+                If TextParameter IsNot Nothing Then
+                    Return TextParameter.Value.Replace(ControlChars.CrLf, " ")
                 Else
                     Return String.Empty
                 End If
@@ -149,9 +149,9 @@ Public Class CircuitInfo
 
     Public ReadOnly Property FunText As String
         Get
-            Dim cpe As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.FunctionalText)
-            If cpe IsNot Nothing Then
-                Return cpe.Value.Replace(ControlChars.CrLf, " ")
+            Dim TextParameter As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.FunctionalText)
+            If TextParameter IsNot Nothing Then
+                Return TextParameter.Value.Replace(ControlChars.CrLf, " ")
             Else
                 Return String.Empty
             End If
@@ -160,9 +160,9 @@ Public Class CircuitInfo
 
     Public ReadOnly Property Article As String
         Get
-            Dim cpe As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Article)
-            If cpe IsNot Nothing Then
-                Return cpe.Value.Replace(ControlChars.CrLf, " ")
+            Dim TextParameter As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Article)
+            If TextParameter IsNot Nothing Then
+                Return TextParameter.Value.Replace(ControlChars.CrLf, " ")
             Else
                 Return String.Empty
             End If
@@ -171,9 +171,9 @@ Public Class CircuitInfo
 
     Public ReadOnly Property Text1 As String
         Get
-            Dim cpe As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Text1)
-            If cpe IsNot Nothing Then
-                Return cpe.Value.Replace(ControlChars.CrLf, " ")
+            Dim TextParameter As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Text1)
+            If TextParameter IsNot Nothing Then
+                Return TextParameter.Value.Replace(ControlChars.CrLf, " ")
             Else
                 Return String.Empty
             End If
@@ -182,9 +182,9 @@ Public Class CircuitInfo
 
     Public ReadOnly Property Text2 As String
         Get
-            Dim cpe As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Text2)
-            If cpe IsNot Nothing Then
-                Return cpe.Value.Replace(ControlChars.CrLf, " ")
+            Dim TextParameter As Teldatra.CadLib.WSText = Target.GetTextParameter(Teldatra.CadLib.WSDataObject.TextParameters.Text2)
+            If TextParameter IsNot Nothing Then
+                Return TextParameter.Value.Replace(ControlChars.CrLf, " ")
             Else
                 Return String.Empty
             End If
