@@ -237,7 +237,7 @@ Public Class CircuitAdapter
             If strSheet.Length > 1 Then
                 ' Worksheet names end in "$". Quotes are stripped because names containing spaces
                 ' are returned quoted.
-                If strSheet.ToString().Replace("'", "").EndsWith("$") Then
+                If strSheet.Replace("'", "").EndsWith("$") Then
                     tablesList.Add(strSheet)
                 End If
             End If
