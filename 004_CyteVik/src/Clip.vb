@@ -513,10 +513,10 @@ Public Class Clip
                 Dim Page As WSPage = WSPage.Open(M)
                 M.Close()
                 If Page Is Nothing = False Then
-                    Dim LastPart As WSPart = Page.Children.OfType(Of WSPart).OrderBy(Function(T) T.Position.ToLinear).FirstOrDefault
-                    If LastPart Is Nothing = False Then
+                    Dim FirstPart As WSPart = Page.Children.OfType(Of WSPart).OrderBy(Function(T) T.Position.ToLinear).FirstOrDefault
+                    If FirstPart Is Nothing = False Then
                         Page = WSPage.CreateNew(Page)
-                        Page.Children.AddRange(LastPart.Split)
+                        Page.Children.AddRange(FirstPart.Split)
                         WriteClipboard(Page.ToArray)
                     End If
                 End If
