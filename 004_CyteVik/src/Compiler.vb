@@ -329,8 +329,8 @@ Public Class Compiler
     Public Shared Sub ChangeId(Page As WSPage, OldId As String, NewId As String)
         Try
             ' Parts with IsIdLocked keep their id. Every unlocked part with OldId is renamed.
-            For Each oT In (From x In Page.Children Where TypeOf x Is WSPart AndAlso Not DirectCast(x, WSPart).IsIdLocked AndAlso DirectCast(DirectCast(x, WSPart).Id, WSText).Value = OldId)
-                DirectCast(DirectCast(oT, WSPart).Id, WSText).Value = NewId
+            For Each oT In (From x In Page.Children Where TypeOf x Is WSPart AndAlso Not DirectCast(x, WSPart).IsIdLocked AndAlso DirectCast(x, WSPart).Id.Value = OldId)
+                DirectCast(oT, WSPart).Id.Value = NewId
             Next
         Catch ex As Exception
         End Try
