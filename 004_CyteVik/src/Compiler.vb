@@ -205,7 +205,7 @@ Public Class Compiler
     Private Function GetSourceFileNames() As String()
         Dim strF() As String = Directory.GetFiles(Compiler.GetDirectory, "*.vb")
         If strF.Count > 0 Then
-            Return strF.ToArray
+            Return strF
         End If
         Return Nothing
     End Function
