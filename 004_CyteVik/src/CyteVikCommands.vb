@@ -145,8 +145,8 @@ Public Class CyteVikCommands
     End Sub
 
     Public Shared Sub OpenGlobalSearch_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
-        Dim Globas = New GlobalSearch()
-        Globas.Show()
+        Dim SearchWindow = New GlobalSearch()
+        SearchWindow.Show()
 
     End Sub
 
