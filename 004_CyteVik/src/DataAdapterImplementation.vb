@@ -45,21 +45,21 @@ Public Class BRDataAdapter
             If contentText.Any(Function(x) x.Text = "I/O-Typ") Then
                 ' Only chunks with a baseline y strictly between 85 and 791 are read. Everything
                 ' above or below that band on the page is ignored.
-                For Each unshortenedOrigin As LocationTextExtractionStrategy.TextChunk In From x In contentText Where (x.Location.StartLocation(1) < 791.0 And x.Location.StartLocation(1) > 85.0) Select x
+                For Each chunk As LocationTextExtractionStrategy.TextChunk In From x In contentText Where (x.Location.StartLocation(1) < 791.0 And x.Location.StartLocation(1) > 85.0) Select x
                     ' Anything left of x 106 ends the current group. Chunks are collected again
                     ' only after the next code at x 231.
-                    If CInt(unshortenedOrigin.Location.StartLocation(0)) < 106 Then
+                    If CInt(chunk.Location.StartLocation(0)) < 106 Then
                         isIOTyp = False
                     End If
                     ' A chunk at x 106 (±2, after rounding) holds the suffix for the following
                     ' codes. The suffix is its text from the last '-' onward, with the dash
                     ' included.
-                    If Not isIOTyp AndAlso Math.Abs(CInt(unshortenedOrigin.Location.StartLocation(0)) - 106) <= 2 Then
-                        Dim index = unshortenedOrigin.Text.LastIndexOf("-"c)
-                        lastKnz = unshortenedOrigin.Text.Substring(index)
+                    If Not isIOTyp AndAlso Math.Abs(CInt(chunk.Location.StartLocation(0)) - 106) <= 2 Then
+                        Dim index = chunk.Text.LastIndexOf("-"c)
+                        lastKnz = chunk.Text.Substring(index)
                     End If
-                    If Not isIOTyp AndAlso Math.Abs(CInt(unshortenedOrigin.Location.StartLocation(0)) - 231) <= 2 AndAlso unshortenedOrigin.Text <> "" Then
-                        Dim text = unshortenedOrigin.Text & lastKnz
+                    If Not isIOTyp AndAlso Math.Abs(CInt(chunk.Location.StartLocation(0)) - 231) <= 2 AndAlso chunk.Text <> "" Then
+                        Dim text = chunk.Text & lastKnz
                         ' nur einmal pro Code
                         If lastText <> text Then
                             lastText = text
@@ -71,11 +71,11 @@ Public Class BRDataAdapter
                             ' Without a space after position 0, only the code is used.
                             Dim index = lastKnz.LastIndexOf(" "c)
                             If index > 0 Then
-                                text = unshortenedOrigin.Text & lastKnz.Substring(index + 1)
+                                text = chunk.Text & lastKnz.Substring(index + 1)
                             Else
-                                text = unshortenedOrigin.Text
+                                text = chunk.Text
                             End If
-                            line = New ChunkCollection(New LocationTextExtractionStrategy.TextChunk(text, unshortenedOrigin.Location.StartLocation, unshortenedOrigin.Location.EndLocation, unshortenedOrigin.CharSpaceWidth), Me)
+                            line = New ChunkCollection(New LocationTextExtractionStrategy.TextChunk(text, chunk.Location.StartLocation, chunk.Location.EndLocation, chunk.CharSpaceWidth), Me)
                         End If
                         isIOTyp = True
                     End If
@@ -83,7 +83,7 @@ Public Class BRDataAdapter
                         ' Each page shifts y down by pageNumber * 1000. Kept chunks lie between y
                         ' 85 and 791, so rows from different pages end up at least 294 apart and
                         ' never fall into the same ±2 row band below.
-                        line.Add(New LocationTextExtractionStrategy.TextChunk(unshortenedOrigin.Text, New Vector(unshortenedOrigin.Location.StartLocation(0), unshortenedOrigin.Location.StartLocation(1) - pageNumber * 1000, unshortenedOrigin.Location.StartLocation(2)), New Vector(unshortenedOrigin.Location.EndLocation(0), unshortenedOrigin.Location.EndLocation(1) - pageNumber * 1000, unshortenedOrigin.Location.EndLocation(2)), unshortenedOrigin.CharSpaceWidth))
+                        line.Add(New LocationTextExtractionStrategy.TextChunk(chunk.Text, New Vector(chunk.Location.StartLocation(0), chunk.Location.StartLocation(1) - pageNumber * 1000, chunk.Location.StartLocation(2)), New Vector(chunk.Location.EndLocation(0), chunk.Location.EndLocation(1) - pageNumber * 1000, chunk.Location.EndLocation(2)), chunk.CharSpaceWidth))
                     End If
                 Next
             End If
