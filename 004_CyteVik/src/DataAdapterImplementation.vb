@@ -31,7 +31,7 @@ Public Class BRDataAdapter
     ' der vollstaendigen Analyse bekannt ist.
 
     Protected Overrides Sub Load(reader As PdfReader)
-        Dim strat As New PdfReaderContentParser(reader)
+        Dim parser As New PdfReaderContentParser(reader)
         Dim lines As New List(Of ChunkCollection)
         Dim isIOTyp As Boolean
         Dim line As ChunkCollection = Nothing
@@ -40,7 +40,7 @@ Public Class BRDataAdapter
         Me.Clear()
 
         For pageNumber As Integer = 1 To reader.NumberOfPages
-            Dim contentText = strat.ProcessContent(Of LocationTextExtractionStrategy)(pageNumber, New LocationTextExtractionStrategy(), New Dictionary(Of String, IContentOperator)).GetResultantList()
+            Dim contentText = parser.ProcessContent(Of LocationTextExtractionStrategy)(pageNumber, New LocationTextExtractionStrategy(), New Dictionary(Of String, IContentOperator)).GetResultantList()
             ' Einlesen Seiteninhalt
             If contentText.Any(Function(x) x.Text = "I/O-Typ") Then
                 ' Only chunks with a baseline y strictly between 85 and 791 are read. Everything
