@@ -14,7 +14,7 @@ Public Class ExtendedTreeView
                                                        GetType(ExtendedTreeView),
                                                        New UIPropertyMetadata(Nothing))
 
-    Private Sub ___ICH(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles MyBase.SelectedItemChanged
+    Private Sub ExtendedTreeView_SelectedItemChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Object)) Handles MyBase.SelectedItemChanged
         ' A cleared selection is not copied, so the last selected item remains.
         If SelectedItem Is Nothing Then
         Else
