@@ -15,12 +15,12 @@ Public Class FileViewModelList : Inherits ObservableCollection(Of FileViewModel)
 		Dim it As FileViewModel
 		' The SortedSet orders items by FileViewModel's own comparison and drops any item that
 		' compares equal to one already added.
-		Dim sortet As New SortedSet(Of FileViewModel)
+		Dim sorted As New SortedSet(Of FileViewModel)
 		For Each nd In x("Shortcuts").ChildNodes
 			it = New FileViewModel(Integer.Parse(nd.Attributes("ID").Value), nd.Attributes("Name").Value, nd.Attributes("Path").Value)
-			sortet.Add(it)
+			sorted.Add(it)
 		Next
-		For Each it In sortet
+		For Each it In sorted
 			Me.Add(it)
 			it.ID = Me.IndexOf(it)
 		Next
