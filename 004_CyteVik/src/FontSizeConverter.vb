@@ -9,7 +9,7 @@ Public Class FontSizeConverter
 
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         If TypeOf value Is Double Then
-            Return CType(value, Double)
+            Return value
         Else
             Return 0.1
         End If
