@@ -42,8 +42,8 @@ Public Module FrameworkElementExtension
         Dim rect As New Rect(Element.Margin.Left, Element.Margin.Top, _
         Element.ActualWidth, Element.ActualHeight)
         'Get rendered Image
-        Const pngDpi As Double = 96
-        Dim bmp As New RenderTargetBitmap(CInt(rect.Right), CInt(rect.Bottom), pngDpi, pngDpi, PixelFormats.Default)
+        Const gifDpi As Double = 96
+        Dim bmp As New RenderTargetBitmap(CInt(rect.Right), CInt(rect.Bottom), gifDpi, gifDpi, PixelFormats.Default)
         bmp.Render(Element)
 
         'Save As Gif Into Memory Stream and Convert to Byte Array
