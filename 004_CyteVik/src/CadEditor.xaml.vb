@@ -20,7 +20,7 @@ Partial Public Class CadEditor
     ''' <summary>
     ''' Used for the group attribute of the WSDataObjects.
     ''' </summary>
-    Private m_DelGroup As Func(Of WSDataObject, String)
+    Private m_GroupKey As Func(Of WSDataObject, String)
 
     ''' <summary>
     ''' CurrentFile
@@ -80,17 +80,17 @@ Partial Public Class CadEditor
         Me.Activate()
 
         If m_CurrentFile IsNot Nothing Then
-            If m_DelGroup IsNot Nothing Then
+            If m_GroupKey IsNot Nothing Then
                 Try
                     ' Only parts that have a Bennenung parameter are taken. They are sorted by
                     ' linear position before grouping, so groups come up in drawing order.
-                    Dim agbutton = (From x As WSPart In preview.ViewModel.Page.Children.OfType(Of WSPart)() _
+                    Dim LabelGroups = (From x As WSPart In preview.ViewModel.Page.Children.OfType(Of WSPart)() _
                                     Where x.GetTextParameter(WSDataObject.TextParameters.Bennenung) IsNot Nothing _
-                                    Order By x.Position.ToLinear()).GroupBy(Of String)(m_DelGroup)
+                                    Order By x.Position.ToLinear()).GroupBy(Of String)(m_GroupKey)
 
                     ' The enumerator is kept across events: each closed text box advances it by
                     ' one group, so the groups are labelled one at a time in this order.
-                    m_Enumerator = agbutton.GetEnumerator
+                    m_Enumerator = LabelGroups.GetEnumerator
 
                     If m_Enumerator.MoveNext Then
                         ' Only the first part of a group positions the view and fills the text
@@ -513,17 +513,17 @@ Partial Public Class CadEditor
 #End Region 'LabelCreator
 
     Private Sub lstInterpreter_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lstInterpreter.SelectionChanged
-        Dim pti As InterpreterBase = txtInput.Interpreter
+        Dim ActiveInterpreter As InterpreterBase = txtInput.Interpreter
         Dim lst As ListBox = DirectCast(sender, ListBox)
 
         If lst.SelectedValue IsNot Nothing Then
             Dim selInterpreter As String = lst.SelectedValue.ToString
 
             ' Nothing is switched while no interpreter is loaded yet, or when the entry is empty.
-            If pti IsNot Nothing AndAlso Not String.IsNullOrEmpty(selInterpreter) Then
+            If ActiveInterpreter IsNot Nothing AndAlso Not String.IsNullOrEmpty(selInterpreter) Then
                 ' Selecting the active interpreter again does nothing here. The list closes
                 ' through MouseLeftButtonUp instead.
-                If selInterpreter <> pti.InterpreterName Then
+                If selInterpreter <> ActiveInterpreter.InterpreterName Then
                     ' Ein neuer Interpreter wurde in der Liste angeklickt.
                     Try
                         txtInput.SetInterpreter(selInterpreter, m_Compiler)
