@@ -41,7 +41,7 @@ Public Class MacroSelector
   Public Sub New()
     InitializeComponent()
 
-    icMacro.Background = WSDataObject.SystemColors(9)
+    icMacro.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
   End Sub
   Public Sub New(MyOwner As Window)
     Me.New()
@@ -178,7 +178,7 @@ Public Class MacroSelector
           ' there.
           For Each row In m_List
             Dim vm = New WSCViewModel()
-            vm.Background = WSDataObject.SystemColors(9)
+            vm.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
             vm.Load(row(0))
             vm.Name = row(1)
 
@@ -195,7 +195,7 @@ Public Class MacroSelector
 
           For Each row In m_List
             Dim vm = New WSCViewModel()
-            vm.Background = WSDataObject.SystemColors(9)
+            vm.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
             vm.Load(row(0))
             vm.Name = row(1)
 
