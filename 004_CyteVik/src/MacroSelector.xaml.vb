@@ -166,11 +166,11 @@ Public Class MacroSelector
                            ' Unlike the SQL search, no wildcards are added around the filter, so a
                            ' name matches only as a whole; "%" becomes the Like wildcard "*" and
                            ' both sides are lowercased.
-                           For Each p In [lib].Children.Where(Function(x) DirectCast(x.Name, WSText).Value.ToLower Like (m_NameFilter.Replace("%", "*").ToLower)).Select(Function(x) x)
+                           For Each p In [lib].Children.Where(Function(x) x.Name.Value.ToLower Like (m_NameFilter.Replace("%", "*").ToLower)).Select(Function(x) x)
                              ' Each element gets its own page so its tile previews it alone.
                              Dim pg = WSPage.CreateNew
                              pg.Children.Add(p)
-                             m_List.Add(New Object() {pg, DirectCast(p.Name, WSText).Value})
+                             m_List.Add(New Object() {pg, p.Name.Value})
                            Next
                          End Sub)
 
