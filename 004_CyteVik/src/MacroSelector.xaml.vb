@@ -97,10 +97,10 @@ Public Class MacroSelector
 
     Return DialogResult
   End Function
-  Private Sub frmMacroBrowser_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+  Private Sub MacroSelector_Closed(sender As Object, e As EventArgs) Handles Me.Closed
 
   End Sub
-  Private Sub frmMacroBrowser_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+  Private Sub MacroSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     Activate()
 
     txtSearch.Focus()
@@ -124,7 +124,7 @@ Public Class MacroSelector
     txtSearch.Focus()
   End Sub
 
-  Private Sub frmMacroBrowser_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
+  Private Sub MacroSelector_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
     If e.Key = Key.Escape Then
       e.Handled = True
       Close()
