@@ -53,10 +53,10 @@ Partial Public Class ListSelector
         Owner = MyOwner
     End Sub
 
-    Private Sub frmMacroBrowser_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
+    Private Sub ListSelector_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
     End Sub
 
-    Private Sub frmMacroBrowser_PreviewKeyDown(sender As Object, e As Input.KeyEventArgs) Handles MyBase.PreviewKeyDown
+    Private Sub ListSelector_PreviewKeyDown(sender As Object, e As Input.KeyEventArgs) Handles MyBase.PreviewKeyDown
         ' Closing without setting DialogResult makes ShowDialog return False.
         If e.Key = Input.Key.Escape Then
             e.Handled = True
@@ -83,7 +83,7 @@ Partial Public Class ListSelector
         Me.Close()
     End Sub
 
-    Private Async Sub frmMacroBrowser_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
+    Private Async Sub ListSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
         m_List.Clear()
         m_VMList.Clear()
         Me.Activate()
