@@ -59,7 +59,7 @@ Public Class MeasurePageViewModelList
                 ' and sorts before "-F12" ("F0012"). Equal keys keep read order.
                 For Each x In From y In List Order By Regex.Replace(y.Id.Replace("-", ""), "[\d]", "") & Regex.Replace(y.Id.Replace("-", ""), "[^\d]", "").PadLeft(4, "0"c) Select y
                     ' Indices 0 to 29 are filled, so store the full page and start a new one.
-                    If r = 30 Then
+                    If r = MeasurePageViewModel.DevicesPerPage Then
                         Me.Add(DeviceVM)
                         r = 0
                         DeviceVM = New MeasurePageViewModel With {.Id = Prj.ID.ToString}
@@ -120,7 +120,7 @@ Public Class MeasurePageViewModelList
 
                 ' Add the ordered devices to the Pages
                 For Each x In From y In List Order By Regex.Replace(y.Id.Replace("-", ""), "[\d]", "") & Regex.Replace(y.Id.Replace("-", ""), "[^\d]", "").PadLeft(4, "0"c) Select y
-                    If r = 30 Then
+                    If r = MeasurePageViewModel.DevicesPerPage Then
                         Me.Add(DeviceVM)
                         r = 0
                         DeviceVM = New MeasurePageViewModel With {.Id = Prj.ID.ToString}
