@@ -43,7 +43,6 @@ Public Class MeasurePageViewModelList
                         If parts.GetUpperBound(0) = 1 Then
                             ' multiprojekt
                             dm = "-" & parts(1)
-                            Dim pr As String = parts(0)
                         Else
                             ' Design
                             dm = parts(0)
