@@ -37,10 +37,6 @@ Partial Public Class InterpreterBase
         For Each Page In Pages
             With Page
                 With Page.Page
-                    Dim PageId As PageUri = .Id
-                    Dim PartStep As Short = CShort(.WSPageSize.X * 0.95)
-                    Dim FirstPoint As New WSPoint(10, 42)
-                    Dim SecondPoint As New WSPoint(1150, 738)
                     ' These are free texts without a parameter id, excluding wire texts, plus the
                     ' texts inside parts.
                     Dim Writings As IEnumerable(Of WSText) = .Children.OfType(Of WSText).Where(Function(x) x.Id = TextParameters.None AndAlso Not TypeOf x Is WSWireText).Concat(.Children.OfType(Of WSPart).SelectMany(Function(q) q.Children.OfType(Of WSText)))
