@@ -137,14 +137,14 @@ Partial Public Class InterpreterBase
                 If Page.Page.Id.ToUInt64 = CurrentPage.Id.ToUInt64 Then
                     ' On the current page the search starts at the current position, so open ends
                     ' to its left are skipped.
-                    PageUri.Point = CType(CurrentPage, WSDataObject).Position
+                    PageUri.Point = CurrentPage.Position
                 End If
                 Dim InputList As List(Of OpenEnd) = (From x In WSPageExtension.GetVerticalOpenEnds(Page.Page) Where x.Position.X >= PageUri.X Order By x.Position.ToLinear).ToList
                 If InputList.Count > 0 Then
                     CadEditorCommands.Goto.Execute(Page.Page.Id, Drawboard)
                     CurrentPage = Drawboard.ViewModel.Page
-                    CType(CurrentPage, WSDataObject).Position = InputList.First.Position
-                    Drawboard.ViewModel.MarkPoint(CType(CurrentPage, WSDataObject).Position)
+                    CurrentPage.Position = InputList.First.Position
+                    Drawboard.ViewModel.MarkPoint(CurrentPage.Position)
                     Exit For
                 End If
             End With
