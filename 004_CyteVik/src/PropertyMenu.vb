@@ -90,7 +90,7 @@ Public Class PropertyMenu
                             ' Mode 4 put on the list; Parent must be a WSPart here.
                             If txt.Value.Length = 0 Then
                                 Dim pt = DirectCast(txt.Parent, WSPart)
-                                If pt.Mode = 4 Then pt.IsListed = True
+                                If pt.Mode = PartMode.Terminal Then pt.IsListed = True
                             End If
                             txt.Value = Answer.Truncate(49)
                         Else
