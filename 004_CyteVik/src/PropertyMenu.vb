@@ -158,13 +158,13 @@ Public Class PropertyMenu
 
             MenuItem = New MenuItem
             MenuItem.DataContext = Part.Id
-            MenuItem.Header = "BMKZ: " & DirectCast(Part.Id, WSText).Value
+            MenuItem.Header = "BMKZ: " & Part.Id.Value
             AddHandler MenuItem.Click, AddressOf Submenu_Clicked
             Items.Add(MenuItem)
 
             MenuItem = New MenuItem
             MenuItem.DataContext = Part.Name
-            MenuItem.Header = "Symbolname: " & DirectCast(Part.Name, WSText).Value
+            MenuItem.Header = "Symbolname: " & Part.Name.Value
             AddHandler MenuItem.Click, AddressOf Submenu_Clicked
             Items.Add(MenuItem)
 
