@@ -104,9 +104,8 @@ Public Class PLCModule
         If WSName = "" Then Return Nothing
         Dim z As WSLib = WSLib.Open(m_Lib)
         If z Is Nothing Then Return Nothing
-        ' The first library part whose name text equals WSName wins. A part whose Name is not a
-        ' WSText makes the cast throw.
-        Dim parts = From x As WSPart In z.Children Where DirectCast(x.Name, WSText).Value = WSName Select x
+        ' The first library part whose name text equals WSName wins.
+        Dim parts = From x As WSPart In z.Children Where x.Name.Value = WSName Select x
         If parts.Any Then
             Return parts.First
         Else
@@ -324,8 +323,8 @@ Public Class PLCModule
             ' PLC config parts that yield no PLC data are left out of the file.
             If plcs Is Nothing Then Continue For
             mNode = xdoc.CreateElement("module")
-            mNode.Attributes.Append(xdoc.CreateAttribute("Name")).Value = DirectCast(p0.Name, WSText).Value
-            mNode.Attributes.Append(xdoc.CreateAttribute("WSName")).Value = DirectCast(p0.Name, WSText).Value
+            mNode.Attributes.Append(xdoc.CreateAttribute("Name")).Value = p0.Name.Value
+            mNode.Attributes.Append(xdoc.CreateAttribute("WSName")).Value = p0.Name.Value
             For Each p1 As PLCData In plcs
                 Dim dNode = xdoc.CreateElement("data")
                 dNode.Attributes.Append(xdoc.CreateAttribute("Name")).Value = p1.Name
