@@ -127,16 +127,16 @@ Public Class PLCModule
         Dim Rel_Sym As WSDataObject.WSPoint
         Dim PLCText = Part.GetPLCText()
         If PLCText Is Nothing Then Return Nothing
-        Dim Bstr As IO.MemoryStream
-        Dim Bints As IO.BinaryWriter
+        Dim Stream As IO.MemoryStream
+        Dim Writer As IO.BinaryWriter
         ' The template is serialized once so that every new text is built from the same bytes.
-        Bstr = New IO.MemoryStream
-        Bints = New IO.BinaryWriter(Bstr)
-        PLCText.WriteSubPart(Bints)
-        Bints.Flush()
-        Dim p() As Byte = Bstr.ToArray
-        Bints.Close()
-        Bstr.Close()
+        Stream = New IO.MemoryStream
+        Writer = New IO.BinaryWriter(Stream)
+        PLCText.WriteSubPart(Writer)
+        Writer.Flush()
+        Dim p() As Byte = Stream.ToArray
+        Writer.Close()
+        Stream.Close()
         ' This is the offset of the template text from the first input pin. It is reused for every
         ' pin, so every address text sits at the same offset from its own pin.
         Rel = PLCText.Position.Relative(dataObjects.First.Position)
@@ -147,13 +147,13 @@ Public Class PLCModule
         Dim sym = Part.GetPLCSym
         Dim sym_array() As Byte = Nothing
         If sym IsNot Nothing Then
-            Bstr = New IO.MemoryStream
-            Bints = New IO.BinaryWriter(Bstr)
-            sym.WriteSubPart(Bints)
-            Bints.Flush()
-            sym_array = Bstr.ToArray
-            Bints.Close()
-            Bstr.Close()
+            Stream = New IO.MemoryStream
+            Writer = New IO.BinaryWriter(Stream)
+            sym.WriteSubPart(Writer)
+            Writer.Flush()
+            sym_array = Stream.ToArray
+            Writer.Close()
+            Stream.Close()
             Rel_Sym = sym.Position.Relative(dataObjects.First.Position)
         End If
         Dim a = Part.GetPLCAdress
