@@ -182,7 +182,7 @@ Public Class PropertyObjectList
 
         For Each itm In Properties
             ' Indexers are skipped because GetValue without an index would fail on them.
-            Dim count = DirectCast(itm, PropertyInfo).GetGetMethod.GetParameters.Length
+            Dim count = itm.GetGetMethod.GetParameters.Length
             If count = 0 Then ret.Add(New PropertyObjectList With {.Name = itm.Name, .SourceList = CommonType, .Info = itm})
         Next
 
