@@ -38,7 +38,7 @@ Public Class PrivaniaDataAdapter
                     'Both the link name and the info start with Term
                     If c.Text.StartsWith("Term") Then
                         'The link definition; find the 3rd value in the form "Term 56280 02 pw"
-                        Dim temp() As String = c.Text.Split(CChar(" "))
+                        Dim temp() As String = c.Text.Split(" "c)
                         ' "Term 56280 02 pw" splits into four words, so temp(2) is "02"; a Term
                         ' line with fewer than three words gives no name, and the name is looked
                         ' for further right instead.
