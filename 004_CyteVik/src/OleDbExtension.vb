@@ -35,7 +35,7 @@ Module OleDbExtension
             Dim tbName = drtable("TABLE_NAME").ToString
             ' Only names ending in "$" once quotes are removed are worksheets, so a quoted name
             ' like 'My Sheet$' is kept.
-            If tbName.Length > 1 AndAlso tbName.ToString.Replace("'", "").EndsWith("$") Then GetExcelTables.Add(tbName)
+            If tbName.Length > 1 AndAlso tbName.Replace("'", "").EndsWith("$") Then GetExcelTables.Add(tbName)
         Next
 
     End Function
