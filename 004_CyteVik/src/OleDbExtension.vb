@@ -85,7 +85,7 @@ Module OleDbExtension
         ' Returns "-" for a bad address or any failure, and "" when the file is missing or the
         ' cell is empty. The connection always uses Excel 8.0 properties, whatever the extension.
         Dim oleDbConnection As OleDbConnection = Nothing
-        Dim seriennummer As String = ""
+        Dim CellValue As String = ""
 
         If (IO.File.Exists(strFile)) Then
             Try
@@ -96,12 +96,12 @@ Module OleDbExtension
                 oleDbConnection.Open()
                 '--SQL CommandText erstellen
                 Dim Command As New OleDbCommand("SELECT * FROM [" & GetExcelTableName(oleDbConnection, sheet) & Cell & ":" & Cell & "]", oleDbConnection)
-                '--Spalseriennummer auslesen
+                '--Zellinhalt auslesen
 
                 For Each reader As IDataRecord In Command.ExecuteReader()
                     ' The range is a single cell, so only the first column of the first row
                     ' matters.
-                    seriennummer = reader(0).ToString
+                    CellValue = reader(0).ToString
                     Exit For
                 Next
             Catch ex As Exception
@@ -114,7 +114,7 @@ Module OleDbExtension
 
         End If
 
-        GetExcelCell = seriennummer
+        GetExcelCell = CellValue
 
     End Function
 
