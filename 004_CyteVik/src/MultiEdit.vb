@@ -13,13 +13,13 @@ Public Class MultiEdit
 	''' </summary>
 	Private m_TextList As Dictionary(Of WSText, String)
 	Private m_ReplaceString As String
-	Private m_StartString As Integer
+	Private m_SelectionStart As Integer
 	
 	Public Sub New(ByVal VM As WSCViewModel, ByVal Box As TextBox)
 		m_VM = VM
 		m_Box = Box
 		m_ReplaceString = m_Box.SelectedText
-		m_StartString = m_Box.SelectionStart
+		m_SelectionStart = m_Box.SelectionStart
 		m_TextList = New Dictionary(Of WSText, String)
 		' Collected once, so the highlighted selection and the stored originals hold the same set.
 		Dim TL() As WSText = GetTextElements().ToArray
@@ -34,7 +34,7 @@ Public Class MultiEdit
 			' The replacement is the text from the selection start up to the caret. For example,
 			' with "AB" selected at index 3, typing "XY" puts the caret at 5, and "AB" becomes
 			' "XY" in each original value.
-			Pair.Key.Value = Pair.Value.Replace(m_ReplaceString, m_Box.Text.Substring(m_StartString, m_Box.CaretIndex - m_StartString))
+			Pair.Key.Value = Pair.Value.Replace(m_ReplaceString, m_Box.Text.Substring(m_SelectionStart, m_Box.CaretIndex - m_SelectionStart))
 		Next
 		m_VM.RedrawHighlights
 	End Sub
