@@ -111,12 +111,12 @@ Public Class PdfFileSource
     Public Overrides Sub SaveToZip(FileName As String)
         ' FileMode.Create overwrites an existing file. WriteTo copies the whole buffer whatever
         ' its Position, and the data comes from m_Directory, not from m_Archive.
-        Dim retval = New IO.FileStream(FileName, FileMode.Create)
+        Dim Target = New IO.FileStream(FileName, FileMode.Create)
         Dim zf As MemoryStream = PdfFileGroupEnumerator.GetStream(Me.m_Directory)
 
-        zf.WriteTo(retval)
+        zf.WriteTo(Target)
 
         zf.Close()
-        retval.Close()
+        Target.Close()
     End Sub
 End Class
