@@ -223,15 +223,15 @@ Public Class PropertyObject
         ElseIf c = 1 Then
             ' A one-argument getter is treated as an indexer. In that case the parent itself is
             ' enumerated and each element is walked.
-            For Each Intens In DirectCast(Obj, IEnumerable)
-                Dim members = (From x In Intens.GetType().GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
+            For Each Element In DirectCast(Obj, IEnumerable)
+                Dim members = (From x In Element.GetType().GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
                 For Each it In members
-                    WalkProperties(list, Intens, it)
+                    WalkProperties(list, Element, it)
                 Next
                 'Cópia das propriedades que são do tipo String para Editabilidade
-                members = (From x In Intens.GetType().GetProperties Where x.PropertyType.Name = "String" Select x)
+                members = (From x In Element.GetType().GetProperties Where x.PropertyType.Name = "String" Select x)
                 For Each it In members
-                    list.Add(New PropertyObject With {.Name = it.Name, .Source = Intens, .Info = it})
+                    list.Add(New PropertyObject With {.Name = it.Name, .Source = Element, .Info = it})
                 Next
             Next
         End If
