@@ -65,12 +65,12 @@ Public Class DataLoader
     Public Shared Function Load(Of T)(ByVal strFile As String) As T
         ' The file resolves under ApplicationPath\Scripting\Data. A rooted strFile replaces that
         ' folder entirely.
-        Dim m_strXMLFullFile As String = IO.Path.Combine(IO.Path.Combine(Config.ApplicationPath, "Scripting\Data"), strFile)
-        If IO.File.Exists(m_strXMLFullFile) Then
+        Dim FullFile As String = IO.Path.Combine(IO.Path.Combine(Config.ApplicationPath, "Scripting\Data"), strFile)
+        If IO.File.Exists(FullFile) Then
             Dim fs As IO.FileStream = Nothing
 
             Try
-                fs = New IO.FileStream(m_strXMLFullFile, IO.FileMode.Open, IO.FileAccess.Read)
+                fs = New IO.FileStream(FullFile, IO.FileMode.Open, IO.FileAccess.Read)
                 Dim sr As New System.Xml.Serialization.XmlSerializer(GetType(T))
                 Dim settings As New System.Xml.XmlReaderSettings()
                 ' DTDs are ignored and no resolver is set, so external references are not fetched.
