@@ -76,8 +76,7 @@ Public Class DataLoader
                 ' DTDs are ignored and no resolver is set, so external references are not fetched.
                 settings.DtdProcessing = System.Xml.DtdProcessing.Ignore
                 settings.XmlResolver = Nothing
-                Dim obj As T = sr.Deserialize(System.Xml.XmlReader.Create(fs, settings))
-                Return obj
+                Return sr.Deserialize(System.Xml.XmlReader.Create(fs, settings))
             Catch ex As Exception
 
                 ' Any read or parse failure returns the default of T, just as a missing file does.
