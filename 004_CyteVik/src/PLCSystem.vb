@@ -5,7 +5,7 @@ Imports System.Xml
 Public Class PLCSystem
 
     ''' <summary>
-    ''' Name des PLCSystems, das dem Enunciate angezeigt wird
+    ''' Name des PLCSystems, das dem Benutzer angezeigt wird
     ''' </summary>
     Public Property Name As String
     ''' <summary>
