@@ -28,17 +28,17 @@ Public Class PageProperties
 
         ' Keys are the labels shown (DisplayMemberPath="Key"). Insertion order is the list order,
         ' so index 0 is the function line.
-        Dim x As New Dictionary(Of String, TextParameters)
-        x.Add("Funktionstext", TextParameters.FunctionLine)
-        x.Add("Zusatztext 1", TextParameters.SubLine1)
-        x.Add("Zusatztext 2", TextParameters.SubLine2)
-        x.Add("Zusatztext 3", TextParameters.SubLine3)
-        x.Add("Zusatztext 4", TextParameters.SubLine4)
-        x.Add("Zusatztext 5", TextParameters.SubLine5)
-        x.Add("Zusatztext 6", TextParameters.SubLine6)
-        x.Add("Zusatztext 7", TextParameters.SubLine7)
-        x.Add("Zusatztext 8", TextParameters.SubLine8)
-        lstTextMode.ItemsSource = x
+        Dim TextModes As New Dictionary(Of String, TextParameters)
+        TextModes.Add("Funktionstext", TextParameters.FunctionLine)
+        TextModes.Add("Zusatztext 1", TextParameters.SubLine1)
+        TextModes.Add("Zusatztext 2", TextParameters.SubLine2)
+        TextModes.Add("Zusatztext 3", TextParameters.SubLine3)
+        TextModes.Add("Zusatztext 4", TextParameters.SubLine4)
+        TextModes.Add("Zusatztext 5", TextParameters.SubLine5)
+        TextModes.Add("Zusatztext 6", TextParameters.SubLine6)
+        TextModes.Add("Zusatztext 7", TextParameters.SubLine7)
+        TextModes.Add("Zusatztext 8", TextParameters.SubLine8)
+        lstTextMode.ItemsSource = TextModes
         lstTextMode.SelectedIndex = 0
         ' Index 1 selects 10 from the list in the XAML.
         lstLineBreak.SelectedIndex = 1
