@@ -37,10 +37,6 @@ Partial Public Class InterpreterBase
         For Each Page In Pages
             With Page
                 With Page.Page
-                    Dim PageId As PageUri = .Id
-                    Dim PartStep As Short = CShort(.WSPageSize.X * 0.95)
-                    Dim FirstPoint As New WSPoint(10, 42)
-                    Dim SecondPoint As New WSPoint(1150, 738)
                     ' These are free texts without a parameter id, excluding wire texts, plus the
                     ' texts inside parts.
                     Dim Writings As IEnumerable(Of WSText) = .Children.OfType(Of WSText).Where(Function(x) x.Id = TextParameters.None AndAlso Not TypeOf x Is WSWireText).Concat(.Children.OfType(Of WSPart).SelectMany(Function(q) q.Children.OfType(Of WSText)))
@@ -141,14 +137,14 @@ Partial Public Class InterpreterBase
                 If Page.Page.Id.ToUInt64 = CurrentPage.Id.ToUInt64 Then
                     ' On the current page the search starts at the current position, so open ends
                     ' to its left are skipped.
-                    PageUri.Point = CType(CurrentPage, WSDataObject).Position
+                    PageUri.Point = CurrentPage.Position
                 End If
                 Dim InputList As List(Of OpenEnd) = (From x In WSPageExtension.GetVerticalOpenEnds(Page.Page) Where x.Position.X >= PageUri.X Order By x.Position.ToLinear).ToList
                 If InputList.Count > 0 Then
                     CadEditorCommands.Goto.Execute(Page.Page.Id, Drawboard)
                     CurrentPage = Drawboard.ViewModel.Page
-                    CType(CurrentPage, WSDataObject).Position = InputList.First.Position
-                    Drawboard.ViewModel.MarkPoint(CType(CurrentPage, WSDataObject).Position)
+                    CurrentPage.Position = InputList.First.Position
+                    Drawboard.ViewModel.MarkPoint(CurrentPage.Position)
                     Exit For
                 End If
             End With

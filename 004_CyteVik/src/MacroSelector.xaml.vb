@@ -41,7 +41,7 @@ Public Class MacroSelector
   Public Sub New()
     InitializeComponent()
 
-    icMacro.Background = WSDataObject.SystemColors(9)
+    icMacro.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
   End Sub
   Public Sub New(MyOwner As Window)
     Me.New()
@@ -97,10 +97,10 @@ Public Class MacroSelector
 
     Return DialogResult
   End Function
-  Private Sub frmMacroBrowser_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+  Private Sub MacroSelector_Closed(sender As Object, e As EventArgs) Handles Me.Closed
 
   End Sub
-  Private Sub frmMacroBrowser_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+  Private Sub MacroSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     Activate()
 
     txtSearch.Focus()
@@ -124,7 +124,7 @@ Public Class MacroSelector
     txtSearch.Focus()
   End Sub
 
-  Private Sub frmMacroBrowser_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
+  Private Sub MacroSelector_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
     If e.Key = Key.Escape Then
       e.Handled = True
       Close()
@@ -166,11 +166,11 @@ Public Class MacroSelector
                            ' Unlike the SQL search, no wildcards are added around the filter, so a
                            ' name matches only as a whole; "%" becomes the Like wildcard "*" and
                            ' both sides are lowercased.
-                           For Each p In [lib].Children.Where(Function(x) DirectCast(x.Name, WSText).Value.ToLower Like (m_NameFilter.Replace("%", "*").ToLower)).Select(Function(x) x)
+                           For Each p In [lib].Children.Where(Function(x) x.Name.Value.ToLower Like (m_NameFilter.Replace("%", "*").ToLower)).Select(Function(x) x)
                              ' Each element gets its own page so its tile previews it alone.
                              Dim pg = WSPage.CreateNew
                              pg.Children.Add(p)
-                             m_List.Add(New Object() {pg, DirectCast(p.Name, WSText).Value})
+                             m_List.Add(New Object() {pg, p.Name.Value})
                            Next
                          End Sub)
 
@@ -178,7 +178,7 @@ Public Class MacroSelector
           ' there.
           For Each row In m_List
             Dim vm = New WSCViewModel()
-            vm.Background = WSDataObject.SystemColors(9)
+            vm.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
             vm.Load(row(0))
             vm.Name = row(1)
 
@@ -195,7 +195,7 @@ Public Class MacroSelector
 
           For Each row In m_List
             Dim vm = New WSCViewModel()
-            vm.Background = WSDataObject.SystemColors(9)
+            vm.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
             vm.Load(row(0))
             vm.Name = row(1)
 

@@ -90,7 +90,7 @@ Public Class PropertyMenu
                             ' Mode 4 put on the list; Parent must be a WSPart here.
                             If txt.Value.Length = 0 Then
                                 Dim pt = DirectCast(txt.Parent, WSPart)
-                                If pt.Mode = 4 Then pt.IsListed = True
+                                If pt.Mode = PartMode.Terminal Then pt.IsListed = True
                             End If
                             txt.Value = Answer.Truncate(49)
                         Else
@@ -158,13 +158,13 @@ Public Class PropertyMenu
 
             MenuItem = New MenuItem
             MenuItem.DataContext = Part.Id
-            MenuItem.Header = "BMKZ: " & DirectCast(Part.Id, WSText).Value
+            MenuItem.Header = "BMKZ: " & Part.Id.Value
             AddHandler MenuItem.Click, AddressOf Submenu_Clicked
             Items.Add(MenuItem)
 
             MenuItem = New MenuItem
             MenuItem.DataContext = Part.Name
-            MenuItem.Header = "Symbolname: " & DirectCast(Part.Name, WSText).Value
+            MenuItem.Header = "Symbolname: " & Part.Name.Value
             AddHandler MenuItem.Click, AddressOf Submenu_Clicked
             Items.Add(MenuItem)
 
