@@ -59,7 +59,7 @@ Public Class XLCableAdapter
         Dim dtTables As DataTable = DB.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
         For Each row As DataRow In dtTables.Rows
             Dim name As String = CStr(row("TABLE_NAME"))
-            If name.Length > 1 AndAlso name.ToString().Replace("'", "").EndsWith("$") Then
+            If name.Length > 1 AndAlso name.Replace("'", "").EndsWith("$") Then
                 tables.Add(name)
             End If
         Next
