@@ -172,10 +172,10 @@ Public Class XLProjectData
             Dim lp = New List(Of TableRow)
             lp.AddRange(newlist.Where(Function(x) x.Parent Is p.Parent).Select(Function(x) x))
 
-            Dim nr = SavePartList(CType(p.Parent, Project), lp)
+            Dim nr = SavePartList(p.Parent, lp)
             If nr = -1 Then
                 fehler = True
-                fProjects.Add(CType(p.Parent, Project))
+                fProjects.Add(p.Parent)
             Else
                 cnt += nr
             End If
