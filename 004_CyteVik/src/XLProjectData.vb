@@ -115,8 +115,7 @@ Public Class XLProjectData
                 cmd.Parameters.AddWithValue("@Param3", cr.Param3)
                 cmd.Parameters.AddWithValue("@Param4", cr.Param4)
 
-                Dim nr = cmd.ExecuteNonQuery()
-                cnt += nr
+                cnt += cmd.ExecuteNonQuery()
                 ' Each row is cleared right after its own update. If a later row fails, the
                 ' earlier ones stay cleared while the function returns -1.
                 cr.Dirty = False
