@@ -273,14 +273,14 @@ Public Class XLProjectData
 #Region "Helper"
     Private Shared Function GetPLCConnection(Project As Project, WriteEnabled As Boolean) As OleDbConnection
 
-        Dim dir = GetExcelFile(Project.Id)
-        If dir Is Nothing Then Return Nothing
-        If IO.File.Exists(dir) = False Then Return Nothing
+        Dim xlPath = GetExcelFile(Project.Id)
+        If xlPath Is Nothing Then Return Nothing
+        If IO.File.Exists(xlPath) = False Then Return Nothing
 
         If WriteEnabled = True Then
-            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + dir + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=false""")
+            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + xlPath + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=false""")
         Else
-            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + dir + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=true""")
+            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + xlPath + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=true""")
         End If
 
     End Function
