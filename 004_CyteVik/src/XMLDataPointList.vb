@@ -74,7 +74,7 @@ Public Class XMLDataPointList
     ''' </summary>
     Private Shared Function GetExcelTableFromClipboard() As String(,)
         'Determine if it's a table cells that are copied from excel, "XML Spreadsheet" format
-        Dim stream As System.IO.MemoryStream = CType(CType(System.Windows.Clipboard.GetDataObject(), System.Windows.DataObject).GetData("XML Spreadsheet"), System.IO.MemoryStream)
+        Dim stream As System.IO.MemoryStream = CType(System.Windows.Clipboard.GetDataObject().GetData("XML Spreadsheet"), System.IO.MemoryStream)
         If stream IsNot Nothing Then 'yes
             ' XElement.Load reads the stream to its end, so the last byte of the clipboard data is
             ' dropped before parsing.
