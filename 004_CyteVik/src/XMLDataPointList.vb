@@ -80,11 +80,11 @@ Public Class XMLDataPointList
             ' dropped before parsing.
             stream.SetLength(stream.Length - 1)
             Dim ns As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
-            Dim XmlDocument As XElement = XElement.Load(stream)
+            Dim Workbook As XElement = XElement.Load(stream)
             stream.Close()
 
             'Find the first table
-            Dim Table As XElement = XmlDocument.Descendants(ns + "Table").First()
+            Dim Table As XElement = Workbook.Descendants(ns + "Table").First()
             Dim columnCount As Integer = Integer.Parse(Table.Attribute(ns + "ExpandedColumnCount").Value)
             Dim rowCount As Integer = Integer.Parse(Table.Attribute(ns + "ExpandedRowCount").Value)
             ' The table is sized from the declared expanded counts, not from the rows actually
