@@ -28,11 +28,11 @@ Public Class Selector(Of T)
         m_Options = Options
         If Data IsNot Nothing Then
             ' Drains the enumerator once into a list so the items can be enumerated again.
-            Dim myL As New List(Of T)
+            Dim ItemList As New List(Of T)
             While Data.MoveNext
-                myL.Add(Data.Current)
+                ItemList.Add(Data.Current)
             End While
-            m_List = myL
+            m_List = ItemList
         Else
             ' With no data the dialog is not shown, and the unset DialogResult, Nothing, is
             ' returned.
