@@ -17,7 +17,7 @@ Partial Public Class frmCable
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
 
-        ' Position des Fensters oben rechts
+        ' Position des Fensters unten rechts
         Me.Left = System.Windows.SystemParameters.WorkArea.Width - Me.Width
         Me.Top = System.Windows.SystemParameters.WorkArea.Height - Me.Height
 
@@ -158,7 +158,7 @@ Partial Public Class frmCable
     Private Sub Import(ByVal strFile As String)
 
         m_Adapter.Load(strFile)                                                       ' Import aller Kabel
-        m_Adapter.SaveToDataBase(m_Project)                                           ' Speichern der PLC-Daten in DB
+        m_Adapter.SaveToDataBase(m_Project)                                           ' Speichern der Kabel in DB
 
     End Sub
 
