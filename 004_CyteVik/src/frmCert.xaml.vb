@@ -73,7 +73,7 @@ Class frmCert
     End Sub
 
     Private Function IsDragging(ByVal dragStartPoint As Point, ByVal e As MouseEventArgs) As Boolean
-        Dim diff As Point = CType(e.GetPosition(Nothing) - dragStartPoint, Point)
+        Dim diff As Vector = e.GetPosition(Nothing) - dragStartPoint
         ' A drag starts only while the left button is held and the mouse has moved past the system
         ' threshold on either axis.
         Return e.LeftButton = MouseButtonState.Pressed And (Math.Abs(diff.X) > SystemParameters.MinimumHorizontalDragDistance Or Math.Abs(diff.Y) > SystemParameters.MinimumVerticalDragDistance)
