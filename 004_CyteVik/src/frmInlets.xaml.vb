@@ -45,7 +45,7 @@ Public Class frmInlets
 
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
 
-        Preview.Background = WSDataObject.SystemColors(9)
+        Preview.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
         ' Code and XAML must share the resource instance, which only exists after
         ' InitializeComponent.
         inlet = CType(Me.Resources("tvm"), InletViewModel)
