@@ -188,7 +188,7 @@ Namespace MultiPage
                     If Not mcr Is Nothing Then
                         Dim vm As New WSCViewModel
 
-                        vm.Background = WSDataObject.SystemColors(9)
+                        vm.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background)
                         vm.Load(mcr.Page)
                         Preview.DataContext = vm
                     Else
