@@ -107,9 +107,7 @@ Namespace MultiPage
                 Dim m = Prop.GetGetMethod
 
 
-                Dim parlen As Int32 = m.GetParameters.Length
-
-                If parlen = 0 Then
+                If m.GetParameters.Length = 0 Then
                     lstData.Add(New PropertyObject() With {.Name = Prop.Name, .Source = Obj, .Info = Prop})
                 End If
 
