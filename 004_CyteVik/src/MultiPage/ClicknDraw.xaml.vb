@@ -212,10 +212,9 @@ Namespace MultiPage
         Private Sub lstPageTools_PreviewMouseMove(sender As Object, e As MouseEventArgs) Handles lstPageTools.PreviewMouseMove, lstResTools.PreviewMouseMove
             If IsDragging(dragStartPoint, e) And TypeOf e.OriginalSource Is TextBlock AndAlso TypeOf CType(e.OriginalSource, TextBlock).DataContext Is ResItem Then
                 Dim currentItem = CType(CType(e.OriginalSource, TextBlock).DataContext, ResItem)
-                Dim TypeName = currentItem.Key
                 ' The list key must be a type name in the CyteVik.MultiPage namespace with a
                 ' public parameterless constructor.
-                Dim obj = Activator.CreateInstance(Type.GetType("CyteVik.MultiPage." & TypeName))
+                Dim obj = Activator.CreateInstance(Type.GetType("CyteVik.MultiPage." & currentItem.Key))
 
                 If obj IsNot Nothing Then
                     DragDrop.DoDragDrop(sender, New DataObject("MultiPage", obj), DragDropEffects.Copy)
