@@ -196,7 +196,6 @@ Public Class frmMail
     End Sub
 
     Private Sub treeMnuOpen_Click(sender As Object, e As RoutedEventArgs) Handles treeMnuOpen.Click
-        Dim Tree = Me.Tree
         Dim itm As TreeViewItem = Tree.SelectedItem
 
         If TypeOf (itm.Tag) Is MsgReader.Outlook.Storage.Message Then
@@ -237,7 +236,6 @@ Public Class frmMail
     End Sub
 
     Private Sub treeMnuSave_Click(sender As Object, e As RoutedEventArgs) Handles treeMnuSave.Click
-        Dim Tree = Me.Tree
         Dim itm As TreeViewItem = Tree.SelectedItem
 
         If TypeOf (itm.Tag) Is MsgReader.Outlook.Storage.Attachment Then
