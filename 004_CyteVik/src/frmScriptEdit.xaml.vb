@@ -25,8 +25,8 @@ Partial Public Class frmScriptEdit
         InitializeComponent()
         ' The text list is the content of this tooltip, so it is visible only while the tooltip is
         ' open. Mouse-up opens it.
-        Dim UITextTip As ResourceDictionary = [Application].LoadComponent(New Uri("/CyteVik;component/UI/UserInputDic.xaml", System.UriKind.Relative))
-        Preview.Resources = UITextTip
+        Dim TipResources As ResourceDictionary = [Application].LoadComponent(New Uri("/CyteVik;component/UI/UserInputDic.xaml", System.UriKind.Relative))
+        Preview.Resources = TipResources
         Dim TipToDisplay As ToolTip = Preview.Resources("UITextTip")
         Preview.ToolTip = TipToDisplay
         m_TTList = TipToDisplay.Content
