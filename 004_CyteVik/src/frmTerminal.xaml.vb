@@ -102,10 +102,10 @@ Public Class frmTerminal
     End Sub
 
     Private Sub DrawCanvas(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-        Dim newChildren As IList = Me.Preview.Children
+        Dim PreviewChildren As IList = Me.Preview.Children
         ' Every property change clears the preview and redraws it in full.
-        newChildren.Clear()
-        DirectCast(sender, TerminalViewModel).RenderTo(newChildren)
+        PreviewChildren.Clear()
+        DirectCast(sender, TerminalViewModel).RenderTo(PreviewChildren)
     End Sub
 
     Private Sub btnCreate_Click(sender As Object, e As RoutedEventArgs) Handles btnCreate.Click
