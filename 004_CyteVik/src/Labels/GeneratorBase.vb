@@ -50,8 +50,8 @@ Namespace Labels
         ''' </summary>
         Protected Sub LoadTextsFromPage(Source As IEnumerable(Of WSDataObject.ISelectable), Project As Project)
             m_Labels.Clear()
-            For Each Column In Source.OfType(Of WSText).Where(Function(x) Not String.IsNullOrWhiteSpace(x.Value)).GroupBy(Function(x) CType(x, WSDataObject).AbsolutePosition.X).OrderBy(Function(g) g.Key)
-                AddLabel(Column.OrderBy(Function(x) CType(x, WSDataObject).AbsolutePosition.Y).Select(Function(x) x.Value).ToList, 1)
+            For Each Column In Source.OfType(Of WSText).Where(Function(x) Not String.IsNullOrWhiteSpace(x.Value)).GroupBy(Function(x) x.AbsolutePosition.X).OrderBy(Function(g) g.Key)
+                AddLabel(Column.OrderBy(Function(x) x.AbsolutePosition.Y).Select(Function(x) x.Value).ToList, 1)
             Next
         End Sub
 
@@ -64,7 +64,7 @@ Namespace Labels
             For Each Part In Source.OfType(Of WSPart).OrderBy(Function(x) CType(x, WSDataObject).Position.ToLinear)
                 Dim Texts As New List(Of String)
                 Dim Main = Part.GetTextParameter(WSDataObject.TextParameters.FunText)
-                Texts.Add(If(Main IsNot Nothing AndAlso Main.Value <> "", Main.Value, CType(Part.Id, WSText).Value))
+                Texts.Add(If(Main IsNot Nothing AndAlso Main.Value <> "", Main.Value, Part.Id.Value))
                 For Each p In {WSDataObject.TextParameters.ExtText1, WSDataObject.TextParameters.ExtText2, WSDataObject.TextParameters.ExtText3, WSDataObject.TextParameters.ExtText4}
                     Dim t = Part.GetTextParameter(p)
                     If t IsNot Nothing AndAlso Not String.IsNullOrEmpty(t.Value) Then Texts.Add(t.Value)
