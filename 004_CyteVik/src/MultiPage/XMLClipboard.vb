@@ -17,7 +17,7 @@ Public Class XMLClipboard
     Name = "Excel Zwischenablage"
     m_Adapter = XMLDataPointList.CreateFromClipboard("Data")
     If Not m_Adapter Is Nothing Then
-      m_Enumerator = CType(m_Adapter.GetEnumerator(), IEnumerator)
+      m_Enumerator = m_Adapter.GetEnumerator()
     End If
   End Sub
 
