@@ -150,7 +150,7 @@ Partial Public Class PLCConnector
                                         ' the replacement's transfer pin on the old symbol's pin.
                                         ' Without a transfer pin on either part nothing is
                                         ' swapped.
-                                        Dim distance = (CType(transferPin.First, WSDataObject)).AbsolutePosition.Relative((CType(transferPin2.First, WSDataObject)).AbsolutePosition)
+                                        Dim distance = transferPin.First.AbsolutePosition.Relative(transferPin2.First.AbsolutePosition)
                                         part.Move(distance)
                                         ' Replaces the old part at the same index, keeping the
                                         ' page's child order.
@@ -186,7 +186,7 @@ Partial Public Class PLCConnector
                             Dim part = plc.First.Part
                             Dim transferPin2 = part.Pins.Where(Function(x) x.Mode = WSPin.PinMode.Transfer)
                             If transferPin2.Any Then
-                                Dim distance = (CType(transferPin.First, WSDataObject)).AbsolutePosition.Relative((CType(transferPin2.First, WSDataObject)).AbsolutePosition)
+                                Dim distance = transferPin.First.AbsolutePosition.Relative(transferPin2.First.AbsolutePosition)
                                 part.Move(distance)
                                 m_Enumerator.Current.Children(m_Enumerator.Current.Children.IndexOf(m_PartEnumerator.Current.Part)) = plc.First.Part
                                 m_PartEnumerator.ReplaceCurrent(plc.First)
@@ -351,7 +351,7 @@ Partial Public Class PLCConnector
     Private Sub FillUI()
         ' Reloads the whole page, then draws the current symbol's highlight on top.
         view.Load(m_Enumerator.Current)
-        Dim subElements = (CType(m_PartEnumerator.Current.Part, WSDataObject)).Highlight
+        Dim subElements = m_PartEnumerator.Current.Part.Highlight
         If subElements IsNot Nothing Then
             For Each subElement In subElements
                 view.Content.Children.Add(subElement)
