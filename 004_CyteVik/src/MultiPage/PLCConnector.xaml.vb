@@ -329,12 +329,12 @@ Partial Public Class PLCConnector
                 btnUndo.IsEnabled = m_Action.Any
 
             Case UserAction.Add
-                Dim Part = m_RowResult.Last()
-                Part.BLATT = Nothing
-                Part.XPFAD = Nothing
-                Part.ISTDA = False
-                m_RowResult.Remove(Part)
-                m_Rows.Add(Part)
+                Dim Row = m_RowResult.Last()
+                Row.BLATT = Nothing
+                Row.XPFAD = Nothing
+                Row.ISTDA = False
+                m_RowResult.Remove(Row)
+                m_Rows.Add(Row)
 
                 m_Action.Remove(m_Action.Last)
                 btnUndo.IsEnabled = m_Action.Any
