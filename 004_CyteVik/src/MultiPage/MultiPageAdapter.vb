@@ -159,18 +159,18 @@ Namespace MultiPage
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKeyInvKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ProjectID) AndAlso
-                                                               CType(CType(x, WSPart).Id, WSText).Value.Length > 0 AndAlso
-                                                               Not CType(CType(x, WSPart).Id, WSText).Value.Contains("<%")).OrderBy(Function(y As WSPart) y.Position.ToLinear).GroupBy(Function(z As WSPart) CType(z.Id, WSText).Value)
+                                                               CType(x, WSPart).Id.Value.Length > 0 AndAlso
+                                                               Not CType(x, WSPart).Id.Value.Contains("<%")).OrderBy(Function(y As WSPart) y.Position.ToLinear).GroupBy(Function(z As WSPart) z.Id.Value)
 
                         Dim Prt1 As WSPart = CType(GrouId.First, WSPart)
                         If CheckIDLock(GrouId) Then
-                            LockedList.Add(CType(Prt1.Id, WSText).Value)
+                            LockedList.Add(Prt1.Id.Value)
                         Else
                             ' Text before the first dash is kept; after it, only characters other
                             ' than digits and lower-case letters remain. Example: "K1-A3b" with
                             ' Idx 1 becomes "K1-00A1". Without a dash the prefix is empty, so the
                             ' result starts with "-".
-                            Dim M = CType(Prt1.Id, WSText).Value.Split("-"c)
+                            Dim M = Prt1.Id.Value.Split("-"c)
                             Dim ID As String
                             Dim Extensions As String
                             If M.Length = 1 Then
@@ -186,7 +186,7 @@ Namespace MultiPage
                                 Dim NewID As String = ID + "-00" + Extensions + Idx.ToString
                                 If Not UsedList.Contains(NewID) Then
                                     UsedList.Add(NewID)
-                                    Dim CurID As String = CType(Prt1.Id, WSText).Value
+                                    Dim CurID As String = Prt1.Id.Value
                                     ' ProjectID parts are renamed on their own page only; other
                                     ' modes on every page, so references across pages follow the
                                     ' new name.
@@ -219,19 +219,19 @@ Namespace MultiPage
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKeyInvKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ProjectID) AndAlso
-                                                               CType(CType(x, WSPart).Id, WSText).Value.Length > 0).OrderBy(Function(y As WSPart) y.Position.ToLinear).GroupBy(Function(z As WSPart) CType(z.Id, WSText).Value)
+                                                               CType(x, WSPart).Id.Value.Length > 0).OrderBy(Function(y As WSPart) y.Position.ToLinear).GroupBy(Function(z As WSPart) z.Id.Value)
 
                         Dim Prt1 As WSPart = CType(GrouId.First, WSPart)
                         ' A lock-tagged ID is not renamed. With RemoveLockTags, everything up to
                         ' and including the first ">" is cut off; without a ">" the value stays as
                         ' it is.
-                        If CType(Prt1.Id, WSText).Value.Contains("<%") Then
+                        If Prt1.Id.Value.Contains("<%") Then
                             If RemoveLockTags Then
-                                CType(Prt1.Id, WSText).Value = CType(Prt1.Id, WSText).Value.Substring(CType(Prt1.Id, WSText).Value.IndexOf(">"c) + 1)
+                                Prt1.Id.Value = Prt1.Id.Value.Substring(Prt1.Id.Value.IndexOf(">"c) + 1)
                             End If
                         Else
                             If Not CheckIDLock(GrouId) Then
-                                Dim M = CType(Prt1.Id, WSText).Value.Split("-"c)
+                                Dim M = Prt1.Id.Value.Split("-"c)
                                 Dim ID As String
                                 Dim Extensions As String
                                 If M.Length = 1 Then
@@ -248,7 +248,7 @@ Namespace MultiPage
                                     Dim NewID As String = ID + "-" + BaseID + Extensions + Idx.ToString
                                     If Not UsedList.Contains(NewID) Then
                                         UsedList.Add(NewID)
-                                        Dim CurID As String = CType(Prt1.Id, WSText).Value
+                                        Dim CurID As String = Prt1.Id.Value
                                         For Each Page2 In Pages
                                             Page2.ChangeId(CurID, NewID)
                                         Next
