@@ -154,7 +154,7 @@ Namespace MultiPage
                     ' Parts with an empty ID or a "<%" lock tag are skipped. Ordering by position
                     ' before grouping numbers the IDs in layout order, and each group holds all
                     ' parts sharing one ID.
-                    For Each GrouId In Page.Children.Where(Function(x) TypeOf x Is WSPart AndAlso
+                    For Each IdGroup In Page.Children.Where(Function(x) TypeOf x Is WSPart AndAlso
                                                                (CType(x, WSPart).Mode = WSDataObject.PartMode.Value OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKeyInvKey OrElse
@@ -162,8 +162,8 @@ Namespace MultiPage
                                                                CType(x, WSPart).Id.Value.Length > 0 AndAlso
                                                                Not CType(x, WSPart).Id.Value.Contains("<%")).OrderBy(Function(y As WSPart) y.Position.ToLinear).GroupBy(Function(z As WSPart) z.Id.Value)
 
-                        Dim Prt1 As WSPart = CType(GrouId.First, WSPart)
-                        If CheckIDLock(GrouId) Then
+                        Dim Prt1 As WSPart = CType(IdGroup.First, WSPart)
+                        If CheckIDLock(IdGroup) Then
                             LockedList.Add(Prt1.Id.Value)
                         Else
                             ' Text before the first dash is kept; after it, only characters other
@@ -214,14 +214,14 @@ Namespace MultiPage
                     Dim CurEx As WSDataObject.PageUri = Page.Id
                     Dim BaseID As String = CurEx.GetPageId
 
-                    For Each GrouId In Page.Children.Where(Function(x) TypeOf x Is WSPart AndAlso
+                    For Each IdGroup In Page.Children.Where(Function(x) TypeOf x Is WSPart AndAlso
                                                                (CType(x, WSPart).Mode = WSDataObject.PartMode.Value OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ValueKeyInvKey OrElse
                                                                 CType(x, WSPart).Mode = WSDataObject.PartMode.ProjectID) AndAlso
                                                                CType(x, WSPart).Id.Value.Length > 0).OrderBy(Function(y As WSPart) y.Position.ToLinear).GroupBy(Function(z As WSPart) z.Id.Value)
 
-                        Dim Prt1 As WSPart = CType(GrouId.First, WSPart)
+                        Dim Prt1 As WSPart = CType(IdGroup.First, WSPart)
                         ' A lock-tagged ID is not renamed. With RemoveLockTags, everything up to
                         ' and including the first ">" is cut off; without a ">" the value stays as
                         ' it is.
@@ -230,7 +230,7 @@ Namespace MultiPage
                                 Prt1.Id.Value = Prt1.Id.Value.Substring(Prt1.Id.Value.IndexOf(">"c) + 1)
                             End If
                         Else
-                            If Not CheckIDLock(GrouId) Then
+                            If Not CheckIDLock(IdGroup) Then
                                 Dim M = Prt1.Id.Value.Split("-"c)
                                 Dim ID As String
                                 Dim Extensions As String
