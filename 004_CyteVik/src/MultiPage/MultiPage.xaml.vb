@@ -28,7 +28,7 @@ Partial Public Class PagePreview
         If List Is Nothing Then Return False
 
         '
-        '-- Seiten kopieren
+        '-- Seiten übernehmen
         '
         m_List = List
         ' One view model per page, in the same order as the list.
