@@ -182,7 +182,7 @@ Public Class DB
 
     Public Shared Function GenerateTerminals(lstGroups As System.Windows.Controls.ComboBox, AOKFilter As String, list As TerminalViewModel.TerminalSet) As frmVisual
         Dim SQL As SQLiteConnection = Provider.GetConnection
-        Dim frmDel As frmVisual
+        Dim Overview As frmVisual
         SQL.Open()
         Dim SQLCmd As SQLiteCommand = Provider.GetGenerateTerminalsCommand(SQL)
         SQLCmd.Parameters(0).Value = MaterialState.Filter_Terminal
@@ -197,10 +197,10 @@ Public Class DB
         Dim SQLReader As SQLiteDataReader = SQLCmd.ExecuteReader
         ' frmVisual consumes the reader here. The reader is closed right after, so it must not be
         ' kept for later use.
-        frmDel = New frmVisual(list, SQLReader)
+        Overview = New frmVisual(list, SQLReader)
         SQLReader.Close()
         SQL.Close()
-        Return frmDel
+        Return Overview
     End Function
 
     '# DataBase
