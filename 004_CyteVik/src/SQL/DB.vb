@@ -210,13 +210,13 @@ Public Class DB
 
             Try
 
-                Dim F As SQLiteConnection = Provider.GetConnection(strFile) : F.Open()
-                Dim C As SQLiteConnection = Provider.GetConnection : C.Open()
+                Dim Source As SQLiteConnection = Provider.GetConnection(strFile) : Source.Open()
+                Dim Target As SQLiteConnection = Provider.GetConnection : Target.Open()
                 ' The transaction is on the target only, and the source is only read. A failure
                 ' before Commit leaves no imported row committed.
-                Dim SQLTA As SQLiteTransaction = C.BeginTransaction
-                Dim SQLImport As SQLiteCommand = Provider.GetImport1Command(C) : SQLImport.Transaction = SQLTA
-                Dim SQLReader As SQLiteDataReader = Provider.GetExport1Command(F).ExecuteReader
+                Dim SQLTA As SQLiteTransaction = Target.BeginTransaction
+                Dim SQLImport As SQLiteCommand = Provider.GetImport1Command(Target) : SQLImport.Transaction = SQLTA
+                Dim SQLReader As SQLiteDataReader = Provider.GetExport1Command(Source).ExecuteReader
                 While SQLReader.Read
 
                     ' Id (column 0) is not copied, so the target assigns new ids. Rows are
@@ -229,8 +229,8 @@ Public Class DB
                 End While
                 SQLReader.Close()
 
-                SQLImport = Provider.GetImport2Command(C) : SQLImport.Transaction = SQLTA
-                SQLReader = Provider.GetExport2Command(F).ExecuteReader
+                SQLImport = Provider.GetImport2Command(Target) : SQLImport.Transaction = SQLTA
+                SQLReader = Provider.GetExport2Command(Source).ExecuteReader
                 While SQLReader.Read
 
                     SQLImport.Parameters(0).Value = SQLReader(1)
@@ -241,8 +241,8 @@ Public Class DB
                 End While
                 SQLTA.Commit()
                 SQLReader.Close()
-                F.Close()
-                C.Close()
+                Source.Close()
+                Target.Close()
 
             Catch ex As Exception
                 ' Any error, including an unreadable source file, is reported only as False.
