@@ -115,8 +115,7 @@ Public Class XLProjectData
                 cmd.Parameters.AddWithValue("@Param3", cr.Param3)
                 cmd.Parameters.AddWithValue("@Param4", cr.Param4)
 
-                Dim nr = cmd.ExecuteNonQuery()
-                cnt += nr
+                cnt += cmd.ExecuteNonQuery()
                 ' Each row is cleared right after its own update. If a later row fails, the
                 ' earlier ones stay cleared while the function returns -1.
                 cr.Dirty = False
@@ -172,10 +171,10 @@ Public Class XLProjectData
             Dim lp = New List(Of TableRow)
             lp.AddRange(newlist.Where(Function(x) x.Parent Is p.Parent).Select(Function(x) x))
 
-            Dim nr = SavePartList(CType(p.Parent, Project), lp)
+            Dim nr = SavePartList(p.Parent, lp)
             If nr = -1 Then
                 fehler = True
-                fProjects.Add(CType(p.Parent, Project))
+                fProjects.Add(p.Parent)
             Else
                 cnt += nr
             End If
@@ -274,14 +273,14 @@ Public Class XLProjectData
 #Region "Helper"
     Private Shared Function GetPLCConnection(Project As Project, WriteEnabled As Boolean) As OleDbConnection
 
-        Dim dir = GetExcelFile(Project.Id)
-        If dir Is Nothing Then Return Nothing
-        If IO.File.Exists(dir) = False Then Return Nothing
+        Dim xlPath = GetExcelFile(Project.Id)
+        If xlPath Is Nothing Then Return Nothing
+        If IO.File.Exists(xlPath) = False Then Return Nothing
 
         If WriteEnabled = True Then
-            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + dir + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=false""")
+            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + xlPath + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=false""")
         Else
-            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + dir + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=true""")
+            Return New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + xlPath + ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=true""")
         End If
 
     End Function

@@ -74,17 +74,17 @@ Public Class XMLDataPointList
     ''' </summary>
     Private Shared Function GetExcelTableFromClipboard() As String(,)
         'Determine if it's a table cells that are copied from excel, "XML Spreadsheet" format
-        Dim stream As System.IO.MemoryStream = CType(CType(System.Windows.Clipboard.GetDataObject(), System.Windows.DataObject).GetData("XML Spreadsheet"), System.IO.MemoryStream)
+        Dim stream As System.IO.MemoryStream = CType(System.Windows.Clipboard.GetDataObject().GetData("XML Spreadsheet"), System.IO.MemoryStream)
         If stream IsNot Nothing Then 'yes
             ' XElement.Load reads the stream to its end, so the last byte of the clipboard data is
             ' dropped before parsing.
             stream.SetLength(stream.Length - 1)
             Dim ns As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
-            Dim XmlDocument As XElement = XElement.Load(stream)
+            Dim Workbook As XElement = XElement.Load(stream)
             stream.Close()
 
             'Find the first table
-            Dim Table As XElement = XmlDocument.Descendants(ns + "Table").First()
+            Dim Table As XElement = Workbook.Descendants(ns + "Table").First()
             Dim columnCount As Integer = Integer.Parse(Table.Attribute(ns + "ExpandedColumnCount").Value)
             Dim rowCount As Integer = Integer.Parse(Table.Attribute(ns + "ExpandedRowCount").Value)
             ' The table is sized from the declared expanded counts, not from the rows actually

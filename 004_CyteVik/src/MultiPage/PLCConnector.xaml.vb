@@ -150,7 +150,7 @@ Partial Public Class PLCConnector
                                         ' the replacement's transfer pin on the old symbol's pin.
                                         ' Without a transfer pin on either part nothing is
                                         ' swapped.
-                                        Dim distance = (CType(transferPin.First, WSDataObject)).AbsolutePosition.Relative((CType(transferPin2.First, WSDataObject)).AbsolutePosition)
+                                        Dim distance = transferPin.First.AbsolutePosition.Relative(transferPin2.First.AbsolutePosition)
                                         part.Move(distance)
                                         ' Replaces the old part at the same index, keeping the
                                         ' page's child order.
@@ -186,7 +186,7 @@ Partial Public Class PLCConnector
                             Dim part = plc.First.Part
                             Dim transferPin2 = part.Pins.Where(Function(x) x.Mode = WSPin.PinMode.Transfer)
                             If transferPin2.Any Then
-                                Dim distance = (CType(transferPin.First, WSDataObject)).AbsolutePosition.Relative((CType(transferPin2.First, WSDataObject)).AbsolutePosition)
+                                Dim distance = transferPin.First.AbsolutePosition.Relative(transferPin2.First.AbsolutePosition)
                                 part.Move(distance)
                                 m_Enumerator.Current.Children(m_Enumerator.Current.Children.IndexOf(m_PartEnumerator.Current.Part)) = plc.First.Part
                                 m_PartEnumerator.ReplaceCurrent(plc.First)
@@ -329,12 +329,12 @@ Partial Public Class PLCConnector
                 btnUndo.IsEnabled = m_Action.Any
 
             Case UserAction.Add
-                Dim Part = m_RowResult.Last()
-                Part.BLATT = Nothing
-                Part.XPFAD = Nothing
-                Part.ISTDA = False
-                m_RowResult.Remove(Part)
-                m_Rows.Add(Part)
+                Dim Row = m_RowResult.Last()
+                Row.BLATT = Nothing
+                Row.XPFAD = Nothing
+                Row.ISTDA = False
+                m_RowResult.Remove(Row)
+                m_Rows.Add(Row)
 
                 m_Action.Remove(m_Action.Last)
                 btnUndo.IsEnabled = m_Action.Any
@@ -351,7 +351,7 @@ Partial Public Class PLCConnector
     Private Sub FillUI()
         ' Reloads the whole page, then draws the current symbol's highlight on top.
         view.Load(m_Enumerator.Current)
-        Dim subElements = (CType(m_PartEnumerator.Current.Part, WSDataObject)).Highlight
+        Dim subElements = m_PartEnumerator.Current.Part.Highlight
         If subElements IsNot Nothing Then
             For Each subElement In subElements
                 view.Content.Children.Add(subElement)
