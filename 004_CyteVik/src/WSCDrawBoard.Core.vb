@@ -56,7 +56,7 @@ Partial Public Class WSCDrawBoard
     Public Sub New()
         Focusable = True
         ClipToBounds = True
-        m_VM = New WSCViewModel With {.Background = WSDataObject.SystemColors(9)}
+        m_VM = New WSCViewModel With {.Background = WSDataObject.SystemColors(ColorType.Background)}
         m_MemCopy = New UndoList
         m_SmartScreen = New WSSmartScreen(Me)
 
@@ -469,7 +469,7 @@ Partial Public Class WSCDrawBoard
         If Copy IsNot Nothing AndAlso Index >= 0 AndAlso Index < Copy.Children.Count Then
             Copy.Name = m_VM.Page.Name
             Copy.Id = m_VM.Page.Id
-            Dim View As New WSCViewModel With {.Background = WSDataObject.SystemColors(9)}
+            Dim View As New WSCViewModel With {.Background = WSDataObject.SystemColors(ColorType.Background)}
             View.Load(Copy)
             View.SetViewPort(Copy.Children(Index), 100)
             View.SetSelection(Copy.Children.Skip(Index).Take(1).OfType(Of ISelectable))

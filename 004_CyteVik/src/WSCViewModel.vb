@@ -37,7 +37,7 @@ Public Class WSCViewModel
     Public Event Rendered As EventHandler
 
     Public Sub New()
-        m_Content.Background = WSDataObject.SystemColors(9)
+        m_Content.Background = WSDataObject.SystemColors(ColorType.Background)
         m_Content.ClipToBounds = True
     End Sub
 

@@ -20,7 +20,7 @@ Public Class WSPartToWSCViewModelByParentConverter
             Dim obj = CType(value, WSPart)
             ' The part's parent must be a WSPage; any other parent type makes this cast throw.
             Dim page = CType(obj.Parent, WSPage)
-            Dim res = New WSCViewModel() With {.Background = WSDataObject.SystemColors(9), .ShowInvisible = ShowInvisible}
+            Dim res = New WSCViewModel() With {.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background), .ShowInvisible = ShowInvisible}
             ' The whole page is loaded, then the viewport and selection single out this part
             ' within it.
             res.Load(page)

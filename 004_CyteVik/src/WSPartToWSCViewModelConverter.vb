@@ -18,7 +18,7 @@ Public Class WSPartToWSCViewModelConverter
 
         ' Any value that is not a WSPart yields Nothing.
         If TypeOf value Is WSPart Then
-            Dim res = New WSCViewModel() With {.Background = WSDataObject.SystemColors(9), .ShowInvisible = ShowInvisible}
+            Dim res = New WSCViewModel() With {.Background = WSDataObject.SystemColors(WSDataObject.ColorType.Background), .ShowInvisible = ShowInvisible}
             ' Only the part itself is loaded, without its page, viewport or selection, unlike the
             ' by-parent converter.
             res.Load(CType(value, WSPart))
