@@ -11,7 +11,7 @@ Public Class WSDrawMeasure
 
     Public Sub New(Parent As WSCDrawBoard)
         MyBase.New(Parent)
-        Me.Fill = WSDataObject.SystemColors(10)
+        Me.Fill = WSDataObject.SystemColors(WSDataObject.ColorType.WireText)
         ' Detaches the inherited handlers so that a click runs only the handler below.
         RemoveHandler Me.PreviewMouseLeftButtonDown, AddressOf WSDrawLine_PreviewMouseLeftButtonDown
         RemoveHandler Me.PreviewMouseMove, AddressOf WSDrawLine_PreviewMouseMove
