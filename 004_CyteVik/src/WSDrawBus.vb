@@ -11,7 +11,7 @@ Public Class WSDrawBus
 #Region "Constructors"
   Sub New(Parent As WSCDrawBoard)
     MyBase.New(Parent)
-    Color = 3
+    Color = ColorType.Bus
     Fill = WSDataObject.SystemColors(Color)
   End Sub
 #End Region
