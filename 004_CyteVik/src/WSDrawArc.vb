@@ -32,7 +32,7 @@ Public Class WSDrawArc
   Sub New(Parent As WSCDrawBoard)
     MyBase.New(Parent)
 
-    Color = 2
+    Color = ColorType.Green
     wsc.Load(WSPage.CreateNew(Parent.ViewModel.Page))
     Me.Fill = WSDataObject.SystemColors(Color)
     Me.Cursor = Cursors.Pen
