@@ -16,7 +16,7 @@ Public Class WSLib
       If value > 0 Then
         cCoordFactor = value
       Else
-        cCoordFactor = 0.9449
+        cCoordFactor = cStartCoordFactor
       End If
     End Set
   End Property
