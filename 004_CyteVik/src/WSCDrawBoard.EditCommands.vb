@@ -202,7 +202,7 @@ Partial Public Class WSCDrawBoard
                 Dim NewText As New WSText
                 If m_TextOrientation = 1 Then
                     ' Orientation is given in tenths of a degree: 900 means 90 degrees.
-                    NewText.Orientation = 90 * 10
+                    NewText.Orientation = WSText.TextOrientation._90
                 End If
                 ' A size index of 0, 1 and 2 gives font sizes 3, 6 and 9.
                 NewText.FontSize = (m_TextSize + 1) * 3
