@@ -72,9 +72,9 @@ Partial Public Class WSCDrawBoard
                         ' The tag search window spans the full Short range in X and runs from 22
                         ' above to 12 below the current tag in Y. CShort throws OverflowException
                         ' when Y is within 22 of Short.MinValue or within 12 of Short.MaxValue.
-                        tagStart.X = -32768
+                        tagStart.X = Short.MinValue
                         tagStart.Y = CShort(tagStart.Y - 22)
-                        tagEnd.X = 32767
+                        tagEnd.X = Short.MaxValue
                         tagEnd.Y = CShort(tagEnd.Y + 12)
                         Dim found As Boolean = False
                         ' Candidates are ordered by X and scanned in sequence. The flag is set on
