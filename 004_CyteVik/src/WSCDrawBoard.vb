@@ -211,7 +211,7 @@ Partial Public Class WSCDrawBoard
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Y"))
         End If
         ' Marking the key handled keeps arrow keys from moving focus or scrolling.
-        DirectCast(e, System.Windows.Input.KeyEventArgs).Handled = True
+        e.Handled = True
         If TypeOf (m_Overlay) Is WSOverlay Then
             DirectCast(m_Overlay, WSOverlay).Move(p)
         End If
@@ -267,14 +267,14 @@ Partial Public Class WSCDrawBoard
         If TypeOf (ObjText) Is WSSymbolIdText Then
             ' Symbol ids keep at most 49 characters.
             Dim Value As String = StringExtension.Truncate(Text, 49)
-            Dim CurPart As WSPart = DirectCast(DirectCast(ObjText, WSSymbolIdText).Parent, WSPart)
+            Dim CurPart As WSPart = DirectCast(ObjText.Parent, WSPart)
 
             If CurPart IsNot Nothing AndAlso CurPart.Mode = WSDataObject.PartMode.Plc Then
                 Dim OldID As String = CurPart.Id.Value
 
                 ' Every page child with the old Id is renamed, so all sub-parts of the PLC
                 ' keep one shared Id.
-                For Each Part As WSPart In From prt In m_VM.Page.Children.OfType(Of WSPart)() Where (prt.Id.Value.Equals(OldID)) Select CType(prt, WSPart)
+                For Each Part As WSPart In From prt In m_VM.Page.Children.OfType(Of WSPart)() Where (prt.Id.Value.Equals(OldID))
                     Part.Id.Value = Value
                 Next
 
@@ -458,7 +458,7 @@ Partial Public Class WSCDrawBoard
             Dim DbText As WSText = Nothing
 
             If TypeOf (m_Textbox.Tag) Is WSText Then
-                DbText = CType(CType(m_Textbox.Tag, WSText), WSText)
+                DbText = CType(m_Textbox.Tag, WSText)
 
                 DbText.EndEdit()
 
