@@ -307,7 +307,7 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
 
         ' A missing article number becomes an empty string, which matches only drawings stored
         ' with an empty article.
-        Return GetDrawings(DirectCast(Part.Name, WSText).Value, p1)
+        Return GetDrawings(Part.Name.Value, p1)
     End Function
 
     Private Function GetDrawings(ByVal Name As String, ByVal Article As String) As List(Of WSPart)
@@ -453,7 +453,7 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
     End Sub
 
     Private Sub Me_CanExecuteSetArticle(sender As Object, e As CanExecuteRoutedEventArgs)
-        Dim p As IEnumerable(Of WSDataObject.ISelectable) = m_VM.LastSelection.Where(Function(x) TypeOf x Is WSPart).Select(Function(x) x)
+        Dim p As IEnumerable(Of WSDataObject.ISelectable) = m_VM.LastSelection.Where(Function(x) TypeOf x Is WSPart)
         e.CanExecute = p.Any
     End Sub
 
