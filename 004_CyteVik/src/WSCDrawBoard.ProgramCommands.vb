@@ -139,43 +139,43 @@ Partial Public Class WSCDrawBoard
             Dim dq = ml.Pins.OrderBy(Function(x) x.AbsolutePosition.ToLinear).First.AbsolutePosition
             ' A name containing "Ö" is checked first, so a name with both "Ö" and "S" is always
             ' turned into a normally-open part.
-            If CType(ml.Name, WSText).Value.Contains("Ö") Then
+            If ml.Name.Value.Contains("Ö") Then
                 Select Case mp
-                    Case Is = "11,12" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "11", "14")
-                    Case Is = "21,22" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "21", "24")
-                    Case Is = "31,32" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "31", "34")
-                    Case Is = "41,42" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "41", "44")
+                    Case Is = "11,12" : mx = WSFactory.CreateNOPart(ml.Id.Value, "11", "14")
+                    Case Is = "21,22" : mx = WSFactory.CreateNOPart(ml.Id.Value, "21", "24")
+                    Case Is = "31,32" : mx = WSFactory.CreateNOPart(ml.Id.Value, "31", "34")
+                    Case Is = "41,42" : mx = WSFactory.CreateNOPart(ml.Id.Value, "41", "44")
                     ' Reversed inputs map to reversed outputs so the new pins keep the old
                     ' orientation, e.g. "12,11" gives "14,11".
-                    Case Is = "12,11" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "14", "11")
-                    Case Is = "22,21" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "24", "21")
-                    Case Is = "32,31" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "34", "31")
-                    Case Is = "42,41" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "44", "41")
-                    Case Is = "61,62" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "53", "54")
-                    Case Is = "62,61" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "54", "53")
-                    Case Is = "95,96" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "97", "98")
-                    Case Is = "96,95" : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "98", "97")
+                    Case Is = "12,11" : mx = WSFactory.CreateNOPart(ml.Id.Value, "14", "11")
+                    Case Is = "22,21" : mx = WSFactory.CreateNOPart(ml.Id.Value, "24", "21")
+                    Case Is = "32,31" : mx = WSFactory.CreateNOPart(ml.Id.Value, "34", "31")
+                    Case Is = "42,41" : mx = WSFactory.CreateNOPart(ml.Id.Value, "44", "41")
+                    Case Is = "61,62" : mx = WSFactory.CreateNOPart(ml.Id.Value, "53", "54")
+                    Case Is = "62,61" : mx = WSFactory.CreateNOPart(ml.Id.Value, "54", "53")
+                    Case Is = "95,96" : mx = WSFactory.CreateNOPart(ml.Id.Value, "97", "98")
+                    Case Is = "96,95" : mx = WSFactory.CreateNOPart(ml.Id.Value, "98", "97")
                     ' Any pin pair not listed falls back to 13/14.
-                    Case Else : mx = WSFactory.CreateNOPart(CType(ml.Id, WSText).Value, "13", "14")
+                    Case Else : mx = WSFactory.CreateNOPart(ml.Id.Value, "13", "14")
                 End Select
-            ElseIf CType(ml.Name, WSText).Value.Contains("S") Then
+            ElseIf ml.Name.Value.Contains("S") Then
                 Select Case mp
-                    Case Is = "11,14" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "11", "12")
-                    Case Is = "21,24" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "21", "22")
-                    Case Is = "31,34" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "31", "32")
-                    Case Is = "41,44" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "41", "42")
-                    Case Is = "14,11" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "12", "11")
-                    Case Is = "24,21" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "22", "21")
-                    Case Is = "34,31" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "32", "31")
-                    Case Is = "44,41" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "42", "41")
-                    Case Is = "53,54" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "61", "62")
-                    Case Is = "54,53" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "62", "61")
-                    Case Is = "97,98" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "95", "96")
-                    Case Is = "98,97" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "96", "95")
-                    Case Is = "13,14" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "21", "22")
-                    Case Is = "14,13" : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "22", "21")
+                    Case Is = "11,14" : mx = WSFactory.CreateNCPart(ml.Id.Value, "11", "12")
+                    Case Is = "21,24" : mx = WSFactory.CreateNCPart(ml.Id.Value, "21", "22")
+                    Case Is = "31,34" : mx = WSFactory.CreateNCPart(ml.Id.Value, "31", "32")
+                    Case Is = "41,44" : mx = WSFactory.CreateNCPart(ml.Id.Value, "41", "42")
+                    Case Is = "14,11" : mx = WSFactory.CreateNCPart(ml.Id.Value, "12", "11")
+                    Case Is = "24,21" : mx = WSFactory.CreateNCPart(ml.Id.Value, "22", "21")
+                    Case Is = "34,31" : mx = WSFactory.CreateNCPart(ml.Id.Value, "32", "31")
+                    Case Is = "44,41" : mx = WSFactory.CreateNCPart(ml.Id.Value, "42", "41")
+                    Case Is = "53,54" : mx = WSFactory.CreateNCPart(ml.Id.Value, "61", "62")
+                    Case Is = "54,53" : mx = WSFactory.CreateNCPart(ml.Id.Value, "62", "61")
+                    Case Is = "97,98" : mx = WSFactory.CreateNCPart(ml.Id.Value, "95", "96")
+                    Case Is = "98,97" : mx = WSFactory.CreateNCPart(ml.Id.Value, "96", "95")
+                    Case Is = "13,14" : mx = WSFactory.CreateNCPart(ml.Id.Value, "21", "22")
+                    Case Is = "14,13" : mx = WSFactory.CreateNCPart(ml.Id.Value, "22", "21")
                     ' Any pin pair not listed falls back to 21/22.
-                    Case Else : mx = WSFactory.CreateNCPart(CType(ml.Id, WSText).Value, "21", "22")
+                    Case Else : mx = WSFactory.CreateNCPart(ml.Id.Value, "21", "22")
                 End Select
             End If
             ' Parts whose name has neither "Ö" nor "S" are left as they are.
