@@ -150,7 +150,7 @@ Partial Public Class WSCDrawBoard
                                                       AndAlso TypeOf (Item) IsNot WSSymbolNameText _
                                                       AndAlso TypeOf (Item) IsNot WSPinNameText _
                                                       AndAlso TypeOf (Item) IsNot WSPinNrText
-                                                       Select DirectCast(DirectCast(Item, Object), WSDataObject.ISplitable).ToMainPart)))
+                                                       Select DirectCast(Item, WSDataObject.ISplitable).ToMainPart)))
             End If
         End If
     End Sub
@@ -171,7 +171,7 @@ Partial Public Class WSCDrawBoard
                                              AndAlso TypeOf (Item) IsNot WSSymbolNameText _
                                              AndAlso TypeOf (Item) IsNot WSPinNameText _
                                              AndAlso TypeOf (Item) IsNot WSPinNrText
-                                              Select DirectCast(DirectCast(Item, Object), WSDataObject.ISplitable).ToMainPart))
+                                              Select DirectCast(Item, WSDataObject.ISplitable).ToMainPart))
                 End If
                 CyteVik.Clip.WriteClipboard(CopyPage.ToArray)
                 ' This removes the selected items themselves, not the main parts written to the
@@ -269,9 +269,8 @@ Partial Public Class WSCDrawBoard
             Dim OldArticle As String = String.Empty
             If ArticleParameter IsNot Nothing Then OldArticle = ArticleParameter.Value
             If ApplyList.First.Mode = WSDataObject.PartMode.Contact Then
-                ' The first part alone decides this branch, and its Id must be a WSText or the
-                ' cast throws.
-                Dim ContactName As String = CType(ApplyList.First.Id, WSText).Value
+                ' The first part alone decides this branch.
+                Dim ContactName As String = ApplyList.First.Id.Value
                 Dim Selector As New CableSelector(Window.GetWindow(Me))
                 Dim ApplyCounts = From Part In m_VM.Page.Children.OfType(Of WSPart)() Where Part.Id.FullId(m_VM.Page).ToString = ContactName
                 Dim NewArticle = Selector.ShowDialog(ApplyCounts.Count, OldArticle)
@@ -279,7 +278,7 @@ Partial Public Class WSCDrawBoard
                     ' There is one pass for each distinct contact name among the selected
                     ' contacts. Every part on the page with that full id is updated, including
                     ' parts that are not selected, and selected non-contacts are skipped.
-                    For Each Part In From Item In ApplyList Where Item.Mode = WSDataObject.PartMode.Contact Group By Value = CType(Item.Id, WSText).Value Into Group Select Group.First()
+                    For Each Part In From Item In ApplyList Where Item.Mode = WSDataObject.PartMode.Contact Group By Value = Item.Id.Value Into Group Select Group.First()
                         Dim UpdateParts = From Item In m_VM.Page.Children.OfType(Of WSPart)() Where Item.Id.FullId(m_VM.Page).ToString = Part.Id.FullId(m_VM.Page).ToString
                         For Each UpdatePart In UpdateParts
                             UpdatePart.UpdateFromRow(NewArticle)
