@@ -64,10 +64,10 @@ Partial Public Class WSCDrawBoard
                     Dim SelectedPart = CurrentSelection.OfType(Of WSPart).FirstOrDefault
                     If SelectedPart IsNot Nothing Then
                         If m_VM.Page.Type = PageType.Symbol Then
-                            Dim Guard = SelectedPart.Children.ToArray
+                            Dim PartChildren = SelectedPart.Children.ToArray
                             ' Matching is by reference, so only the very objects among the
                             ' selected part's children are selected.
-                            m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) Guard.Any(Function(Part) Part Is Item)))
+                            m_VM.SetSelection(m_VM.Page.Children.OfType(Of WSPart).Where(Function(Item) PartChildren.Any(Function(Part) Part Is Item)))
                             SetSettings()
                             Return
                         Else
