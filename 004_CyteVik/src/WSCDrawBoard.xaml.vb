@@ -23,7 +23,7 @@ Partial Public Class WSCDrawBoard
         If m_ContinueEdit AndAlso TypeOf m_VM.SelectionSource Is WSPage Then
             ' Goto next part similar Id
             If TypeOf Text Is WSSymbolIdText Then
-                Dim Part As WSPart = CType(Text, WSSymbolIdText).Parent
+                Dim Part As WSPart = Text.Parent
                 If Part IsNot Nothing AndAlso Part.Mode = PartMode.ElectricePart Then
                     GotoNextId(Part, Function(l, i) m_VM.Page.Children.OfType(Of WSPart).Where(Function(p) p.Mode = PartMode.ElectricePart AndAlso p.Id.Value = l AndAlso p.Position.ToLinear > i).OrderBy(Function(p) p.Position.ToLinear).FirstOrDefault)
                 ElseIf Part IsNot Nothing AndAlso Part.Mode = PartMode.Terminal Then
@@ -133,7 +133,7 @@ Partial Public Class WSCDrawBoard
 
     Private Sub GotoNextId(ByVal Part As WSPart, ByVal Filter As Func(Of String, Integer, WSPart))
         ' The Id text value is the key that the filter compares against each candidate's Id.Value.
-        Dim Id As String = CType(Part.Id, WSText).Value
+        Dim Id As String = Part.Id.Value
         Dim Position As Integer = Part.Position.ToLinear
 
         ' This loop ends only when a matching part is found or paging stops. Pages are turned only
