@@ -180,7 +180,7 @@ Partial Public Class WSCDrawBoard
         End If
     End Sub
 
-    Private Sub TTBox_PreviewKeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub TextBox_PreviewKeyDown(sender As Object, e As KeyEventArgs)
 
         Select Case e.Key
             Case Key.PageUp
@@ -376,7 +376,7 @@ Partial Public Class WSCDrawBoard
         CloseTextBox(False)
         m_VM.ClearSelectionRect(False)
         Dim rBox As New RecentBox
-        AddHandler rBox.PreviewKeyDown, AddressOf TTBox_PreviewKeyDown
+        AddHandler rBox.PreviewKeyDown, AddressOf TextBox_PreviewKeyDown
         ' Symbol ids and pin numbers each get their own input history. Other texts keep the
         ' default.
         If TypeOf (Obj) Is WSSymbolIdText Then
