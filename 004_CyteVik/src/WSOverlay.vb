@@ -237,7 +237,7 @@ Public Class WSOverlay
 
         Dim PLCDB = m_Parent.Project.DrawingSource.GetPLCDatabase
         ' A leading "!" on a database name is ignored when comparing.
-        Dim MParts = PLCDB.GetFreeMainParts.Where(Function(x) IIf(x.Name.StartsWith("!"), x.Name.Substring(1), x.Name) = CType(_Data.First.Part.Name, WSText).Value).ToList
+        Dim MParts = PLCDB.GetFreeMainParts.Where(Function(x) IIf(x.Name.StartsWith("!"), x.Name.Substring(1), x.Name) = _Data.First.Part.Name.Value).ToList
         If MParts.Count > 0 Then
           Dim SelectDlg = New Selector(Of PLCMainPart)
           Dim SelectedMainPart As PLCMainPart = Nothing
