@@ -7,12 +7,12 @@ Imports System.Windows.Media
 
 Public Class WSOverlay
   Inherits WSLayerBase
-  Protected m_PDiff As Point
-  Protected m_PD As Point
+  Protected m_ViewOrigin As Point
+  Protected m_PartOffset As Point
 
   Public Sub New(Parent As WSCDrawBoard)
     MyBase.New(Parent)
-    m_PDiff = Parent.ViewModel.MouseRect.TopLeft
+    m_ViewOrigin = Parent.ViewModel.MouseRect.TopLeft
     Fill = WSCViewModel.InvertedBackgroundBrush
     Cursor = Input.Cursors.None
   End Sub
@@ -55,7 +55,7 @@ Public Class WSOverlay
     m_Trans = New TranslateTransform
     brush.RelativeTransform = m_Trans
     OpacityMask = brush
-    m_PDiff = Parent.ViewModel.MouseRect.TopLeft
+    m_ViewOrigin = Parent.ViewModel.MouseRect.TopLeft
   End Sub
 
   Public Property ActionAfterInsert As Action
@@ -71,15 +71,15 @@ Public Class WSOverlay
       If Width = 0 OrElse Height = 0 Then Exit Property
 
       'Leicht geänderte Anzeige (verhindert das Zappeln der Einzelteile);
-      Dim Relative = New Vector(value.X - Width * (0.5 + m_PD.X), value.Y - Height * (0.5 + m_PD.Y))
+      Dim Relative = New Vector(value.X - Width * (0.5 + m_PartOffset.X), value.Y - Height * (0.5 + m_PartOffset.Y))
       Dim Rect = wsc.MouseRect
       ' This matches Stretch.Uniform on the brush: the larger ratio is the scale that fits the
       ' whole MouseRect.
       m_Zoom = Math.Max(Rect.Width / ActualWidth, Rect.Height / ActualHeight)
       Dim Snap = SnapSize * cCoordFactor / m_Zoom
 
-      Dim ox = (Rect.X - m_PDiff.X) / m_Zoom
-      Dim oy = (Rect.Y - m_PDiff.Y) / m_Zoom
+      Dim ox = (Rect.X - m_ViewOrigin.X) / m_Zoom
+      Dim oy = (Rect.Y - m_ViewOrigin.Y) / m_Zoom
       ' The offset is rounded to whole snap steps, and ox Mod Snap shifts the grid so it lines up
       ' with the page grid. Example: Snap=10, Relative.X=34, ox=23 gives 30+3=33. CInt rounds
       ' halves to even.
@@ -97,9 +97,9 @@ Public Class WSOverlay
     Dim Rect = wsc.MouseRect
     m_Zoom = Math.Max(Rect.Width / ActualWidth, Rect.Height / ActualHeight)
     ' This reverses the MousePosition mapping. Pixels times m_Zoom give content units, taken
-    ' relative to the page's view origin saved in m_PDiff.
-    Dim dx = m_Trans.X * Width * m_Zoom - Rect.X + m_PDiff.X
-    Dim dy = m_Trans.Y * Height * m_Zoom - Rect.Y + m_PDiff.Y
+    ' relative to the page's view origin saved in m_ViewOrigin.
+    Dim dx = m_Trans.X * Width * m_Zoom - Rect.X + m_ViewOrigin.X
+    Dim dy = m_Trans.Y * Height * m_Zoom - Rect.Y + m_ViewOrigin.Y
     Dim PastePoint = New WSPoint(New Point(dx, dy))
 
     Dim CopyPage = Teldatra.CadLib.WSPage.CreateNew(wsc.Page)
@@ -150,7 +150,7 @@ Public Class WSOverlay
   Private Function LockMouseToPart() As Boolean
     Dim Part As WSDataObject = wsc.Page.Children.OfType(Of ISelectable).FirstOrDefault
     If Part Is Nothing Then
-      m_PD = New Point(0, 0)
+      m_PartOffset = New Point(0, 0)
       Dim p1 = m_Parent.PointToScreen(New Point(m_Parent.ActualWidth * (0.5), m_Parent.ActualHeight * (0.5)))
       Native.SetCursorPos(p1.X, p1.Y)
       Return False
@@ -163,13 +163,13 @@ Public Class WSOverlay
 
     ' This is the part's offset from the view centre, in view fractions. Values within -0.5..0.5
     ' lie inside the visible area.
-    m_PD = New Point((Ppp.X - Mcp.X) * Zoom, (Ppp.Y - Mcp.Y) * Zoom)
+    m_PartOffset = New Point((Ppp.X - Mcp.X) * Zoom, (Ppp.Y - Mcp.Y) * Zoom)
 
-    If m_PD.X < -0.5 OrElse m_PD.X > 0.5 OrElse m_PD.Y < -0.5 OrElse m_PD.Y > 0.5 Then
+    If m_PartOffset.X < -0.5 OrElse m_PartOffset.X > 0.5 OrElse m_PartOffset.Y < -0.5 OrElse m_PartOffset.Y > 0.5 Then
       ' This moves the part to 1/5 of the view from the centre, on the side it was on. Example:
-      ' m_PD.X=0.9 becomes 0.2 after a shift of -0.7 view widths.
-      Dim shift = New WSPoint(New Point(IIf(m_PD.X > 0, -(m_PD.X - 1 / 5) / Zoom * m_Parent.ViewModel.Content.Width, -(m_PD.X + 1 / 5) / Zoom * m_Parent.ViewModel.Content.Width),
-                              IIf(m_PD.Y > 0, -(m_PD.Y - 1 / 5) / Zoom * m_Parent.ViewModel.Content.Height, -(m_PD.Y + 1 / 5) / Zoom * m_Parent.ViewModel.Content.Height)))
+      ' m_PartOffset.X=0.9 becomes 0.2 after a shift of -0.7 view widths.
+      Dim shift = New WSPoint(New Point(IIf(m_PartOffset.X > 0, -(m_PartOffset.X - 1 / 5) / Zoom * m_Parent.ViewModel.Content.Width, -(m_PartOffset.X + 1 / 5) / Zoom * m_Parent.ViewModel.Content.Width),
+                              IIf(m_PartOffset.Y > 0, -(m_PartOffset.Y - 1 / 5) / Zoom * m_Parent.ViewModel.Content.Height, -(m_PartOffset.Y + 1 / 5) / Zoom * m_Parent.ViewModel.Content.Height)))
       'Snapping to SnapSize
       shift.X = CInt(shift.X / SnapSize) * SnapSize
       ' The shift is kept on whole SnapSize steps so the parts stay on the grid.
@@ -182,13 +182,13 @@ Public Class WSOverlay
       wsc.Page.Type = Teldatra.CadLib.WSDataObject.PageType.Normal
       wsc.Render()
       wsc.Page.Type = PageType
-      m_PD = New Point(0, 0)
+      m_PartOffset = New Point(0, 0)
       Dim p1 = m_Parent.PointToScreen(New Point(m_Parent.ActualWidth * (0.5), m_Parent.ActualHeight * (0.5)))
       Native.SetCursorPos(p1.X, p1.Y)
       Return False
     End If
 
-    Dim p = m_Parent.PointToScreen(New Point(m_Parent.ActualWidth * (0.5 + m_PD.X), m_Parent.ActualHeight * (0.5 + m_PD.Y)))
+    Dim p = m_Parent.PointToScreen(New Point(m_Parent.ActualWidth * (0.5 + m_PartOffset.X), m_Parent.ActualHeight * (0.5 + m_PartOffset.Y)))
     Native.SetCursorPos(p.X, p.Y)
     Return True
   End Function
