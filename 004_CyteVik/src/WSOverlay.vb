@@ -157,13 +157,13 @@ Public Class WSOverlay
     End If
 
     Dim Zoom = m_Parent.ViewModel.Zoom
-    Dim Mcp = New Point((m_Parent.ViewModel.MouseRect.X + m_Parent.ViewModel.MouseRect.Width / 2) / m_Parent.ViewModel.Content.Width,
+    Dim ViewCentre = New Point((m_Parent.ViewModel.MouseRect.X + m_Parent.ViewModel.MouseRect.Width / 2) / m_Parent.ViewModel.Content.Width,
                         (m_Parent.ViewModel.MouseRect.Y + m_Parent.ViewModel.MouseRect.Height / 2) / m_Parent.ViewModel.Content.Height)
-    Dim Ppp = wsc.GetRelativePositionFromWSPoint(Part.AbsolutePosition)
+    Dim PartPosition = wsc.GetRelativePositionFromWSPoint(Part.AbsolutePosition)
 
     ' This is the part's offset from the view centre, in view fractions. Values within -0.5..0.5
     ' lie inside the visible area.
-    m_PartOffset = New Point((Ppp.X - Mcp.X) * Zoom, (Ppp.Y - Mcp.Y) * Zoom)
+    m_PartOffset = New Point((PartPosition.X - ViewCentre.X) * Zoom, (PartPosition.Y - ViewCentre.Y) * Zoom)
 
     If m_PartOffset.X < -0.5 OrElse m_PartOffset.X > 0.5 OrElse m_PartOffset.Y < -0.5 OrElse m_PartOffset.Y > 0.5 Then
       ' This moves the part to 1/5 of the view from the centre, on the side it was on. Example:
