@@ -145,7 +145,7 @@ Public Class WSDrawCircle : Inherits WSLayerBase
       Return False
     End If
   End Function
-  Private Sub WSDrawRectangle_PreviewMouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
+  Private Sub WSDrawCircle_PreviewMouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
     Dim Obj As WSDataObject = SetPoint()
     If Obj IsNot Nothing Then
       m_Parent.ViewModel.AddAndRender(Obj)
@@ -404,7 +404,7 @@ Public Class WSDrawEllipsis : Inherits WSLayerBase
       Return False
     End If
   End Function
-  Private Sub WSDrawRectangle_PreviewMouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
+  Private Sub WSDrawEllipsis_PreviewMouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
     Dim Obj As WSDataObject = SetPoint()
     If Obj IsNot Nothing Then
       m_Parent.ViewModel.AddAndRender(Obj)
