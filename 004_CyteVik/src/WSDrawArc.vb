@@ -279,7 +279,7 @@ Public Class WSDrawArc
   ''' <summary>
   ''' Committing resets to idle but keeps the tool open, with the start marker back at the cursor.
   ''' </summary>
-  Private Sub WSDrawRectangle_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
+  Private Sub WSDrawArc_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
     Dim Line As WSDataObject = SetPoint()
 
     If Line IsNot Nothing Then
