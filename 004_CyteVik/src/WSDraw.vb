@@ -25,7 +25,6 @@ Public Class WSDrawCircle : Inherits WSLayerBase
     ' MousePoint is the centre of MouseRect as a fraction of the content size. For example, a rect
     ' at (100,50) sized 400x400 on 1000x800 content gives (0.3, 0.3125).
     wsc.MousePoint = New System.Windows.Point((wsc.MouseRect.X + wsc.MouseRect.Width / 2) / wsc.Content.Width, (wsc.MouseRect.Y + wsc.MouseRect.Height / 2) / wsc.Content.Height)
-    Dim m_MouseBrush As System.Windows.Media.Brush
     Dim vbr As New System.Windows.Media.VisualBrush
     ' Uniform stretch and centred alignment must stay in step with the zoom and margin maths in
     ' MousePosition, which inverts exactly this mapping.
@@ -34,18 +33,17 @@ Public Class WSDrawCircle : Inherits WSLayerBase
     vbr.AlignmentY = System.Windows.Media.AlignmentY.Center
     vbr.ViewboxUnits = Windows.Media.BrushMappingMode.Absolute
     vbr.TileMode = Windows.Media.TileMode.None
-    m_MouseBrush = vbr
-    With m_MouseBrush
+    With vbr
       ' The brush shows wsc's content through the current MouseRect. Used as an opacity mask, it
       ' lets Fill appear only where preview shapes are drawn.
       Dim binding As New System.Windows.Data.Binding("MouseRect")
       binding.Source = wsc
-      System.Windows.Data.BindingOperations.SetBinding(m_MouseBrush, System.Windows.Media.VisualBrush.ViewboxProperty, binding)
+      System.Windows.Data.BindingOperations.SetBinding(vbr, System.Windows.Media.VisualBrush.ViewboxProperty, binding)
       binding = New System.Windows.Data.Binding("Content")
       binding.Source = wsc
-      System.Windows.Data.BindingOperations.SetBinding(m_MouseBrush, System.Windows.Media.VisualBrush.VisualProperty, binding)
+      System.Windows.Data.BindingOperations.SetBinding(vbr, System.Windows.Media.VisualBrush.VisualProperty, binding)
     End With
-    Me.OpacityMask = m_MouseBrush
+    Me.OpacityMask = vbr
 
     m_StartVisual = New System.Windows.Shapes.Ellipse
     m_StartVisual.StrokeThickness = 2
@@ -201,23 +199,21 @@ Public Class WSDrawDot : Inherits WSLayerBase
     Me.Cursor = System.Windows.Input.Cursors.Pen
     wsc.MouseRect = Parent.ViewModel.MouseRect
     wsc.MousePoint = New System.Windows.Point((wsc.MouseRect.X + wsc.MouseRect.Width / 2) / wsc.Content.Width, (wsc.MouseRect.Y + wsc.MouseRect.Height / 2) / wsc.Content.Height)
-    Dim m_MouseBrush As System.Windows.Media.Brush
     Dim vbr As New System.Windows.Media.VisualBrush
     vbr.Stretch = Windows.Media.Stretch.Uniform
     vbr.AlignmentX = System.Windows.Media.AlignmentX.Center
     vbr.AlignmentY = System.Windows.Media.AlignmentY.Center
     vbr.ViewboxUnits = Windows.Media.BrushMappingMode.Absolute
     vbr.TileMode = Windows.Media.TileMode.None
-    m_MouseBrush = vbr
-    With m_MouseBrush
+    With vbr
       Dim binding As New System.Windows.Data.Binding("MouseRect")
       binding.Source = wsc
-      System.Windows.Data.BindingOperations.SetBinding(m_MouseBrush, System.Windows.Media.VisualBrush.ViewboxProperty, binding)
+      System.Windows.Data.BindingOperations.SetBinding(vbr, System.Windows.Media.VisualBrush.ViewboxProperty, binding)
       binding = New System.Windows.Data.Binding("Content")
       binding.Source = wsc
-      System.Windows.Data.BindingOperations.SetBinding(m_MouseBrush, System.Windows.Media.VisualBrush.VisualProperty, binding)
+      System.Windows.Data.BindingOperations.SetBinding(vbr, System.Windows.Media.VisualBrush.VisualProperty, binding)
     End With
-    Me.OpacityMask = m_MouseBrush
+    Me.OpacityMask = vbr
     m_Visual = New System.Windows.Shapes.Ellipse
     m_Visual.StrokeThickness = 2
     m_Visual.Stroke = CadLib.WSDataObject.SystemColors(CadLib.WSDataObject.ColorType.Red)
@@ -292,23 +288,21 @@ Public Class WSDrawEllipsis : Inherits WSLayerBase
     Me.Cursor = System.Windows.Input.Cursors.Pen
     wsc.MouseRect = Parent.ViewModel.MouseRect
     wsc.MousePoint = New System.Windows.Point((wsc.MouseRect.X + wsc.MouseRect.Width / 2) / wsc.Content.Width, (wsc.MouseRect.Y + wsc.MouseRect.Height / 2) / wsc.Content.Height)
-    Dim m_MouseBrush As System.Windows.Media.Brush
     Dim vbr As New System.Windows.Media.VisualBrush
     vbr.Stretch = Windows.Media.Stretch.Uniform
     vbr.AlignmentX = System.Windows.Media.AlignmentX.Center
     vbr.AlignmentY = System.Windows.Media.AlignmentY.Center
     vbr.ViewboxUnits = Windows.Media.BrushMappingMode.Absolute
     vbr.TileMode = Windows.Media.TileMode.None
-    m_MouseBrush = vbr
-    With m_MouseBrush
+    With vbr
       Dim binding As New System.Windows.Data.Binding("MouseRect")
       binding.Source = wsc
-      System.Windows.Data.BindingOperations.SetBinding(m_MouseBrush, System.Windows.Media.VisualBrush.ViewboxProperty, binding)
+      System.Windows.Data.BindingOperations.SetBinding(vbr, System.Windows.Media.VisualBrush.ViewboxProperty, binding)
       binding = New System.Windows.Data.Binding("Content")
       binding.Source = wsc
-      System.Windows.Data.BindingOperations.SetBinding(m_MouseBrush, System.Windows.Media.VisualBrush.VisualProperty, binding)
+      System.Windows.Data.BindingOperations.SetBinding(vbr, System.Windows.Media.VisualBrush.VisualProperty, binding)
     End With
-    Me.OpacityMask = m_MouseBrush
+    Me.OpacityMask = vbr
 
     m_StartVisual = New System.Windows.Shapes.Ellipse
     m_StartVisual.StrokeThickness = 2
