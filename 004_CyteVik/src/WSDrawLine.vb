@@ -21,18 +21,18 @@ Public Class WSDrawLine
            ' Centre of MouseRect as a fraction of content size. A MouseRect at X=100 with
            ' Width=200 on content 1000 wide gives X=0.2.
            wsc.MousePoint = New Point((wsc.MouseRect.X + wsc.MouseRect.Width / 2) / wsc.Content.Width, (wsc.MouseRect.Y + wsc.MouseRect.Height / 2) / wsc.Content.Height)
-           Dim MouseCircle As New VisualBrush()
-           MouseCircle.Stretch = Stretch.Uniform
-           MouseCircle.AlignmentX = AlignmentX.Center
-           MouseCircle.AlignmentY = AlignmentY.Center
-           MouseCircle.ViewboxUnits = BrushMappingMode.Absolute
-           MouseCircle.TileMode = TileMode.None
+           Dim Mask As New VisualBrush()
+           Mask.Stretch = Stretch.Uniform
+           Mask.AlignmentX = AlignmentX.Center
+           Mask.AlignmentY = AlignmentY.Center
+           Mask.ViewboxUnits = BrushMappingMode.Absolute
+           Mask.TileMode = TileMode.None
            ' The viewbox is absolute and bound to MouseRect, so the mask shows only that region
            ' of the content, scaled uniformly.
-           BindingOperations.SetBinding(MouseCircle, VisualBrush.ViewboxProperty, New Binding("MouseRect") With {.Source = wsc})
-           BindingOperations.SetBinding(MouseCircle, VisualBrush.VisualProperty, New Binding("Content") With {.Source = wsc})
+           BindingOperations.SetBinding(Mask, VisualBrush.ViewboxProperty, New Binding("MouseRect") With {.Source = wsc})
+           BindingOperations.SetBinding(Mask, VisualBrush.VisualProperty, New Binding("Content") With {.Source = wsc})
 
-           Me.OpacityMask = MouseCircle
+           Me.OpacityMask = Mask
            m_StartVisual = New Shapes.Ellipse
            m_StartVisual.StrokeThickness = 2
            m_StartVisual.Stroke = WSDataObject.SystemColors(WSDataObject.ColorType.Black)
@@ -58,15 +58,15 @@ Public Class WSDrawLine
                ' Taking the larger ratio matches the uniform fit. A 400x200 rect on an 800x800
                ' layer gives zoom 0.5.
                m_Zoom = Math.Max(Bounds.Width / ActualWidth, Bounds.Height / ActualHeight)
-               Dim Step_Renamed As Double = SnapSize * cCoordFactor
+               Dim SnapValue As Double = SnapSize * cCoordFactor
                ' Removes the centring gap left by the uniform fit, then converts to a fraction of
                ' content width. pY does the same vertically.
-               Dim scale As Double = (Value.X - (ActualWidth - wsc.MouseRect.Width / m_Zoom) / 2) * m_Zoom / wsc.Content.Width + wsc.MouseRect.X / wsc.Content.Width
+               Dim pX As Double = (Value.X - (ActualWidth - wsc.MouseRect.Width / m_Zoom) / 2) * m_Zoom / wsc.Content.Width + wsc.MouseRect.X / wsc.Content.Width
                Dim pY As Double = (Value.Y - (ActualHeight - wsc.MouseRect.Height / m_Zoom) / 2) * m_Zoom / wsc.Content.Height + wsc.MouseRect.Y / wsc.Content.Height
                ' CInt rounds to nearest. With a step of 10, a value of 234 snaps to 230 and 236
                ' snaps to 240.
-               m_MousePosition.X = CInt(scale * wsc.Content.Width / Step_Renamed) * Step_Renamed
-               m_MousePosition.Y = CInt(pY * wsc.Content.Height / Step_Renamed) * Step_Renamed
+               m_MousePosition.X = CInt(pX * wsc.Content.Width / SnapValue) * SnapValue
+               m_MousePosition.Y = CInt(pY * wsc.Content.Height / SnapValue) * SnapValue
 
                ' While drawing, the last visual point is the rubber-band end that follows the
                ' mouse. Before the first click, the start ring follows instead.
