@@ -58,7 +58,7 @@ Public Class WSDrawRectangle
             ' The larger ratio is the one Uniform stretch applies, so one zoom serves both
             ' axes.
             m_Zoom = Math.Max(B.Width / ActualWidth, B.Height / ActualHeight)
-            Dim step_deviation As Double = SnapSize * cCoordFactor
+            Dim SnapValue As Double = SnapSize * cCoordFactor
             ' These two lines map the control pixel into the full content. The brush uses
             ' Uniform stretch and is centred, so the unused margin on each side is
             ' (ActualWidth - MouseRect.Width / m_Zoom) / 2 and is subtracted first.
@@ -66,8 +66,8 @@ Public Class WSDrawRectangle
             Dim ry As Double = (value.Y - (ActualHeight - wsc.MouseRect.Height / m_Zoom) * 0.5) * m_Zoom / wsc.Content.Height + wsc.MouseRect.Y / wsc.Content.Height
             ' CInt rounds to the nearest whole grid step, with halves going to the even step.
             ' With a step of 10, 27 becomes 30 and 25 becomes 20.
-            m_MousePosition.X = CInt(rx * wsc.Content.Width / step_deviation) * step_deviation
-            m_MousePosition.Y = CInt(ry * wsc.Content.Height / step_deviation) * step_deviation
+            m_MousePosition.X = CInt(rx * wsc.Content.Width / SnapValue) * SnapValue
+            m_MousePosition.Y = CInt(ry * wsc.Content.Height / SnapValue) * SnapValue
             If Not m_Visual Is Nothing Then
                 Dim Width As Double = m_MousePosition.X - m_SelStart.X
                 Dim Height As Double = m_MousePosition.Y - m_SelStart.Y
@@ -154,9 +154,9 @@ Public Class WSDrawRectangle
     End Function
 
     Private Sub WSDrawRectangle_PreviewMouseLeftButtonDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
-        Dim DO_ As WSDataObject = SetPoint()
-        If Not DO_ Is Nothing Then
-            m_Parent.ViewModel.AddAndRender(DO_)
+        Dim Obj As WSDataObject = SetPoint()
+        If Not Obj Is Nothing Then
+            m_Parent.ViewModel.AddAndRender(Obj)
             wsc.Content.Children.Remove(m_Visual)
             m_StartVisual.Margin = New Thickness(m_MousePosition.X - m_Radius, m_MousePosition.Y - m_Radius, 0, 0)
             wsc.Content.Children.Add(m_StartVisual)
