@@ -12,7 +12,6 @@ Public Class WSDrawAOKRectangle
     End Sub
 
     Protected Overrides Sub CreateVisual()
-        Dim thickness As Integer = m_Parent.LineWidth + 1
         m_Line = Teldatra.CadLib.WSFactory.CreateWSRect(3, 1, Teldatra.CadLib.WSDataObject.ColorType.Blue)
         m_Visual = New Shapes.Rectangle()
         m_Visual.StrokeThickness = 1
