@@ -75,8 +75,7 @@ Public Class WSPrinter
             Dim pIsFirstPage As Boolean = False
             m_FileGroup = FileGroup
             Dim pEnum As Teldatra.CadLib.PageEnumerator = Prj.DrawingSource.GetPageEnumerator(m_FileGroup)
-            Dim pCount As String = pEnum.GetLastNumber
-            m_PageCount = pCount
+            m_PageCount = pEnum.GetLastNumber
             pEnum.MoveFirst()
             While Not pEnum.Current Is Nothing
                 Try
@@ -123,8 +122,7 @@ Public Class WSPrinter
         m_FileGroup = IO.Path.GetFileNameWithoutExtension(List(0).Path).ToLower
         Dim pSource As Teldatra.CadLib.FileSystemSource(Of IPLCDatabase) = Prj.DrawingSource
         Dim pEnum As Teldatra.CadLib.PageEnumerator = pSource.GetPageEnumerator(m_FileGroup)
-        Dim pCount As String = pEnum.GetLastNumber
-        m_PageCount = pCount
+        m_PageCount = pEnum.GetLastNumber
 
         For Each File As PageFile In List
             Try
