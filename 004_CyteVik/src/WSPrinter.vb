@@ -72,7 +72,7 @@ Public Class WSPrinter
         PrinterResolution = 1.5
 
         For Each FileGroup As String In FileGroups
-            Dim pIsFirstPage As Boolean = False
+            Dim pAfterPdfPage As Boolean = False
             m_FileGroup = FileGroup
             Dim pEnum As Teldatra.CadLib.PageEnumerator = Prj.DrawingSource.GetPageEnumerator(m_FileGroup)
             m_PageCount = pEnum.GetLastNumber
@@ -81,10 +81,10 @@ Public Class WSPrinter
                 Try
                     Dim Page As WSPage = pEnum.GetCurrentPage
                     m_Page = Page.Id.GetPageId
-                    If Page.Type = WSPage.PageType.PdfPage Then pIsFirstPage = True
+                    If Page.Type = WSPage.PageType.PdfPage Then pAfterPdfPage = True
                     ' Table pages become cable lists only after a PdfPage has appeared in the same
                     ' file group. Earlier tables print as ordinary pages.
-                    If pIsFirstPage AndAlso Page.Type = WSPage.PageType.Table Then
+                    If pAfterPdfPage AndAlso Page.Type = WSPage.PageType.Table Then
                         ListGenerator.CreateCableList(Prj, pEnum.Current, m_Page, m_PageCount).ForEach(Sub(x) AddPage(x))
                     ElseIf Page.Type = WSPage.PageType.ComponentList Then
                         ListGenerator.CreateIdList(Prj, pEnum.Current, m_Page, m_PageCount).ForEach(Sub(x) AddPage(x))
@@ -116,7 +116,7 @@ Public Class WSPrinter
         If DrawingPath Is Nothing Then Exit Function
         PrinterResolution = 1.5
 
-        Dim pIsFirstPage As Boolean = False
+        Dim pAfterPdfPage As Boolean = False
         ' The file group and the last page number come from the first file only, so every file in
         ' the list is numbered against that group.
         m_FileGroup = IO.Path.GetFileNameWithoutExtension(List(0).Path).ToLower
@@ -130,8 +130,8 @@ Public Class WSPrinter
                 If pSource.FileExists(File.Path) Then
                     Dim Page As WSPage = pSource.Load(File.Path, False)
                     m_Page = Page.Id.GetPageId
-                    If Page.Type = WSPage.PageType.PdfPage Then pIsFirstPage = True
-                    If pIsFirstPage AndAlso Page.Type = WSPage.PageType.Table Then
+                    If Page.Type = WSPage.PageType.PdfPage Then pAfterPdfPage = True
+                    If pAfterPdfPage AndAlso Page.Type = WSPage.PageType.Table Then
                         ListGenerator.CreateCableList(Prj, File.Path, m_Page, m_PageCount).ForEach(Sub(x) AddPage(x))
                     ElseIf Page.Type = WSPage.PageType.ComponentList Then
                         ListGenerator.CreateIdList(Prj, File.Path, m_Page, m_PageCount).ForEach(Sub(x) AddPage(x))
