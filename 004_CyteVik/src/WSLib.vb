@@ -110,8 +110,8 @@ Public Class WSLib
         ' Each block's length is the distance to the next larger offset. With starts 0, 40, 100
         ' and pt 160, the part at 40 gets 60. First() always finds a value because fmd < pt and
         ' pt is in vf; likewise fme < Size and Size is in vt.
-        Dim f = vf.Where(Function(x) x > fmd).Select(Function(x) x).First() - fmd
-        Dim t = vt.Where(Function(x) x > fme).Select(Function(x) x).First() - fme
+        Dim f = vf.Where(Function(x) x > fmd).First() - fmd
+        Dim t = vt.Where(Function(x) x > fme).First() - fme
         ' The record length is stored as a Short, so larger parts reject the whole library.
         If CLng(f) + t + 13 > Short.MaxValue Then
           ms.Close()
