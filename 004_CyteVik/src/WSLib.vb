@@ -65,9 +65,7 @@ Public Class WSLib
       res.m_Count = BitConverter.ToInt32(res.bytes, 4)
       res.Crc = BitConverter.ToUInt32(res.bytes, 44)
       Dim pf = BitConverter.ToInt32(res.bytes, 8)
-      Dim ps = BitConverter.ToInt32(res.bytes, 20)
       Dim pt = BitConverter.ToInt32(res.bytes, 32)
-      Dim pe = BitConverter.ToInt32(res.bytes, 24)
       res.Size = BitConverter.ToInt32(res.bytes, 36)
       ' Check the bounds in Long before the sentinel is written, so a bad count or offset cannot
       ' overflow or write past the buffer.
