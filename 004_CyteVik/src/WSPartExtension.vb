@@ -19,7 +19,7 @@ Public Module WSPartExtension
         If Part.Mode <> WSPart.PartMode.Schema Then Return False
         ' Main parts match any text starting with the marker, while sub parts below need the exact
         ' text.
-        Return Part.Children.Where(Function(x) TypeOf (x) Is WSText AndAlso DirectCast(x, WSText).Value.StartsWith("#lsps-m")).Select(Function(x) x).Any
+        Return Part.Children.Where(Function(x) TypeOf (x) Is WSText AndAlso DirectCast(x, WSText).Value.StartsWith("#lsps-m")).Any
     End Function
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.IsPLCSubPart
@@ -27,7 +27,7 @@ Public Module WSPartExtension
     <Runtime.CompilerServices.Extension()>
     Public Function IsPLCSubPart(ByVal Part As WSPart) As Boolean
         If Part.Mode <> WSPart.PartMode.SubPart Then Return False
-        Return Part.Children.Where(Function(x) TypeOf (x) Is WSText AndAlso DirectCast(x, WSText).Value = "#lsps-s").Select(Function(x) x).Any
+        Return Part.Children.Where(Function(x) TypeOf (x) Is WSText AndAlso DirectCast(x, WSText).Value = "#lsps-s").Any
     End Function
     '--------------------------------------------------------------------------------------------------------------------
     '   WSPart.GetPLCAdress
@@ -124,10 +124,10 @@ Public Module WSPartExtension
                 For n As Integer = 1 To lkst(Adr, 0)
                     ' A reference text already at the label offset is reused, so repeated calls do
                     ' not stack duplicate labels.
-                    Dim myTextOld As WSText = (From text As WSDataObject In Part.Children Where TypeOf text Is WSText AndAlso DirectCast(text, WSText).Id = WSDataObject.TextParameters.Reference AndAlso DirectCast(text, WSDataObject).Position.Equals(myDeltaPosition.Absolute(EnumLine.Current.Position))).Select(Function(x) DirectCast(x, WSText)).FirstOrDefault
+                    Dim myTextOld As WSText = (From text As WSDataObject In Part.Children Where TypeOf text Is WSText AndAlso DirectCast(text, WSText).Id = WSDataObject.TextParameters.Reference AndAlso text.Position.Equals(myDeltaPosition.Absolute(EnumLine.Current.Position))).Select(Function(x) DirectCast(x, WSText)).FirstOrDefault
                     Dim mySymOld As WSText = Nothing
                     If mySYM IsNot Nothing Then
-                        mySymOld = (From text As WSDataObject In Part.Children Where TypeOf text Is WSText AndAlso DirectCast(text, WSText).Id = WSDataObject.TextParameters.Reference AndAlso DirectCast(text, WSDataObject).Position.Equals(mySYMDeltaPosition.Absolute(EnumLine.Current.Position))).Select(Function(x) DirectCast(x, WSText)).FirstOrDefault
+                        mySymOld = (From text As WSDataObject In Part.Children Where TypeOf text Is WSText AndAlso DirectCast(text, WSText).Id = WSDataObject.TextParameters.Reference AndAlso text.Position.Equals(mySYMDeltaPosition.Absolute(EnumLine.Current.Position))).Select(Function(x) DirectCast(x, WSText)).FirstOrDefault
                     End If
                     Dim myPLCData As PLCData
                     If myTextOld Is Nothing Then
