@@ -34,21 +34,21 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     <Runtime.CompilerServices.Extension()>
     Public Function GetPLCAdress(ByVal Part As WSPart) As Integer(,)
-        Dim lkst As WSText = (From x In Part.Children.OfType(Of WSText)() Where x.Value.IndexOf("#lsps-adr") = 0).FirstOrDefault
-        If lkst Is Nothing Then Return Nothing
+        Dim AdrText As WSText = (From x In Part.Children.OfType(Of WSText)() Where x.Value.IndexOf("#lsps-adr") = 0).FirstOrDefault
+        If AdrText Is Nothing Then Return Nothing
         ' Skips the nine characters of "#lsps-adr" and splits the rest at commas.
-        Dim lkst_split() As String = lkst.Value.Substring(9).Split(",")
+        Dim AdrValues() As String = AdrText.Value.Substring(9).Split(",")
         ' Rows are rounded up from the value count. Five values give two rows, and the unfilled
         ' cell (1,2) stays 0. Six values give exactly two rows of three.
-        Dim res_data(Math.Round((lkst_split.GetUpperBound(0) / 3) + 0.49) - 1, 2) As Integer
+        Dim res_data(Math.Round((AdrValues.GetUpperBound(0) / 3) + 0.49) - 1, 2) As Integer
         Dim ap As Integer = -1
-        Dim iMax As Integer = lkst_split.GetUpperBound(0)
+        Dim iMax As Integer = AdrValues.GetUpperBound(0)
         For n As Integer = 0 To res_data.GetUpperBound(0)
             For n1 As Integer = 0 To 2
                 ap += 1
                 If ap > iMax Then Exit For
                 ' Each string converts to Integer on assignment, so a non-numeric entry throws.
-                res_data(n, n1) = lkst_split(ap)
+                res_data(n, n1) = AdrValues(ap)
             Next
         Next
         Return res_data
@@ -116,12 +116,12 @@ Public Module WSPartExtension
             mySYMDeltaPosition = mySYM.Position.Relative(Lines.First.Position)
         End If
         '-----------------------------------------------------------------------
-        Dim lkst = GetPLCAdress(Part)
-        If lkst IsNot Nothing Then
+        Dim AdrTable = GetPLCAdress(Part)
+        If AdrTable IsNot Nothing Then
             Dim EnumLine As System.Collections.Generic.IEnumerator(Of WSPin) = Lines.GetEnumerator
             If Not EnumLine.MoveNext Then Return Nothing
-            For Adr As Integer = 0 To lkst.GetUpperBound(0)
-                For n As Integer = 1 To lkst(Adr, 0)
+            For Adr As Integer = 0 To AdrTable.GetUpperBound(0)
+                For n As Integer = 1 To AdrTable(Adr, 0)
                     ' A reference text already at the label offset is reused, so repeated calls do
                     ' not stack duplicate labels.
                     Dim myTextOld As WSText = (From text As WSDataObject In Part.Children Where TypeOf text Is WSText AndAlso DirectCast(text, WSText).Id = WSDataObject.TextParameters.Reference AndAlso text.Position.Equals(myDeltaPosition.Absolute(EnumLine.Current.Position))).Select(Function(x) DirectCast(x, WSText)).FirstOrDefault
@@ -148,10 +148,10 @@ Public Module WSPartExtension
                     End If
                     ' MemberCount counts the labels left in the group, including this one. A group
                     ' of 3 gives 3, 2, 1.
-                    myPLCData = New PLCData(Part, myTextOld, mySymOld) With {.TextLength = TextMax, .MultiLine = MultiLine, .AlignCenter = AlignCenter, .MemberCount = lkst(Adr, 0) - n + 1}
-                    ' One record takes the next lkst(Adr, 1) input pins in order. If that count is
+                    myPLCData = New PLCData(Part, myTextOld, mySymOld) With {.TextLength = TextMax, .MultiLine = MultiLine, .AlignCenter = AlignCenter, .MemberCount = AdrTable(Adr, 0) - n + 1}
+                    ' One record takes the next AdrTable(Adr, 1) input pins in order. If that count is
                     ' 0, the pin does not advance and the next record lands on the same pin.
-                    For ap As Integer = 1 To lkst(Adr, 1)
+                    For ap As Integer = 1 To AdrTable(Adr, 1)
                         myPLCData.Pins.Add(EnumLine.Current)
                         ' When the input pins run out, the partly filled record is kept and the
                         ' remaining address rows are ignored.
@@ -225,10 +225,10 @@ Public Module WSPartExtension
         Part.Name.Value = String.Empty
         Part.Mode = WSPart.PartMode.ReferencePart
         Part.Children.RemoveAll(Function(x) TypeOf (x) Is WSText)
-        Dim m_offs As New WSDataObject.WSPoint(-6, -2)
+        Dim NumberOffset As New WSDataObject.WSPoint(-6, -2)
         For Each pin In Part.Pins
             pin.Orientation = WSPin.PinOrientation.Right
-            pin.GetNumberText.Position = m_offs
+            pin.GetNumberText.Position = NumberOffset
             pin.GetNameText.Visible = True
             pin.GetNameText.Value = String.Empty
         Next
@@ -241,15 +241,15 @@ Public Module WSPartExtension
     '--------------------------------------------------------------------------------------------------------------------
     <Runtime.CompilerServices.Extension()>
     Public Function CompareRating(ByVal Part As WSPart, ByVal Array As Integer()) As Double
-        Dim [myBase]() As Integer = GetRating(Part)
+        Dim PartRating() As Integer = GetRating(Part)
         Dim myRating As Double
         ' Array needs at least ten entries, or indexing throws.
         For n As Integer = 0 To RatingLength
-            If Array(n) > [myBase](n) Then
+            If Array(n) > PartRating(n) Then
                 '0 .. 10000
-                myRating += (Array(n) - [myBase](n))
+                myRating += (Array(n) - PartRating(n))
             Else
-                myRating += ([myBase](n) - Array(n))
+                myRating += (PartRating(n) - Array(n))
             End If
         Next
         ' Sum of absolute differences. Identical ratings give 0, and differences totalling 90 give
