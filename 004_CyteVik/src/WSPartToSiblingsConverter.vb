@@ -16,8 +16,7 @@ Public Class WSPartToSiblingsConverter
 
         Dim part = CType(values(0), WSPart)
         Dim prj = CType(values(1), Project)
-        ' The part's Id is cast to WSText; an Id of another type throws here.
-        Dim i = CType(part.Id, WSText).Value
+        Dim i = part.Id.Value
 
         ' A part with an empty Id gets no sibling list.
         If (i <> String.Empty) Then
