@@ -16,10 +16,10 @@ Public Class WSPartToSiblingsConverter
 
         Dim part = CType(values(0), WSPart)
         Dim prj = CType(values(1), Project)
-        Dim i = part.Id.Value
+        Dim IdValue = part.Id.Value
 
         ' A part with an empty Id gets no sibling list.
-        If (i <> String.Empty) Then
+        If (IdValue <> String.Empty) Then
             Return New SiblingsCreator(prj, part)
         Else
             Return Nothing
