@@ -42,7 +42,7 @@ Public Class WireSocket
         Dim CenterObj As WSDataObject = GetConnectedObject(OpenEnd.Position, Page)
         For i As Integer = 1 To 5
             If TypeOf CenterObj Is WSPin Then
-                Dim Part As WSPart = DirectCast(DirectCast(CenterObj, WSPin).Parent, WSPart)
+                Dim Part As WSPart = DirectCast(CenterObj.Parent, WSPart)
                 Select Case Part.Mode
                     Case PartMode.Input
                         Return "DI"
@@ -56,8 +56,8 @@ Public Class WireSocket
                         End If
                     Case Else
                         ' Strips the digits from the last "-" segment of the part identifier, so
-                        ' "-12B3" gives "B". Part.Id must be a WSText or the cast throws.
-                        Select Case Text.RegularExpressions.Regex.Replace(DirectCast(Part.Id, WSText).Value.Split("-").Last, "[\d]", "")
+                        ' "-12B3" gives "B".
+                        Select Case Text.RegularExpressions.Regex.Replace(Part.Id.Value.Split("-").Last, "[\d]", "")
                             Case "B"
                                 Return "AI"
                             Case "S"
@@ -93,17 +93,17 @@ Public Class WireSocket
     ''' </summary>
     Private Function GetConnectedObject(Position As WSPoint, Page As WSPage) As WSDataObject
         Dim CenterPos As WSPoint = Position
-        Dim Wire As WSWire = Page.Children.OfType(Of WSWire).Where(Function(x) DirectCast(x, WSLine).Points.First = CenterPos).FirstOrDefault
+        Dim Wire As WSWire = Page.Children.OfType(Of WSWire).Where(Function(x) x.Points.First = CenterPos).FirstOrDefault
 
         If Wire IsNot Nothing Then
-            CenterPos = DirectCast(Wire, WSLine).Points.Last
+            CenterPos = Wire.Points.Last
             Dim Pin As WSPin = Page.GetPinOnPoint(CenterPos)
             If Pin IsNot Nothing Then Return Pin
             Return Page.Children.Where(Function(x) x.Position = CenterPos AndAlso Not x Is Wire).FirstOrDefault
         Else
-            Wire = Page.Children.OfType(Of WSWire).Where(Function(x) DirectCast(x, WSLine).Points.Last = CenterPos).FirstOrDefault
+            Wire = Page.Children.OfType(Of WSWire).Where(Function(x) x.Points.Last = CenterPos).FirstOrDefault
             If Wire IsNot Nothing Then
-                CenterPos = DirectCast(Wire, WSLine).Points.First
+                CenterPos = Wire.Points.First
                 Dim Pin As WSPin = Page.GetPinOnPoint(CenterPos)
                 If Pin IsNot Nothing Then Return Pin
                 Return Page.Children.Where(Function(x) x.Position = CenterPos AndAlso Not x Is Wire).FirstOrDefault
@@ -199,7 +199,7 @@ Public Class WireSocket
 
     Public Shared Function FromWSMacro(Macro As WSMacro) As List(Of WireSocket)
         Dim Parts As IEnumerable(Of WSPart)
-        Parts = DirectCast(Macro.Page.Children, IEnumerable).OfType(Of WSPart).Where(Function(x) x.IsPLCSubPart)
+        Parts = Macro.Page.Children.OfType(Of WSPart).Where(Function(x) x.IsPLCSubPart)
         Return Parts.SelectMany(Function(x) FromWSPart(x)).ToList
     End Function
 
