@@ -55,11 +55,11 @@ Public Class Sticker : Inherits List(Of String)
 	End Sub
 
 	Public Sub New(Stickers As IEnumerable(Of String))
-		For Each Filter As String In Stickers
+		For Each Line As String In Stickers
 			If String.IsNullOrEmpty(m_NewLine) Then
-				Add(Filter)
+				Add(Line)
 			Else
-				Add(Filter.Replace(m_NewLine, vbNewLine))
+				Add(Line.Replace(m_NewLine, vbNewLine))
 			End If
 		Next
 	End Sub
