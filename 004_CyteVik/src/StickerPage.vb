@@ -61,7 +61,7 @@ Public Class StickerPage
 		Dim ret As New List(Of DrawingVisual)
 		Dim dc As DrawingContext = drawVis.RenderOpen()
 
-		For Each wk As Sticker In col
+		For Each Labels As Sticker In col
 			' Each later sticker starts on a fresh row if the current row is partly filled.
 			If pX > 0 Then
 				pX = 0
@@ -78,10 +78,10 @@ Public Class StickerPage
 				End If
 			End If
 
-			For Each Sticker As String In wk
+			For Each LabelText As String In Labels
 				If TestPrint Then dc.DrawRectangle(Brushes.Transparent, New Pen(Brushes.Black, 1), New Rect(New Point((pLeft + LabelLeft) + (pX * (LabelX + LabelLeft)), (pTop + LabelTop) + (pY * (LabelY + LabelTop))), New Point((pLeft + LabelLeft) + (pX * (LabelX + LabelLeft)) + LabelX, (pTop + LabelTop) + (pY * (LabelY + LabelTop)) + LabelY)))
 
-				Dim ft As New FormattedText(Sticker, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(Font.Attributes("name").Value), Double.Parse(Font.Attributes("size").Value), Brushes.Black)
+				Dim ft As New FormattedText(LabelText, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(Font.Attributes("name").Value), Double.Parse(Font.Attributes("size").Value), Brushes.Black)
 
 				' Cell origin is page margin plus one label gap, then one label-plus-gap per
 				' column or row; the text is centred in the cell and not clipped.
