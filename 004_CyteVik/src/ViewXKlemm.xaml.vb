@@ -20,12 +20,12 @@ Imports Printing = System.Printing
 Public Class VisualHost
     Inherits FrameworkElement
 
-    Private path As New DrawingVisual()
+    Private m_Visual As New DrawingVisual()
 
 
     Public Sub New()
         MyBase.New()
-        AddVisualChild(Path)
+        AddVisualChild(m_Visual)
     End Sub
     Protected Overrides ReadOnly Property VisualChildrenCount() As Integer
         Get
@@ -34,16 +34,16 @@ Public Class VisualHost
     End Property
 
     Protected Overrides Function GetVisualChild(ByVal index As Integer) As Visual
-        Return path
+        Return m_Visual
     End Function
 
     Public ReadOnly Property DrawVisual() As DrawingVisual
         Get
-            Return path
+            Return m_Visual
         End Get
     End Property
 
-    Dim Obj As DrawingContext
+    Dim m_Context As DrawingContext
     ''' <summary>
     ''' Rows must come sorted by strip (column 0). A strip that reappears later is drawn again as a
     ''' new row. The map must hold "Block" and "" keys. A missing key throws and ends up in the
@@ -148,17 +148,17 @@ Public Class VisualHost
     End Sub
 
     Public Sub Open()
-        Obj = path.RenderOpen
+        m_Context = m_Visual.RenderOpen
     End Sub
 
     Public Sub Close()
-        obj.Close()
+        m_Context.Close()
     End Sub
 
     Public Sub DrawText(P As Point, Text As String, Size As Integer)
 
         Dim formattedTextHeader As New FormattedText(Text, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Arial"), Size, Brushes.Black)
-        obj.DrawText(formattedTextHeader, P)
+        m_Context.DrawText(formattedTextHeader, P)
 
     End Sub
 
@@ -171,13 +171,13 @@ Public Class VisualHost
     Public Sub DrawTerminal(P As Point, Width As Double, Cable As String, Page As String, Color As Brush)
         ' The body is 40 + 3 × Width high, centred on P.Y. The squares and circles scale with the
         ' width.
-        Obj.DrawRectangle(Color, New Pen(Brushes.Black, 0.1), New Rect(P.X, P.Y - 20 - Width * 1.5, Width, 40 + 3 * Width))
+        m_Context.DrawRectangle(Color, New Pen(Brushes.Black, 0.1), New Rect(P.X, P.Y - 20 - Width * 1.5, Width, 40 + 3 * Width))
 
-        Obj.DrawRectangle(Brushes.Black, Nothing, New Rect(P.X + Width * 0.2, P.Y - 15 - Width * 0.4, Width * 0.6, Width * 0.6))
-        Obj.DrawRectangle(Brushes.Black, Nothing, New Rect(P.X + Width * 0.2, P.Y + 15 + Width * 0.4 - Width * 0.6, Width * 0.6, Width * 0.6))
+        m_Context.DrawRectangle(Brushes.Black, Nothing, New Rect(P.X + Width * 0.2, P.Y - 15 - Width * 0.4, Width * 0.6, Width * 0.6))
+        m_Context.DrawRectangle(Brushes.Black, Nothing, New Rect(P.X + Width * 0.2, P.Y + 15 + Width * 0.4 - Width * 0.6, Width * 0.6, Width * 0.6))
 
-        Obj.DrawEllipse(Brushes.White, Nothing, New Point(P.X + Width / 2, P.Y - 20 - Width), Width * 0.3, Width * 0.3)
-        Obj.DrawEllipse(Brushes.White, Nothing, New Point(P.X + Width / 2, P.Y + 20 + Width), Width * 0.3, Width * 0.3)
+        m_Context.DrawEllipse(Brushes.White, Nothing, New Point(P.X + Width / 2, P.Y - 20 - Width), Width * 0.3, Width * 0.3)
+        m_Context.DrawEllipse(Brushes.White, Nothing, New Point(P.X + Width / 2, P.Y + 20 + Width), Width * 0.3, Width * 0.3)
 
         ' A cable label is drawn only where the cable changes from the previous terminal. These
         ' fields persist across calls to Generate. Its offset toggles between 0 and 10, so
@@ -195,15 +195,15 @@ Public Class VisualHost
             Dim R As New RotateTransform(-90)
             R.CenterX = P.X
             R.CenterY = P.Y + 60 + m_cableOffset
-            Obj.PushTransform(R)
+            m_Context.PushTransform(R)
 
             Dim formattedTextHeader As New FormattedText(Cable, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Arial"), 10, Brushes.Black)
             Dim PP As New Point(P.X - formattedTextHeader.Width - 5, P.Y + 60 + m_cableOffset)
 
 
-            Obj.DrawText(formattedTextHeader, PP)
+            m_Context.DrawText(formattedTextHeader, PP)
 
-            Obj.Pop()
+            m_Context.Pop()
 
             ' The drawing visual adds nothing to layout size, so MinHeight and MinWidth are grown
             ' to cover each label. Print scales from the resulting actual size.
@@ -214,7 +214,7 @@ Public Class VisualHost
                 Me.MinWidth = PP.X + 150
             End If
         End If
-        Obj.DrawLine(New Pen(Brushes.Red, 1), New Point(P.X, P.Y + 60 + m_cableOffset), New Point(P.X + Width, P.Y + 60 + m_cableOffset))
+        m_Context.DrawLine(New Pen(Brushes.Red, 1), New Point(P.X, P.Y + 60 + m_cableOffset), New Point(P.X + Width, P.Y + 60 + m_cableOffset))
 
         If Page <> m_lastPage Then
             m_lastPage = Page
@@ -227,13 +227,13 @@ Public Class VisualHost
             Dim R As New RotateTransform(-90)
             R.CenterX = P.X
             R.CenterY = P.Y - 60 - m_PageOffset
-            Obj.PushTransform(R)
+            m_Context.PushTransform(R)
 
             Dim formattedTextHeader As New FormattedText(Page, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Arial"), 10, Brushes.Black)
             Dim PP As New Point(P.X + 5, P.Y - 60 - m_PageOffset)
 
-            Obj.DrawText(formattedTextHeader, PP)
-            Obj.Pop()
+            m_Context.DrawText(formattedTextHeader, PP)
+            m_Context.Pop()
 
             If Me.MinHeight < (PP.Y + 100) Then
                 Me.MinHeight = PP.Y + 100
@@ -242,12 +242,12 @@ Public Class VisualHost
                 Me.MinWidth = PP.X + 150
             End If
         End If
-        Obj.DrawLine(New Pen(Brushes.Green, 1), New Point(P.X, P.Y - 60 - m_PageOffset), New Point(P.X + Width, P.Y - 60 - m_PageOffset))
+        m_Context.DrawLine(New Pen(Brushes.Green, 1), New Point(P.X, P.Y - 60 - m_PageOffset), New Point(P.X + Width, P.Y - 60 - m_PageOffset))
 
     End Sub
 
     Public Sub DrawBlock(P As Point, Width As Double, Color As Brush)
-        obj.DrawRectangle(Color, Nothing, New Rect(P.X, P.Y - 20, Width, 40))
+        m_Context.DrawRectangle(Color, Nothing, New Rect(P.X, P.Y - 20, Width, 40))
     End Sub
 
     Public Sub Print()
