@@ -49,9 +49,9 @@ Public Class VisualHost
     ''' new row. The map must hold "Block" and "" keys. A missing key throws and ends up in the
     ''' message box below.
     ''' </summary>
-    Public Sub Generate(m_Col As Dictionary(Of String, Double), RS As IDataReader)
+    Public Sub Generate(Widths As Dictionary(Of String, Double), RS As IDataReader)
         Try
-            If m_Col IsNot Nothing AndAlso RS IsNot Nothing Then
+            If Widths IsNot Nothing AndAlso RS IsNot Nothing Then
 
                 Dim Width As Double
                 Dim P As Point = New Point(10, 100)
@@ -81,12 +81,12 @@ Public Class VisualHost
                         DrawText(P, lastKlemmenleiste, 30)
                         P.X += 100
 
-                        Width = m_Col("Block")
+                        Width = Widths("Block")
                         DrawBlock(P, Width, Brushes.Black)
                         P.X += Width
                     ElseIf lastKlemmenleiste <> RS(0) Then
                         lastKlemmenleiste = RS(0)
-                        Width = m_Col("Block")
+                        Width = Widths("Block")
                         DrawBlock(P, Width, Brushes.Black)
                         P.X += Width
 
@@ -103,15 +103,15 @@ Public Class VisualHost
                         DrawText(P, lastKlemmenleiste, 30)
                         P.X += 100
 
-                        Width = m_Col("Block")
+                        Width = Widths("Block")
                         DrawBlock(P, Width, Brushes.Black)
                         P.X += Width
                     End If
 
-                    If m_Col.ContainsKey(RS(2).ToString) Then
-                        Width = m_Col(RS(2).ToString)
+                    If Widths.ContainsKey(RS(2).ToString) Then
+                        Width = Widths(RS(2).ToString)
                     Else
-                        Width = m_Col("")
+                        Width = Widths("")
                     End If
 
                     Dim pUri As New WSDataObject.PageUri(CLng(RS(4)))
@@ -128,7 +128,7 @@ Public Class VisualHost
 
                 ' The last strip has no following row to close it, so its end block and length are
                 ' drawn here.
-                Width = m_Col("Block")
+                Width = Widths("Block")
                 DrawBlock(P, Width, Brushes.Black)
                 P.X += Width
 
