@@ -32,7 +32,7 @@ Public Class WSDrawArc
   Sub New(Parent As WSCDrawBoard)
     MyBase.New(Parent)
 
-    Color = 2
+    Color = ColorType.Green
     wsc.Load(WSPage.CreateNew(Parent.ViewModel.Page))
     Me.Fill = WSDataObject.SystemColors(Color)
     Me.Cursor = Cursors.Pen
@@ -279,7 +279,7 @@ Public Class WSDrawArc
   ''' <summary>
   ''' Committing resets to idle but keeps the tool open, with the start marker back at the cursor.
   ''' </summary>
-  Private Sub WSDrawRectangle_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
+  Private Sub WSDrawArc_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.PreviewMouseLeftButtonDown
     Dim Line As WSDataObject = SetPoint()
 
     If Line IsNot Nothing Then

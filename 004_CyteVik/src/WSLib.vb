@@ -16,7 +16,7 @@ Public Class WSLib
       If value > 0 Then
         cCoordFactor = value
       Else
-        cCoordFactor = 0.9449
+        cCoordFactor = cStartCoordFactor
       End If
     End Set
   End Property
@@ -65,9 +65,7 @@ Public Class WSLib
       res.m_Count = BitConverter.ToInt32(res.bytes, 4)
       res.Crc = BitConverter.ToUInt32(res.bytes, 44)
       Dim pf = BitConverter.ToInt32(res.bytes, 8)
-      Dim ps = BitConverter.ToInt32(res.bytes, 20)
       Dim pt = BitConverter.ToInt32(res.bytes, 32)
-      Dim pe = BitConverter.ToInt32(res.bytes, 24)
       res.Size = BitConverter.ToInt32(res.bytes, 36)
       ' Check the bounds in Long before the sentinel is written, so a bad count or offset cannot
       ' overflow or write past the buffer.
@@ -110,8 +108,8 @@ Public Class WSLib
         ' Each block's length is the distance to the next larger offset. With starts 0, 40, 100
         ' and pt 160, the part at 40 gets 60. First() always finds a value because fmd < pt and
         ' pt is in vf; likewise fme < Size and Size is in vt.
-        Dim f = vf.Where(Function(x) x > fmd).Select(Function(x) x).First() - fmd
-        Dim t = vt.Where(Function(x) x > fme).Select(Function(x) x).First() - fme
+        Dim f = vf.Where(Function(x) x > fmd).First() - fmd
+        Dim t = vt.Where(Function(x) x > fme).First() - fme
         ' The record length is stored as a Short, so larger parts reject the whole library.
         If CLng(f) + t + 13 > Short.MaxValue Then
           ms.Close()
