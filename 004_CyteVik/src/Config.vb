@@ -104,9 +104,9 @@ Public Class Config
             WSDataObject.SystemColors(n) = Colors(n)
         Next
 
-        ' RGB complement of entry 9, always fully opaque whatever its alpha. For example, (30, 60,
+        ' RGB complement of the background entry, always fully opaque whatever its alpha. For example, (30, 60,
         ' 200) gives (225, 195, 55).
-        Dim InvBG As Color = DirectCast(WSDataObject.SystemColors(9), SolidColorBrush).Color
+        Dim InvBG As Color = DirectCast(WSDataObject.SystemColors(WSDataObject.ColorType.Background), SolidColorBrush).Color
         Dim InvertedBrush As New SolidColorBrush(Color.FromArgb(255, 255 - InvBG.R, 255 - InvBG.G, 255 - InvBG.B))
         InvertedBrush.Freeze()
 
