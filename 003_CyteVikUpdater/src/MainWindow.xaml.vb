@@ -19,10 +19,15 @@ Public Class MainWindow
                                        Try
                                            m_Updater.Update()
                                        Catch ex As Exception
+                                           ev.Result = ex
                                        End Try
                                    End Sub
 
         AddHandler _worker.RunWorkerCompleted, Sub(s As Object, ev As RunWorkerCompletedEventArgs)
+                                                   Dim updateError As Exception = TryCast(ev.Result, Exception)
+                                                   If updateError IsNot Nothing Then
+                                                       MessageBox.Show(Me, updateError.Message, "Update failed", MessageBoxButton.OK, MessageBoxImage.Error)
+                                                   End If
                                                    Me.Close()
                                                End Sub
 
