@@ -70,8 +70,12 @@ Public Class SafePackage
         'Grab the cert
         Store = New X509Store(StoreName.My)
         Store.Open(OpenFlags.ReadOnly)
-        ' Only certificates that pass validation match. If none match, indexing throws.
-        Cert = Store.Certificates.Find(X509FindType.FindByIssuerName, "Example Signer", True)(0)
+        Try
+            ' Only certificates that pass validation match. If none match, indexing throws.
+            Cert = Store.Certificates.Find(X509FindType.FindByIssuerName, "Example Signer", True)(0)
+        Finally
+            Store.Close()
+        End Try
 
         'set the sig manager to embed the certs in the signature piece
         SigMan.CertificateOption = CertificateEmbeddingOption.InSignaturePart
@@ -147,14 +151,19 @@ Public Class SafePackage
 
         part = GetPart(File)
         PS = part.GetStream()
-        ' Overwrites any existing file at ExtractPath.
-        FS = IO.File.Open(ExtractPath, FileMode.Create)
+        Try
+            ' Overwrites any existing file at ExtractPath.
+            FS = IO.File.Open(ExtractPath, FileMode.Create)
+            Try
+                CopyStream(PS, FS)
 
-        CopyStream(PS, FS)
-
-        FS.Flush()
-        FS.Close()
-        PS.Close()
+                FS.Flush()
+            Finally
+                FS.Close()
+            End Try
+        Finally
+            PS.Close()
+        End Try
     End Sub
 
     Public Sub Close()
