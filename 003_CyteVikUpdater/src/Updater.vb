@@ -119,6 +119,7 @@ Class Updater
 
             m_Output.WriteLine("Decompress Package...")
             Dim Package = SafePackage.Open(tempFile)
+            Try
 
             m_Output.WriteLine("Verify Cryptographic Signing...")
             If Package.Verify = VerifyResult.Success Then
@@ -142,8 +143,12 @@ Class Updater
                         m_Output.WriteLine(ex.Message)
                     End Try
                 Next
+            Else
+                Throw New IOException("Package signature could not be verified.")
             End If
-            Package.Close()
+            Finally
+                Package.Close()
+            End Try
 
             SendLog(System.IO.Path.Combine(target, "Log.txt"))
 
