@@ -121,9 +121,10 @@ Public Class AppControl
                     m_appWin = m_childp.MainWindowHandle
                 End If
             Catch ex As Exception
+                ErrorMsg.Show(ex, "Das Programm konnte nicht gestartet werden.")
             End Try
             Dim win As Window = Window.GetWindow(AppContainer)
-            If Not win Is Nothing Then
+            If Not win Is Nothing AndAlso m_appWin <> IntPtr.Zero Then
                 Dim wpfWindowHandle As System.Windows.Interop.WindowInteropHelper = New WindowInteropHelper(win)
                 ' The program is parented to the top-level WPF window, not to this panel, so the
                 ' positions below are relative to that window.
@@ -153,12 +154,13 @@ Public Class AppControl
 
     Public Sub Close()
         If Not m_childp Is Nothing Then
-            ' The process is killed only when a window handle was obtained, but the reference is
-            ' dropped in every case.
-            If m_iscreated And m_appWin <> IntPtr.Zero And Not m_childp.HasExited Then
+            ' The process is killed while it is still running, and the reference is released in
+            ' every case.
+            If Not m_childp.HasExited Then
                 m_childp.Kill()
                 m_appWin = IntPtr.Zero
             End If
+            m_childp.Dispose()
             m_childp = Nothing
         End If
         m_iscreated = False
