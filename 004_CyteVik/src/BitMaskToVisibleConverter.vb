@@ -10,9 +10,9 @@ Public Class BitMaskToVisibleConverter
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         If IsNumeric(value) Then
             If TypeOf parameter Is Integer Or TypeOf parameter Is Long Then
-                Return If((Int64.Parse(CStr(value)) And Int64.Parse(CStr(parameter))) <> 0, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                Return If((CLng(value) And Int64.Parse(CStr(parameter))) <> 0, Windows.Visibility.Visible, Windows.Visibility.Hidden)
             ElseIf TypeOf parameter Is String Then
-                Return If((Int64.Parse(CStr(value)) And Int64.Parse(CStr(parameter))) <> 0, Windows.Visibility.Visible, Windows.Visibility.Hidden)
+                Return If((CLng(value) And Int64.Parse(CStr(parameter))) <> 0, Windows.Visibility.Visible, Windows.Visibility.Hidden)
             End If
         End If
         Return Windows.Visibility.Hidden
