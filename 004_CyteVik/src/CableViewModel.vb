@@ -157,7 +157,7 @@ Public Class CableViewModel
                 End If
             End If
         Next
-        Result.Append(Buffer.PadLeft(4, "0"c))
+        Result.Append(If(NumberFound, Buffer.PadLeft(4, "0"c), Buffer))
         Sort = Result.ToString()
     End Sub
 
