@@ -79,10 +79,14 @@ Public Class SQLitePageEnumerator
             Return Nothing
         End If
         Dim Connection = GetConnection()
-        Dim Stream = GetEntry(Connection, Current)
-        Dim Page = WSPage.Open(Stream, Current)
-        Stream.Close()
-        Connection.Close()
+        Dim Page As WSPage = Nothing
+        Try
+            Dim Stream = GetEntry(Connection, Current)
+            Page = WSPage.Open(Stream, Current)
+            Stream.Close()
+        Finally
+            Connection.Close()
+        End Try
 
         Dim Extension = IO.Path.GetExtension(Current)
         ' The Id is built only from the extension of the current name.
@@ -200,6 +204,9 @@ Public Class PdfFileGroupEnumerator
     Protected Overrides Function FileSource() As IEnumerable(Of String)
 
         Dim Stream = GetStream(m_Directory)
+        If Stream Is Nothing Then
+            Return New List(Of String)
+        End If
         Dim Zip = New ZipArchive(Stream)
 
 
@@ -216,6 +223,7 @@ Public Class PdfFileGroupEnumerator
 
     Public Overloads Shared Function GetStream(ByVal PDFFile As String) As MemoryStream
         Dim reader As New PdfReader(PDFFile)
+        Try
 
         Dim names As PdfDictionary = PdfReader.GetPdfObject(reader.Catalog.Get(PdfName.NAMES))
         If names Is Nothing Then
@@ -249,6 +257,10 @@ Public Class PdfFileGroupEnumerator
         Next
         reader.Close()
         Return Nothing
+        Catch
+            reader.Close()
+            Throw
+        End Try
     End Function
 
 End Class
