@@ -108,10 +108,10 @@ Public Class Clip
                 'read the StartHTML & EndHTML
                 Dim startPos As Integer = Clip.GetNumeric("StartHTML:", str)
                 Dim endPos As Integer = Clip.GetNumeric("EndHTML:", str)
-                ' Entities are decoded and an XML declaration is prepended so that XmlDocument can
+                ' Entities other than &amp; and &lt; are decoded, and an XML declaration is prepended so that XmlDocument can
                 ' load the fragment. Markup that is not well-formed XML throws, and the method
                 ' returns Nothing.
-                str = System.Net.WebUtility.HtmlDecode(str.Substring(startPos, endPos - startPos))
+                str = System.Net.WebUtility.HtmlDecode(Encoding.UTF8.GetString(Encoding.UTF8.GetBytes(str), startPos, endPos - startPos).Replace("&amp;", "&amp;amp;").Replace("&lt;", "&amp;lt;"))
                 str = "<?xml version=""1.0""?>" + vbCrLf + str
 
                 Dim buffer() As Byte = System.Text.Encoding.UTF8.GetBytes(str)
@@ -124,10 +124,10 @@ Public Class Clip
                 ' XML names are case-sensitive, so only upper-case TR and TD elements are counted.
                 Dim rowCount As Integer = xDoc.GetElementsByTagName("TR").Count
                 Dim ColList As XmlNodeList = xDoc.GetElementsByTagName("TD")
-                ' Cells are taken to be spread evenly over rows: 12 TD elements in 3 TR rows give
-                ' 4 columns. With no TR at all, the division result cannot convert to Integer, and
+                ' Cells per row are rounded up: 12 TD elements in 3 TR rows give 4 columns, 5 in 2
+                ' give 3. With no TR at all, the division result cannot convert to Integer, and
                 ' the Catch turns that into Nothing.
-                Dim ColCount As Integer = ColList.Count / rowCount
+                Dim ColCount As Integer = Math.Ceiling(ColList.Count / rowCount)
                 If rowCount > 0 And ColCount > 0 Then
                     Dim Result(rowCount - 1, ColCount - 1) As String
                     Dim R As Integer = 0
@@ -431,16 +431,24 @@ Public Class Clip
     Public Class Write
         Implements System.Windows.Input.ICommand
         Private m_CanExecute As Boolean
+        Private m_Raising As Boolean
 
 
         Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
             ' TypeName yields "Byte()" only for a Byte array, so only that array type qualifies.
             Dim NewValue As Boolean = TypeName(parameter) = "Byte()" OrElse TypeOf parameter Is WSCViewModel
-            ' The new value is stored before the event is raised, so the re-query the event
-            ' triggers finds no change and does not raise again.
+            ' The event is not raised again while it is being raised, so the re-queries it
+            ' triggers end.
             If NewValue <> m_CanExecute Then
                 m_CanExecute = NewValue
-                RaiseEvent CanExecuteChanged(Me, New EventArgs)
+                If Not m_Raising Then
+                    m_Raising = True
+                    Try
+                        RaiseEvent CanExecuteChanged(Me, New EventArgs)
+                    Finally
+                        m_Raising = False
+                    End Try
+                End If
             End If
             Return NewValue
         End Function
@@ -467,13 +475,21 @@ Public Class Clip
     Public Class Read
         Implements System.Windows.Input.ICommand
         Private m_CanExecute As Boolean
+        Private m_Raising As Boolean
 
         Public Function CanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
             Dim NewValue As Boolean = TypeOf parameter Is WSCViewModel
 
             If NewValue <> m_CanExecute Then
                 m_CanExecute = NewValue
-                RaiseEvent CanExecuteChanged(Me, New EventArgs)
+                If Not m_Raising Then
+                    m_Raising = True
+                    Try
+                        RaiseEvent CanExecuteChanged(Me, New EventArgs)
+                    Finally
+                        m_Raising = False
+                    End Try
+                End If
             End If
             Return NewValue
         End Function
