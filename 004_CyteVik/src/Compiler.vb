@@ -79,7 +79,7 @@ Public Class Compiler
                 End If
                 objT = ASM.GetType("HotkeyFunctions")
                 If objT IsNot Nothing Then
-                    For Each Mi In (From x In objT.GetMethods Where x.GetParameters.Count = 0 Select x)
+                    For Each Mi In (From x In objT.GetMethods Where x.GetParameters.Count = 0 AndAlso x.DeclaringType IsNot GetType(Object) Select x)
                         m_HotkeyRoutines.Add(Mi.Name)
                     Next
                 End If
