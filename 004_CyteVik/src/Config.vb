@@ -39,7 +39,7 @@ Public Class Config
         Dim XmlConfig As New XmlDocument
         Try
             ' Loaded as a WPF content file through a relative pack URI, not from a path on disk.
-            Dim ResourceStream As System.IO.Stream = Application.GetContentStream(New Uri("/config.xml", UriKind.Relative)).Stream
+            Using ResourceStream As System.IO.Stream = Application.GetContentStream(New Uri("/config.xml", UriKind.Relative)).Stream
             XmlConfig.Load(ResourceStream)
 
             m_ConnString = XmlConfig("configuration")("data").GetAttribute("connection")
@@ -71,6 +71,7 @@ Public Class Config
             End If
 
             ResourceStream.Close()
+            End Using
         Catch ex As Exception
 
         End Try
@@ -124,18 +125,21 @@ Public Class Config
         Dim RS As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
 
         If RS IsNot Nothing Then
-
-            For Each Name In RS.GetSubKeyNames
-                If Name.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    RS = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & Name & "\CLSID")
-                    If RS IsNot Nothing Then
-                        RS = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & RS.GetValue(Nothing))
-                        If RS IsNot Nothing Then
-                            Return Name
-                        End If
+            Using RS
+                For Each Name In RS.GetSubKeyNames
+                    If Name.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Using ProgKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & Name & "\CLSID")
+                            If ProgKey IsNot Nothing Then
+                                Using ClsidKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & ProgKey.GetValue(Nothing))
+                                    If ClsidKey IsNot Nothing Then
+                                        Return Name
+                                    End If
+                                End Using
+                            End If
+                        End Using
                     End If
-                End If
-            Next
+                Next
+            End Using
         End If
 
         Return String.Empty
