@@ -82,7 +82,7 @@ Public Class Provider
     Public Shared Function GetRenameTreePathCommand2(SQL As IDbConnection) As SQLiteCommand
         ' INSTR(...) = 1 limits this to paths that start with @OldPath. The caller appends a
         ' backslash, so renaming "A\B" leaves "A\BC" alone.
-        Dim SQLCmd As New SQLiteCommand("", SQL) With {.CommandText = "UPDATE Circuits SET [Path] = REPLACE([Path], @OldPath, @NewPath) WHERE INSTR([Path], @OldPath) = 1"}
+        Dim SQLCmd As New SQLiteCommand("", SQL) With {.CommandText = "UPDATE Circuits SET [Path] = @NewPath || SUBSTR([Path], LENGTH(@OldPath) + 1) WHERE INSTR([Path], @OldPath) = 1"}
         SQLCmd.Parameters.Add("@OldPath", DbType.String)
         SQLCmd.Parameters.Add("@NewPath", DbType.String)
         Return SQLCmd
