@@ -29,7 +29,8 @@ Public Module DataGridExtension
                 Dim cell As DataGridCell = DirectCast(presenter.ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
                 If cell Is Nothing Then
                     ' now try to bring into view and retreive the cell
-                    dataGrid.ScrollIntoView(rowContainer, dataGrid.Columns(column))
+                    dataGrid.ScrollIntoView(rowContainer.Item, dataGrid.Columns(column))
+                    dataGrid.UpdateLayout()
                     cell = DirectCast(presenter.ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
                 End If
                 ' This can still be Nothing when the cell was not generated.
