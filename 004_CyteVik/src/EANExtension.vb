@@ -11,7 +11,9 @@ Public Class EANExtension
     End Function
 
     Public Shared Function GetEANImage(ByVal Value As String) As BitmapSource
-        Return LoadBitmap(CalculateEANCode(Value))
+        Using bmp As Bitmap = CalculateEANCode(Value)
+            Return LoadBitmap(bmp)
+        End Using
     End Function
 
     Private Shared Function CalculateEANCode(ByVal Value As String) As Bitmap
