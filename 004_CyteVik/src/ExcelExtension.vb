@@ -15,7 +15,7 @@ Public Class ExcelExtension
         Try
             Workbook.Close(Save)
         Catch Ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End Try
     End Sub
 
@@ -44,7 +44,10 @@ Public Class ExcelExtension
                         ' Items must be upper case, because the workbook name is upper-cased
                         ' before this exact comparison.
                         If Name = I Then
-                            Workb.Close(True)
+                            Try
+                                Workb.Close(True)
+                            Catch Ex As Exception
+                            End Try
                             Exit For
                         End If
                     Next
@@ -111,6 +114,7 @@ Public Class ExcelExtension
                 Param1 = Param1.Substring(0, Num)
             End If
 
+            Param2Start = String.Empty
             Num = SearchString.IndexOf(Param1End)
             If Num > 0 Then
                 Param2Start = SearchString.Substring(Num + Param1End.Length)
