@@ -140,12 +140,16 @@ Public Class FileIO
     Public Function GetRegisteredApp(Extension As String) As String
         Try
             ' Get Open Command from Registry
-            Dim AppKeyName As String = Registry.ClassesRoot.OpenSubKey(Extension.ToLower(), False).GetValue("").ToString()
+            Using extKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(Extension.ToLower(), False)
+                Dim AppKeyName As String = extKey.GetValue("").ToString()
 
-            ' Return command line of the registered application
-            Return Registry.ClassesRoot.OpenSubKey(AppKeyName, False).OpenSubKey("shell").OpenSubKey("open").OpenSubKey("command").GetValue("").ToString()
+                ' Return command line of the registered application
+                Using appKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(AppKeyName, False), shellKey As RegistryKey = appKey.OpenSubKey("shell"), openKey As RegistryKey = shellKey.OpenSubKey("open"), cmdKey As RegistryKey = openKey.OpenSubKey("command")
+                    Return cmdKey.GetValue("").ToString()
+                End Using
+            End Using
         Catch ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End Try
         Return Nothing ' No registered application found
 
