@@ -12,7 +12,7 @@ Public Module FileInfoExtension
     Public Sub RenameAndOverwrite(File As FileInfo, NewName As String)
         Dim fullFileName As String = Path.Combine(File.DirectoryName, NewName)
         ' Deleting the existing target first lets the move, or the copy below, succeed.
-        If System.IO.File.Exists(fullFileName) Then System.IO.File.Delete(fullFileName)
+        If System.IO.File.Exists(fullFileName) AndAlso Not String.Equals(Path.GetFullPath(fullFileName), File.FullName, StringComparison.OrdinalIgnoreCase) Then System.IO.File.Delete(fullFileName)
         File.MoveTo(fullFileName)
     End Sub
     <Extension>
@@ -23,7 +23,7 @@ Public Module FileInfoExtension
     <Extension>
     Public Sub SaveAsAndOverwrite(File As FileInfo, NewName As String)
         Dim fullFileName As String = Path.Combine(File.DirectoryName, NewName)
-        If System.IO.File.Exists(fullFileName) Then System.IO.File.Delete(fullFileName)
+        If System.IO.File.Exists(fullFileName) AndAlso Not String.Equals(Path.GetFullPath(fullFileName), File.FullName, StringComparison.OrdinalIgnoreCase) Then System.IO.File.Delete(fullFileName)
         File.CopyTo(fullFileName)
     End Sub
 End Module
