@@ -134,12 +134,14 @@ Partial Public Class InterpreterBase
         For Each Page In Pages
             With Page
                 Dim PageUri As PageUri = .Page.Id
-                If Page.Page.Id.ToUInt64 = CurrentPage.Id.ToUInt64 Then
+                Dim IsCurrentPage As Boolean = Page.Page.Id.ToUInt64 = CurrentPage.Id.ToUInt64
+                If IsCurrentPage Then
                     ' On the current page the search starts at the current position, so open ends
                     ' to its left are skipped.
                     PageUri.Point = CurrentPage.Position
                 End If
-                Dim InputList As List(Of OpenEnd) = (From x In WSPageExtension.GetVerticalOpenEnds(Page.Page) Where x.Position.X >= PageUri.X Order By x.Position.ToLinear).ToList
+                ' On the current page only open ends after the current position are taken.
+                Dim InputList As List(Of OpenEnd) = (From x In WSPageExtension.GetVerticalOpenEnds(Page.Page) Where x.Position.X >= PageUri.X AndAlso (Not IsCurrentPage OrElse x.Position.ToLinear > CurrentPage.Position.ToLinear) Order By x.Position.ToLinear).ToList
                 If InputList.Count > 0 Then
                     CadEditorCommands.Goto.Execute(Page.Page.Id, Drawboard)
                     CurrentPage = Drawboard.ViewModel.Page
