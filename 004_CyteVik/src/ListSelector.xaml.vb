@@ -89,7 +89,7 @@ Partial Public Class ListSelector
         Me.Activate()
         Try
             ' The query runs on a worker thread, and the view models are built after the Await,
-            ' back on the UI thread. Any failure leaves the list empty.
+            ' back on the UI thread. Any failure leaves the list empty and is shown to the user.
             Await Task.Run(Sub() m_List.AddRange(SQL.DB.FillListSelector(m_NameFilter, m_PathFilter)))
             For Each itm As Object() In m_List
                 Dim vm As New WSCViewModel
@@ -99,6 +99,7 @@ Partial Public Class ListSelector
             Next
             icMacro.ItemsSource = m_VMList
         Catch ex As Exception
+            ErrorMsg.Show(ex, "Datenbankverbindung konnte nicht hergestellt werden")
         End Try
     End Sub
 
