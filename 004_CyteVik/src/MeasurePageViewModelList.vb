@@ -132,8 +132,9 @@ Public Class MeasurePageViewModelList
 
             End If
         Catch ex As Exception
+            Throw
         Finally
-            ' Always adds the last page, so an empty or failed import still yields one page.
+            ' Always adds the last page, so an empty import still yields one page.
             Me.Add(DeviceVM)
         End Try
     End Sub
