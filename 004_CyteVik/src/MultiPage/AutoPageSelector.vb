@@ -78,7 +78,7 @@ Public Class AutoPageSelector
       CreatedPages.AddRange(allResult)
     End If
 
-    Return StartPage.GetPageNumber - CurrentPage.GetPageNumber
+    Return CurrentPage.GetPageNumber - StartPage.GetPageNumber
   End Function
 
 #End Region
