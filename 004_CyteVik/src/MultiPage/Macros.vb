@@ -168,7 +168,7 @@ Public Class CyclicPageSelector
                 End If
             Next
         End While
-        Return FirstNewPage.GetPageNumber - CurrentPage.GetPageNumber
+        Return CurrentPage.GetPageNumber - FirstNewPage.GetPageNumber
     End Function
 
 End Class
@@ -225,7 +225,7 @@ Public Class PageGroup
             If Rename Then AdapterBase.RenameIDs(lst, False)
             CreatedPages.AddRange(lst)
         End If
-        Return FirstNewPage.GetPageNumber - CurrentPage.GetPageNumber
+        Return CurrentPage.GetPageNumber - FirstNewPage.GetPageNumber
     End Function
 
     Public Overrides Function CreateMacro() As WSMacro
