@@ -48,8 +48,8 @@ Module OleDbExtension
     ''' <returns>Name der Tabelle oder Nothing</returns>
     Public Function GetExcelTableName(ByVal DB As OleDbConnection, ByVal TableID As Integer) As String
 
-        ' TableID counts from 1 in schema row order. Unlike GetExcelTables, a quoted name ends in
-        ' a quote here and is not counted, so the two numberings can differ.
+        ' TableID counts from 1 in schema row order. As in GetExcelTables, a quoted name is
+        ' counted once its quotes are removed, so the two numberings match.
         If TableID < 1 Then Return Nothing
 
         Dim SchemaTable As Data.DataTable = DB.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
@@ -57,7 +57,7 @@ Module OleDbExtension
             Dim Count = 0
             For Each drtable As DataRow In SchemaTable.Rows
                 Dim tbName = drtable("TABLE_NAME").ToString
-                If tbName.Length > 1 AndAlso tbName.Substring(tbName.Length - 1, 1) = "$" Then
+                If tbName.Length > 1 AndAlso tbName.Replace("'", "").EndsWith("$") Then
                     Count += 1
                     If Count = TableID Then Return tbName
 
@@ -83,7 +83,7 @@ Module OleDbExtension
     Public Function GetExcelCell(ByVal strFile As String, ByVal sheet As Integer, ByVal Cell As String) As String
 
         ' Returns "-" for a bad address or any failure, and "" when the file is missing or the
-        ' cell is empty. The connection always uses Excel 8.0 properties, whatever the extension.
+        ' cell is empty. The connection properties follow the file extension.
         Dim oleDbConnection As OleDbConnection = Nothing
         Dim CellValue As String = ""
 
@@ -91,7 +91,7 @@ Module OleDbExtension
             Try
                 If Not IsCellAddress(Cell) Then Return "-"
 
-                oleDbConnection = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & strFile & ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=true""")
+                oleDbConnection = GetExcelConnection(strFile)
                 '--Exceldatei öffnen
                 oleDbConnection.Open()
                 '--SQL CommandText erstellen
@@ -137,7 +137,7 @@ Module OleDbExtension
             Try
                 If Not IsCellAddress(Cell) Then Return -1
 
-                oleDbConnection = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & strFile & ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=false""")
+                oleDbConnection = New OleDbConnection(GetExcelConnection(strFile).ConnectionString.Replace("ReadOnly=true", "ReadOnly=false"))
 
                 oleDbConnection.Open()
 
@@ -241,7 +241,7 @@ Module OleDbExtension
                 oleDbConnection = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & strFile & ";Extended Properties=""Excel 8.0;HDR=NO;ReadOnly=false""")
                 oleDbConnection.Open()
                 For Each item In (From x In newlist Where x.Comment.Length > 0 Select x)
-                    Dim Command As New OleDbCommand("UPDATE [W01_02_VERDRAHTUNG$A1:F2000] SET F5=@Value, F6=@Comment WHERE (@Param1=F1 AND @Param2=F2 AND @Param3=F3 AND @Param4=F4)", oleDbConnection)
+                    Dim Command As New OleDbCommand("UPDATE [W01_02_VERDRAHTUNG$A1:F2000] SET F5=@Value, F6=@Comment WHERE (@Param1=F1 AND @Param2=IIF(F2 IS NULL,'',F2) AND @Param3=IIF(F3 IS NULL,'',F3) AND @Param4=IIF(F4 IS NULL,'',F4))", oleDbConnection)
                     ' A value of 0 is written as an empty cell, the same form GetTableRows reads
                     ' back as 0.
                     If item.Value = 0 Then
@@ -283,20 +283,23 @@ Module OleDbExtension
         ' Looks for a ProgID starting with Microsoft.ACE.OLEDB. and checks that its CLSID is
         ' registered. Only the first ProgID with a CLSID subkey decides the result. A 32-bit
         ' process reads the redirected 32-bit registry view.
-        Dim installed_drivers As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
+        Using installed_drivers As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
         If installed_drivers IsNot Nothing Then
             Dim registry_key_names() As String = installed_drivers.GetSubKeyNames
             For Each key As String In registry_key_names
                 If key.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Dim driver As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & key & "\CLSID")
+                    Using driver As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & key & "\CLSID")
                     If driver IsNot Nothing Then
                         Dim GUID As String = driver.GetValue(Nothing).ToString
-                        driver = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & GUID)
-                        Return driver IsNot Nothing
+                        Using clsidKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & GUID)
+                        Return clsidKey IsNot Nothing
+                        End Using
                     End If
+                    End Using
                 End If
             Next
         End If
+        End Using
 
         Return False
 
@@ -308,7 +311,7 @@ Module OleDbExtension
     ''' <returns>True wenn vorhanden</returns>
     Public Function AnyOLEDBInstalled() As Boolean
         ' Checks only that such a ProgID name exists, not that its CLSID is registered.
-        Dim installed_drivers As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
+        Using installed_drivers As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
         If installed_drivers IsNot Nothing Then
             Dim registry_key_names() As String = installed_drivers.GetSubKeyNames
             For Each key As String In registry_key_names
@@ -317,6 +320,7 @@ Module OleDbExtension
                 End If
             Next
         End If
+        End Using
 
         Return False
 
@@ -350,7 +354,7 @@ Module OleDbExtension
 
                 Next
 
-                Await SerializerExtension.Save(mList, "C:\Users\Sample\Desktop\motor.xml")
+                Await SerializerExtension.Save(mList, IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "motor.xml"))
             End If
 
         Catch ex As Exception
