@@ -69,7 +69,7 @@ Public Class PKEDataAdapter
         For Each LineCollection In LineCollections
             ' Each chunk passing this X test opens a row of its own.
             Dim HeaderChunks = LineCollection.
-              Where(Function(x) (CInt(x.Location.StartLocation(0)) - 159) <= 2).
+              Where(Function(x) Math.Abs(CInt(x.Location.StartLocation(0)) - 159) <= 2).
               Select(Function(x) x)
 
             Dim RowCollections = New List(Of ChunkCollection)
