@@ -46,7 +46,11 @@ Public Class PLCModule
         Dim module0 As PLCModule
         Dim doc As New Xml.XmlDocument
         Dim s As IO.FileStream = IO.File.Open(XMLFile, IO.FileMode.Open, IO.FileAccess.Read)
-        doc.Load(s)
+        Try
+            doc.Load(s)
+        Finally
+            s.Close()
+        End Try
         Dim [lib] = doc("modules").GetAttribute("Library")
         ' An empty Library attribute yields Nothing for the whole file. The library name is
         ' resolved against Config.CadLibPath.
@@ -77,7 +81,11 @@ Public Class PLCModule
         result.DataSource = iData
         Dim doc As New Xml.XmlDocument
         Dim s As IO.FileStream = IO.File.Open(XMLFile, IO.FileMode.Open, IO.FileAccess.Read)
-        doc.Load(s)
+        Try
+            doc.Load(s)
+        Finally
+            s.Close()
+        End Try
         Dim [lib] = doc("modules").GetAttribute("Library")
         If [lib].Length > 0 Then
             result.m_Lib = IO.Path.Combine(Config.CadLibPath, [lib])
