@@ -62,7 +62,8 @@ Public Class PLCSystem
                                 sys.Adapters.Add(DirectCast(newadapter, BaseAdapter))
 
                             Catch ex As Exception
-                                Debugger.Break()
+                                ErrorMsg.Show(ex, "Der SPS-Adapter konnte nicht geladen werden.")
+                                If Debugger.IsAttached Then Debugger.Break()
                             End Try
 
                         Next
