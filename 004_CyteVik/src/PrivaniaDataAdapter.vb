@@ -59,7 +59,7 @@ Public Class PrivaniaDataAdapter
                         readingData = False
                     ElseIf c.Text.StartsWith("End") Then
                         'Have reached the end
-                        Exit For
+                        GoTo DocumentEnd
                     Else
                         'Not link def so turn off searching for it
                         findNext = False
@@ -91,6 +91,7 @@ Public Class PrivaniaDataAdapter
                 End If
             Next
         Next
+DocumentEnd:
         ' The last collection has no following Term line to add it.
         If curChunk IsNot Nothing Then
             curChunkList.Add(curChunk)
