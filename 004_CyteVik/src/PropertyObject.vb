@@ -201,10 +201,16 @@ Public Class PropertyObject
         Next
         Return Result
     End Function
+    <ThreadStatic()> Private Shared _Walking As List(Of Object)
     Private Shared Sub WalkProperties(ByRef list As List(Of PropertyObject), ByRef Obj As Object, ByRef Info As PropertyInfo)
         If Obj Is Nothing Then Return
         Dim c = Info.GetGetMethod.GetParameters.Length
         If c = 0 Then
+            Dim Child = Info.GetValue(Obj)
+            If _Walking Is Nothing Then _Walking = New List(Of Object)
+            If Child Is Nothing OrElse _Walking.Exists(Function(x) x Is Child) Then Return
+            _Walking.Add(Child)
+            Try
             ' Each child is given the current value of this property as its parent, so the value
             ' is read again for every child.
             Dim members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
@@ -220,6 +226,9 @@ Public Class PropertyObject
                     list.Add(New PropertyObject With {.Name = it.Name, .Source = Info.GetValue(Obj), .Info = it})
                 End If
             Next
+            Finally
+                _Walking.RemoveAt(_Walking.Count - 1)
+            End Try
         ElseIf c = 1 Then
             ' A one-argument getter is treated as an indexer. In that case the parent itself is
             ' enumerated and each element is walked.
