@@ -51,7 +51,7 @@ Public Class RWDataAdapter
                                 Dim text As String = x.Item(23).ToString & " " & x.Item(13).ToString
                                 If symbol Is Nothing Then symbol = String.Empty
                                 If text Is Nothing Then text = String.Empty
-                                If String.IsNullOrEmpty(text) Then symbol = String.Empty
+                                If String.IsNullOrWhiteSpace(text) Then symbol = String.Empty
                                 If ImportSymbol Then
                                     l.Add(New XLDataPoint(Me) With {.DataPoint = x.Item(4).ToString, .Text = text, .Symbol = symbol})
                                 Else
@@ -61,6 +61,7 @@ Public Class RWDataAdapter
                             End If
                         End If
                     Next
+                    OleRead.Close()
                 Next
                 ' Lists are added only after every sheet is read, so any exception leaves the
                 ' adapter empty after Clear.
