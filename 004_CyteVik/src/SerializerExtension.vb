@@ -22,7 +22,7 @@ Public Module SerializerExtension
 			Return New UTF8Encoding().GetString(bt, 0, fs.Length)
 		Catch ex As Exception
 			Debugger.Break()
-			Return ""
+			Throw
 		Finally
 			If fs IsNot Nothing Then
 				fs.Close()
@@ -92,6 +92,7 @@ Public Module SerializerExtension
 							   xs.Serialize(fs, obj)
 						   Catch ex As Exception
 							   Debugger.Break()
+							   Throw
 						   Finally
 							   If fs IsNot Nothing Then
 								   fs.Close()
