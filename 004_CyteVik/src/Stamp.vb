@@ -17,10 +17,11 @@ Public Class Stamp
     End Function
     Public Shared Function CreateFromFile(XMLFile As String) As Stamp
         Try
-            Dim stream As New FileStream(XMLFile, FileMode.Open, FileAccess.Read)
-            Dim Stamp = SerializerExtension.Load("CyteVik.Stamp", stream)
-            stream.Close()
-            Return Stamp
+            Using stream As New FileStream(XMLFile, FileMode.Open, FileAccess.Read)
+                Dim Stamp = SerializerExtension.Load("CyteVik.Stamp", stream)
+                stream.Close()
+                Return Stamp
+            End Using
         Catch ex As Exception
             ' Any failure, such as a missing file or unreadable XML, returns Nothing instead of
             ' throwing.
