@@ -56,6 +56,7 @@ Public Class StickerPage
 		pX = 0
 		' Rows already used on the first sheet, taken from the first sticker, are skipped.
 		pY = col.First.Lines
+		If pY >= PageY Then pY = 0
 
 		Dim drawVis As New DrawingVisual
 		Dim ret As New List(Of DrawingVisual)
@@ -107,7 +108,7 @@ Public Class StickerPage
 			Next
 		Next
 		dc.Close()
-		ret.Add(drawVis)
+		If pX > 0 OrElse pY > 0 OrElse ret.Count = 0 Then ret.Add(drawVis)
 
 		Return ret
 	End Function
