@@ -44,7 +44,7 @@ Public Module StringExtension
         Dim remaining As String = text.Replace(vbCrLf, " ")
         remaining = remaining.Replace("  ", " ")
 
-        Do
+        Do While remaining.Length > maxlength
             Dim line As String = remaining.Substring(0, maxlength)
             Dim lastSpace As Integer = line.LastIndexOf(" "c)
             If lastSpace = -1 Then
@@ -56,7 +56,7 @@ Public Module StringExtension
                 output.AppendLine()
                 remaining = remaining.Substring(lastSpace + 1)
             End If
-        Loop While remaining.Length > maxlength
+        Loop
 
         output.Append(remaining)
         Return output.ToString()
@@ -120,6 +120,7 @@ Public Module StringExtension
                 If DefaultNonWordCharacters.Contains(c) Then
                     If (linelength >= maxlength) Then
                         If breakpoint = 0 Then
+                            output.Append(c)
                             output.Append(vbCrLf)
                             linelength = 0
                             breakpoint = 0
@@ -221,6 +222,7 @@ Public Module StringExtension
                 If DefaultNonWordCharacters.Contains(c) Then
                     If (linelength >= maxCharacters) Then
                         If breakpoint = 0 Then
+                            output.Append(c)
                             output.Append(vbCrLf)
                             linelength = 0
                             breakpoint = 0
@@ -468,7 +470,7 @@ Public Module StringExtension
             Next
         End If
 
-        If intStart <> -1 Then
+        If intStart <> -1 AndAlso p = 0 Then
             ' modifyFunc gets the digits as written, leading zeros included, together with Value.
             Return Text.Substring(0, intStart) & modifyFunc.Invoke(Text.Substring(intStart, intEnd - intStart + 1), Value) & Text.Substring(intEnd + 1, Text.Length - intEnd - 1)
         End If
