@@ -18,7 +18,9 @@ Public Class TabbedDataGrid : Inherits DataGrid
         If Keyboard.Modifiers <> ModifierKeys.None Then Return
         If e.Key = Key.Tab Then
 
-            Dim current_row_index = ItemContainerGenerator.IndexFromContainer(ItemContainerGenerator.ContainerFromItem(CurrentItem))
+            Dim current_container = ItemContainerGenerator.ContainerFromItem(CurrentItem)
+            If current_container Is Nothing Then Return
+            Dim current_row_index = ItemContainerGenerator.IndexFromContainer(current_container)
 
             ' On the last row Tab is left unhandled, so it moves across as usual.
             If (current_row_index < Items.Count - 1) Then
@@ -43,7 +45,8 @@ Public Class TabbedDataGrid : Inherits DataGrid
 
             Dim [presenter] = FrameworkElementExtension.GetVisualChild(Of DataGridCellsPresenter)(rowContainer)
             If [presenter] Is Nothing Then
-                ScrollIntoView(rowContainer, Columns(column))
+                ScrollIntoView(rowContainer.Item, Columns(column))
+                rowContainer.ApplyTemplate()
                 [presenter] = FrameworkElementExtension.GetVisualChild(Of DataGridCellsPresenter)(rowContainer)
             End If
             Return DirectCast([presenter].ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
