@@ -25,11 +25,11 @@ Public Class Updater
         Try
             Dim NewUpdaterPath As String = Path.Combine(ApplicationPath, "NewUpdater.exe")
             Dim UpdaterPath As String = Path.Combine(ApplicationPath, "CyteVikUpdater.exe")
-            ' File.Move fails when the target exists, so the old updater is deleted first. Any
+            ' The new updater is copied over the old one, so the old one stays if the copy fails. Any
             ' failure is swallowed, and the existing updater is started instead.
             If File.Exists(NewUpdaterPath) Then
-                If File.Exists(UpdaterPath) Then File.Delete(UpdaterPath)
-                File.Move(NewUpdaterPath, UpdaterPath)
+                File.Copy(NewUpdaterPath, UpdaterPath, True)
+                File.Delete(NewUpdaterPath)
             End If
         Catch ex As Exception
         End Try
@@ -50,8 +50,8 @@ Public Class Updater
             Dim NewUpdaterPath As String = Path.Combine(ApplicationPath, "NewUpdater.exe")
             Dim UpdaterPath As String = Path.Combine(ApplicationPath, "CyteVikUpdater.exe")
             If File.Exists(NewUpdaterPath) Then
-                If File.Exists(UpdaterPath) Then File.Delete(UpdaterPath)
-                File.Move(NewUpdaterPath, UpdaterPath)
+                File.Copy(NewUpdaterPath, UpdaterPath, True)
+                File.Delete(NewUpdaterPath)
             End If
         Catch ex As Exception
         End Try
