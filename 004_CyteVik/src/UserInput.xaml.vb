@@ -128,7 +128,8 @@ Public Class UserInput
 		If String.IsNullOrEmpty(txtText.Text) Then
 			btnOK.IsEnabled = ((m_Options And UserInputOptions.EmptyValid) <> 0)
 		ElseIf (m_Options And UserInputOptions.NumericOnly) <> 0 Then
-			btnOK.IsEnabled = IsNumeric(txtText.Text)
+			Dim IntTemp As Integer
+			btnOK.IsEnabled = IsNumeric(txtText.Text) AndAlso (Not TypeOf m_ReturnText Is Integer OrElse Integer.TryParse(txtText.Text, IntTemp))
 		Else
 			btnOK.IsEnabled = True
 		End If
@@ -177,6 +178,7 @@ Public Class UserInput
 
 	Private Sub UserInput_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 		m_PendingCursor = m_SetMouseCursor
+		If IsActive Then UserInput_Activated(Me, System.EventArgs.Empty)
 	End Sub
 
 End Class
