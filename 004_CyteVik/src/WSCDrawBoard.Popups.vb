@@ -198,6 +198,7 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
 
                 For Each p As IGrouping(Of Short, WSPin) In Pins
                     Dim first As WSPin = Nothing
+                    Dim linked As WSPin = Nothing
 
                     Dim enumer As IEnumerator(Of WSPin) = p.GetEnumerator
                     Dim ws As Byte = 0
@@ -206,16 +207,17 @@ Partial Public Class WSCDrawBoard : Inherits Canvas : Implements INotifyProperty
 
                     ' Walks the pins of one group in order and wires each pin to the one before
                     ' it. Pins on the same part are skipped, and so is any pair where either end
-                    ' already lies on a wire.
+                    ' already lies on a wire not drawn by this walk.
                     While enumer.MoveNext
                         If first IsNot Nothing AndAlso first.Parent IsNot enumer.Current.Parent Then
-                            If Not Page.IsOnAnyWire(first.AbsolutePosition) AndAlso
+                            If (first Is linked OrElse Not Page.IsOnAnyWire(first.AbsolutePosition)) AndAlso
                                 Not Page.IsOnAnyWire(enumer.Current.AbsolutePosition) Then
                                 Dim NewWire As WSWire = WSFactory.CreateWSWire(ws)
                                 NewWire.Points.Add(first.AbsolutePosition)
                                 NewWire.Points.Add(enumer.Current.AbsolutePosition)
 
                                 m_VM.AddAndRender(NewWire)
+                                linked = enumer.Current
                             End If
                         End If
 
