@@ -378,8 +378,9 @@ Public Class WSDrawEllipsis : Inherits WSLayerBase
       CreateMeasureBox("0;0")
       Return Nothing
     Else
-      ' Unlike the circle, there is no size check here, so a second click on the start point
-      ' commits an ellipse with zero extent.
+      ' As with the circle, a second click on the start row or column keeps the first click
+      ' pending instead of committing an ellipse with zero extent.
+      If m_MousePosition.X = m_SelStart.X OrElse m_MousePosition.Y = m_SelStart.Y Then Return Nothing
       m_Line.Position2 = New CadLib.WSDataObject.WSPoint(m_MousePosition)
       Return m_Line
     End If
@@ -504,6 +505,7 @@ Public Class WSDrawFilledRectangle : Inherits WSDrawRectangle
       CreateMeasureBox("0;0")
       Return Nothing
     Else
+      If m_MousePosition.X = m_SelStart.X OrElse m_MousePosition.Y = m_SelStart.Y Then Return Nothing
       m_Line.Point2 = New CadLib.WSDataObject.WSPoint(m_MousePosition)
       Return m_Line
     End If
