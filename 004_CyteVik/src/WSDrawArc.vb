@@ -216,6 +216,7 @@ Public Class WSDrawArc
     ElseIf m_SegLine Is Nothing Then
       Dim P As WSPoint = New WSPoint(m_MousePosition).Relative(m_Line.Position)
       Dim Q As Point = P.ToPoint
+      If Q.X = 0 AndAlso Q.Y = 0 Then Exit Function
       ' Puts the end point exactly on the circle.
       Dim RelRadius = m_Line.Radius / Math.Sqrt((Math.Pow(Q.X, 2) + Math.Pow(Q.Y, 2)))
       Q.X *= RelRadius
