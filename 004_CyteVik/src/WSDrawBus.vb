@@ -42,8 +42,8 @@ Public Class WSDrawBus
     If m_Line.Points.Any AndAlso m_Line.Points.Last = P Then
       ' The first point is never removed.
       If m_Line.Points.Count > 1 Then
-        m_Line.Points.Remove(m_Line.Points.Last)
-        m_Visual.Points.Remove(m_Visual.Points.Last)
+        m_Line.Points.RemoveAt(m_Line.Points.Count - 1)
+        m_Visual.Points.RemoveAt(m_Visual.Points.Count - 1)
       End If
     Else
       m_Line.Points.Add(P)
