@@ -103,8 +103,8 @@ Public Class WSDrawLine
            ' first vertex is never removed this way.
            If m_Line.Points.Any AndAlso m_Line.Points.Last = Pt Then
                If m_Line.Points.Count > 1 Then
-                   m_Line.Points.Remove(m_Line.Points.Last)
-                   m_Visual.Points.Remove(m_Visual.Points.Last)
+                   m_Line.Points.RemoveAt(m_Line.Points.Count - 1)
+                   m_Visual.Points.RemoveAt(m_Visual.Points.Count - 1)
                End If
            Else
                m_Line.Points.Add(Pt)
