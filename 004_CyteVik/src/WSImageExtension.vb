@@ -51,7 +51,7 @@ Public Module WSImageExtension
     ''' <param name="Application">Application-Name der ApplicationBlocks des Bildes</param>
     <System.Runtime.CompilerServices.Extension()>
     Public Sub FollowLink(Img As WSImage, Application As String)
-        Dim u As Uri = GetXamlObject(Img, Application)
+        Dim u As Uri = TryCast(GetXamlObject(Img, Application), Uri)
 
         If u IsNot Nothing Then
             Try
@@ -104,7 +104,7 @@ Public Module WSImageExtension
                 For x As Integer = 0 To 99
                     For y As Integer = 0 To 99
                         If bmpq.GetPixel(x, y).R = 0 Then
-                            ia(x + y * 100) = 255
+                            ia(x + y * 100) = 1
                         End If
                     Next
                 Next
