@@ -45,7 +45,7 @@ Public Class WSLib
       Dim str As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
       Dim lst = Open(str)
       str.Close()
-      lst.m_Name = Path.GetFileName(strFile)
+      If lst IsNot Nothing Then lst.m_Name = Path.GetFileName(strFile)
       Return lst
     Else
 
