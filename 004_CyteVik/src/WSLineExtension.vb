@@ -50,16 +50,16 @@ Public Module WSLineExtension
 
     <Obsolete()>
     <Runtime.CompilerServices.Extension()> Public Function IsOnLine(Point1 As WSDataObject.WSPoint, Point2 As WSDataObject.WSPoint, Point3 As WSDataObject.WSPoint) As Boolean
-        Dim a As Integer = Point1.X - Point2.X
-        Dim b As Integer = Point1.Y - Point2.Y
+        Dim a As Integer = Point2.X - Point3.X
+        Dim b As Integer = Point2.Y - Point3.Y
         Dim lsegment As Double = Math.Sqrt((a * a) + (b * b))
         a = Point1.X - Point3.X
         b = Point1.Y - Point3.Y
         Dim lpoint1to3 As Double = Math.Sqrt((a * a) + (b * b))
-        a = Point2.X - Point3.X
-        b = Point2.Y - Point3.Y
-        Dim lpoint2to3 As Double = Math.Sqrt((a * a) + (b * b))
-        Return (lpoint1to3 + lpoint2to3 - lsegment) < 0.02
+        a = Point1.X - Point2.X
+        b = Point1.Y - Point2.Y
+        Dim lpoint1to2 As Double = Math.Sqrt((a * a) + (b * b))
+        Return (lpoint1to3 + lpoint1to2 - lsegment) < 0.02
     End Function
 
 End Module
