@@ -35,6 +35,7 @@ Public Class WSMacro
             lreader.Close()
             Return rv
         Catch ex As Exception
+            Throw
         Finally
             If cn.State <> ConnectionState.Closed Then cn.Close()
         End Try
