@@ -63,6 +63,8 @@ Public Class WSPrinter
         If Not m_PrintDialog Is Nothing AndAlso Not m_FixedDoc Is Nothing AndAlso m_FixedDoc.Pages.Count > 0 Then
             m_PrintDialog.PrintDocument(m_FixedDoc.DocumentPaginator, m_JobName)
         End If
+        m_FixedDoc = Nothing
+        m_PageOrientation = System.Printing.PageOrientation.Unknown
     End Sub
 
     Public Function Print(ByVal Prj As Project, ByVal FileGroups() As String) As Integer
@@ -98,6 +100,7 @@ Public Class WSPrinter
                 Catch ex As Exception
                     ' A failing page ends this file group; the pages added so far are still
                     ' printed.
+                    Application.Current.Dispatcher.Invoke(New Action(Sub() ErrorMsg.Show(ex, "Beim Drucken ist ein Fehler aufgetreten.")))
                     Exit While
                 End Try
                 If Not pEnum.MoveNext Then
@@ -144,6 +147,7 @@ Public Class WSPrinter
                     End If
                 End If
             Catch ex As Exception
+                Application.Current.Dispatcher.Invoke(New Action(Sub() ErrorMsg.Show(ex, "Beim Drucken ist ein Fehler aufgetreten.")))
                 Exit For
             End Try
         Next
@@ -158,11 +162,14 @@ Public Class WSPrinter
         RenderBlack = True
         Dim pFactor As Double = cCoordFactor
         cCoordFactor = 1.0
-        For Each rItem As FrameworkElement In Page.Render
-            pCanvas.Children.Add(rItem)
-        Next
-        RenderBlack = False
-        cCoordFactor = pFactor
+        Try
+            For Each rItem As FrameworkElement In Page.Render
+                pCanvas.Children.Add(rItem)
+            Next
+        Finally
+            RenderBlack = False
+            cCoordFactor = pFactor
+        End Try
 
         ' An omitted ViewBox is the default Rect, which selects the whole page.
         If ViewBox = Nothing Then ViewBox = New Rect(0.0, 0.0, Page.WSPageSize.X, Page.WSPageSize.Y)
@@ -221,11 +228,14 @@ Public Class WSPrinter
         RenderBlack = True
         Dim pFactor As Double = cCoordFactor
         cCoordFactor = 1.0
-        For Each rItem As FrameworkElement In Page.Render
-            pCanvas.Children.Add(rItem)
-        Next
-        RenderBlack = False
-        cCoordFactor = pFactor
+        Try
+            For Each rItem As FrameworkElement In Page.Render
+                pCanvas.Children.Add(rItem)
+            Next
+        Finally
+            RenderBlack = False
+            cCoordFactor = pFactor
+        End Try
 
         Dim brush As New VisualBrush()
         brush.Stretch = Stretch.Uniform
