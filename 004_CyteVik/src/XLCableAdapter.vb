@@ -31,7 +31,8 @@ Public Class XLCableAdapter
                 For Each strTable As String In dtTables
                     Dim cmd As New OleDbCommand("SELECT * FROM [" & strTable & "] WHERE LEN(F1) > 0", DB)
                     Dim rowc As Integer = 0
-                    For Each x As IDataRecord In cmd.ExecuteReader()
+                    Using rdr As OleDbDataReader = cmd.ExecuteReader()
+                    For Each x As IDataRecord In rdr
                         rowc += 1
                         If rowc > 3 Then
                             Add(New Cable() With {
@@ -42,6 +43,7 @@ Public Class XLCableAdapter
                                 })
                         End If
                     Next
+                    End Using
                 Next
             End If
         Catch ex As Exception
