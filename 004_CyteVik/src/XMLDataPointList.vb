@@ -112,10 +112,10 @@ Public Class XMLDataPointList
                     If cellIndex IsNot Nothing Then
                         cellCount = Integer.Parse(cellIndex.Value)
                     End If
-                    ' This throws if a cell has no Data element.
-                    Dim data As XElement = Cell.Descendants(ns + "Data").First()
+                    ' A cell without a Data element stays empty.
+                    Dim data As XElement = Cell.Descendants(ns + "Data").FirstOrDefault()
                     'And now insert the data in the cell
-                    content(r - 1, cellCount - 1) = data.Value
+                    If data IsNot Nothing Then content(r - 1, cellCount - 1) = data.Value
                 Next
             Next
             Return content
@@ -161,8 +161,9 @@ Public Class XMLDataPoint
         Else
             ' Without an identifier, the digits of the query are compared with the row. For
             ' example, "R12" becomes 12 and matches Row 12, the thirteenth row. A query without
-            ' digits throws on Integer.Parse.
-            Return Integer.Parse(System.Text.RegularExpressions.Regex.Replace(strDP, "[^\d]", "")) = Row
+            ' digits matches no row.
+            Dim number As Integer
+            Return Integer.TryParse(System.Text.RegularExpressions.Regex.Replace(strDP, "[^\d]", ""), number) AndAlso number = Row
         End If
     End Function
 End Class
