@@ -127,13 +127,7 @@ Partial Public Class frmCable
 
             ' The import runs off the UI thread. The code after Await is back on the UI thread and
             ' may touch the grid.
-            Await Task.Run(Sub()
-                               Try
-                                   Me.Import(dlg.FileName)
-                               Catch ex As Exception
-                                   ErrorMsg.Show(ex, "Import fehlgeschlagen")
-                               End Try
-                           End Sub)
+            Await Task.Run(Sub() Me.Import(dlg.FileName))
 
             ' Objekte zuordnen
             m_Adapter.ConnectArticles()
