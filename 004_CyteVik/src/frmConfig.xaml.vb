@@ -187,8 +187,11 @@ Class frmConfig
                 Return
             End If
 
-            RegKey.SetValue(strValue, NewValue, Kind)     'Sets the Value.
-            RegKey.Close()
+            Try
+                RegKey.SetValue(strValue, NewValue, Kind)     'Sets the Value.
+            Finally
+                RegKey.Close()
+            End Try
 
         Catch ex As Exception
         End Try
@@ -211,8 +214,11 @@ Class frmConfig
                 Return
             End If
 
-            RegKey.DeleteSubKeyTree(strSubKey)
-            RegKey.Close()
+            Try
+                RegKey.DeleteSubKeyTree(strSubKey)
+            Finally
+                If RegKey IsNot Nothing Then RegKey.Close()
+            End Try
 
         Catch ex As Exception
         End Try
