@@ -280,24 +280,27 @@ Class Updater
     End Function
 
     Private Function TestOLEDB() As Boolean
-        Dim basekey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
+        Using basekey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
         If basekey IsNot Nothing Then
             Dim value = basekey.GetSubKeyNames()
             For Each item As String In value
                 If item.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Dim clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & item & "\CLSID")
+                    Using clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & item & "\CLSID")
                     If clsid IsNot Nothing Then
-                        Dim ident = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & clsid.GetValue(Nothing))
+                        Using ident = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & clsid.GetValue(Nothing))
                         Return ident IsNot Nothing
+                        End Using
                     End If
+                    End Using
                 End If
             Next
         End If
+        End Using
         Return False
     End Function
 
     Private Function TestAnyOLEDB() As Boolean
-        Dim basekey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
+        Using basekey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
         If basekey IsNot Nothing Then
             Dim value = basekey.GetSubKeyNames()
             For Each item As String In value
@@ -306,6 +309,7 @@ Class Updater
                 End If
             Next
         End If
+        End Using
         Return False
     End Function
 
