@@ -62,14 +62,14 @@ namespace Teldatra.CadLib
         }
 
         /// <summary>
-        /// Any file already named newName in the same folder is deleted first, because File.Move
+        /// Any other file already named newName in the same folder is deleted first, because File.Move
         /// fails when the target exists.
         /// </summary>
         public virtual void RenameAndOverwrite(string fileName, string newName)
         {
             var fileDir = System.IO.Path.GetDirectoryName(fileName);
             var file = System.IO.Path.Combine(fileDir, newName);
-            if (System.IO.File.Exists(file))
+            if (System.IO.File.Exists(file) && !string.Equals(System.IO.Path.GetFullPath(file), System.IO.Path.GetFullPath(fileName), StringComparison.OrdinalIgnoreCase))
             {
                 System.IO.File.Delete(file);
             }
