@@ -222,6 +222,7 @@ namespace Teldatra.CadLib
         }
         public override void RenameAndOverwrite(string fileName,string newName)
         {
+            if (fileName == newName) return;
             using (FileStream f = File.Open(m_Directory, FileMode.Open))
             {
                 using (System.IO.Compression.ZipArchive arch = new System.IO.Compression.ZipArchive(f, System.IO.Compression.ZipArchiveMode.Update))
