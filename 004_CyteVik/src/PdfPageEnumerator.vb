@@ -15,6 +15,7 @@ Public Class PdfPageEnumerator
     Protected Overrides Function FileSource() As IEnumerable(Of String)
         Dim w As New Wildcard(m_FileGroup, RegexOptions.IgnoreCase)
         Dim MS = PdfFileGroupEnumerator.GetStream(m_Directory)
+        If MS Is Nothing Then Return New List(Of String)
         Dim Zip As New ZipArchive(MS)
         ' Equal lengths keep only entries at the archive root. Entries inside folders, and the
         ' folder entries themselves, are skipped.
