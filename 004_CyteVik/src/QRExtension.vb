@@ -12,11 +12,15 @@ Public Class QRExtension
     End Function
 
     Public Shared Function GetQRImage(Value As String) As BitmapSource
-        Return LoadBitmap(CalculateQRCode(Value))
+        Using bmp As System.Drawing.Bitmap = CalculateQRCode(Value)
+            Return LoadBitmap(bmp)
+        End Using
     End Function
 
     Public Shared Function GetQRImage(Value As String, PixelSize As Integer) As BitmapSource
-        Return LoadBitmap(CalculateQRCode(Value, PixelSize))
+        Using bmp As System.Drawing.Bitmap = CalculateQRCode(Value, PixelSize)
+            Return LoadBitmap(bmp)
+        End Using
     End Function
 
     Public Shared Function CalculateQRCode(Value As String) As System.Drawing.Bitmap
