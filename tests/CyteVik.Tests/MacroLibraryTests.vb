@@ -66,4 +66,12 @@ Public Class MacroLibraryTests
         Call New CollectionTableAdapter().Fill(Col.Collection)
         Assert.Equal({"Drives", "Drives\AC", "Motors2", "Sensors"}, Col.Collection.Select(Function(r) r.Path))
     End Sub
+
+    <Fact>
+    Public Sub RenamingAFolderKeepsItsNameFurtherDownInAChildPath()
+        m_Adapter.Insert("M4", "Motors\Motors\AC", Nothing)
+        CyteVik.SQL.DB.RenameTreePath("Motors", "Drives")
+
+        Assert.Equal("Drives\Motors\AC", m_DB.Scalar("SELECT Path FROM Circuits WHERE Name = 'M4'"))
+    End Sub
 End Class
