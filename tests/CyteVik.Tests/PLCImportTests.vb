@@ -128,4 +128,16 @@ Public Class PLCImportTests
             IO.File.Delete(file)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub APdfWithoutTheDokumentationZipListsNoGroupsAndNoPages()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".pdf")
+        IO.File.WriteAllBytes(file, BuildPdf("", "Anhang", New Byte() {1, 2, 3}))
+        Try
+            Assert.Null(New PdfFileGroupEnumerator(file).Current)
+            Assert.Null(New PdfPageEnumerator(file, "Plan").Current)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
 End Class
