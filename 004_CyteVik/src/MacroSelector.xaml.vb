@@ -203,6 +203,7 @@ Public Class MacroSelector
           Next
           icMacro.ItemsSource = m_VMList
         Catch ex As Exception
+          ErrorMsg.Show(ex, "Datenbankverbindung konnte nicht hergestellt werden")
         End Try
     End Select
 
