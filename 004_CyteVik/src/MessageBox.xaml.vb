@@ -136,5 +136,6 @@ Partial Public Class MessageBox
 
     Private Sub Me_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Me.m_PendingCursor = Me.m_SetMouseCursor
+        If Me.IsActive Then Me_Activated(Me, System.EventArgs.Empty)
     End Sub
 End Class
