@@ -71,7 +71,8 @@ Public Class CircuitAdapter
                 For Each strTable As String In Tables
                     Dim CMD As New System.Data.OleDb.OleDbCommand("SELECT * FROM [" & strTable & "]", conn)
                     Dim cnt As Integer = 0
-                    For Each myData As System.Data.IDataRecord In CMD.ExecuteReader
+                    Using rdr As System.Data.OleDb.OleDbDataReader = CMD.ExecuteReader
+                    For Each myData As System.Data.IDataRecord In rdr
                         cnt += 1
                         If cnt > 0 Then
                             Dim Row(4) As String
@@ -131,6 +132,7 @@ Public Class CircuitAdapter
                             End If
                         End If
                     Next
+                    End Using
                 Next
             End If
         Catch ex As Exception
