@@ -187,6 +187,7 @@ Public Class JCDataAdapter
                         End If
                         adrz.Add(New KeyValuePair(Of String, String)(CStr(row(1)), CStr(row(0))))
                     Next
+                    dr.Close()
                     ' Starte neue Liste
                     cmdA = New OleDb.OleDbCommand("SELECT * FROM [" & tableIP & "]", cn)
                     Dim id As Integer = 1
