@@ -47,7 +47,7 @@ Public Class XLCableAdapter
                 Next
             End If
         Catch ex As Exception
-            ErrorMsg.Show(ex, "Import fehlgeschlagen")
+            Throw
         Finally
             If DB IsNot Nothing Then
                 If Not DB.State = ConnectionState.Closed Then DB.Close()
