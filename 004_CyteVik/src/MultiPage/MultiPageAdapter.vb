@@ -295,7 +295,12 @@ Namespace MultiPage
                     XmlDoc.XmlResolver = Nothing
 
                     Dim stream = IO.File.Open(strFile, IO.FileMode.Open, IO.FileAccess.Read)
-                    XmlDoc.Load(stream)
+                    Try
+                        XmlDoc.Load(stream)
+                    Catch
+                        stream.Close()
+                        Throw
+                    End Try
                     ' Rewound because the serializer reads the same stream after XmlDoc.Load has
                     ' consumed it.
                     stream.Seek(0, IO.SeekOrigin.Begin)
