@@ -59,27 +59,30 @@ Class Application
     End Function
 
     Private Function TestOLEDB() As Boolean
-        Dim cr = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
+        Using cr = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
         If cr IsNot Nothing Then
             For Each subName In cr.GetSubKeyNames()
                 ' Only the first ACE ProgID that has a CLSID subkey decides the result; any later
                 ' ones are not checked.
                 If subName.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Dim sk = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" + subName + "\CLSID")
+                    Using sk = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" + subName + "\CLSID")
                     If sk IsNot Nothing Then
                         ' The key's default value holds the CLSID, and the driver counts as usable
                         ' only if that CLSID is registered in this process's registry view.
-                        sk = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & sk.GetValue(vbNullString))
-                        Return sk IsNot Nothing
+                        Using clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & sk.GetValue(vbNullString))
+                        Return clsid IsNot Nothing
+                        End Using
                     End If
+                    End Using
                 End If
             Next
         End If
+        End Using
         Return False
     End Function
 
     Private Function TestAnyOLEDB() As Boolean
-        Dim cr = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
+        Using cr = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
         If cr IsNot Nothing Then
             For Each subName In cr.GetSubKeyNames()
                 If subName.StartsWith("Microsoft.ACE.OLEDB.") Then
@@ -87,6 +90,7 @@ Class Application
                 End If
             Next
         End If
+        End Using
         Return False
     End Function
 
