@@ -61,6 +61,13 @@ Public Class PLCImportTests
     End Sub
 
     <Fact>
+    Public Sub AKeyWithoutDigitsMatchesNoRowOfAListWithoutIdentifiers()
+        Dim list As New XMLDataPointList("Data") From {New XMLDataPoint With {.Row = 0, .Text = "Start"}}
+        Assert.Equal("Start", list.GetDPText("R0"))
+        Assert.Null(list.GetDPText("Reserve"))
+    End Sub
+
+    <Fact>
     Public Sub AFileNoAdapterReadsGivesNothing()
         Assert.Null(ShippedSystem().Import("Signale.txt"))
     End Sub
