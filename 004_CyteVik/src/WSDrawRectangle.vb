@@ -129,6 +129,7 @@ Public Class WSDrawRectangle
             CreateMeasureBox("0;0")
             Return Nothing
         Else
+            If m_MousePosition.X = m_SelStart.X OrElse m_MousePosition.Y = m_SelStart.Y Then Return Nothing
             m_Line.Point2 = New WSDataObject.WSPoint(m_MousePosition)
             Return m_Line
         End If
