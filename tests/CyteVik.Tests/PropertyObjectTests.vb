@@ -79,6 +79,21 @@ Public Class PropertyObjectTests
         Assert.Equal("no tag <% here", s.Text)
     End Sub
 
+    Public Class Node
+        Public Property Name As String
+        Public Property Parent As Node
+        Public Property Child As Node
+    End Class
+
+    <Fact>
+    Public Sub PropertyTreeSkipsUnsetChildrenAndBackReferences()
+        ' A part holding a text whose Parent is that part again.
+        Dim part As New Node With {.Name = "part"}
+        part.Child = New Node With {.Name = "text", .Parent = part}
+        Dim tree = PropertyObject.GetPropertyTree(New Node With {.Name = "root", .Child = part})
+        Assert.Equal({"text", "part", "root"}, tree.Select(Function(p) CStr(p.Value)))
+    End Sub
+
 End Class
 
 Public Class PropertyObjectListTests
