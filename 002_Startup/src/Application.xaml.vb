@@ -60,36 +60,36 @@ Class Application
 
     Private Function TestOLEDB() As Boolean
         Using cr = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
-        If cr IsNot Nothing Then
-            For Each subName In cr.GetSubKeyNames()
-                ' Only the first ACE ProgID that has a CLSID subkey decides the result; any later
-                ' ones are not checked.
-                If subName.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Using sk = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" + subName + "\CLSID")
-                    If sk IsNot Nothing Then
-                        ' The key's default value holds the CLSID, and the driver counts as usable
-                        ' only if that CLSID is registered in this process's registry view.
-                        Using clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & sk.GetValue(vbNullString))
-                        Return clsid IsNot Nothing
+            If cr IsNot Nothing Then
+                For Each subName In cr.GetSubKeyNames()
+                    ' Only the first ACE ProgID that has a CLSID subkey decides the result; any later
+                    ' ones are not checked.
+                    If subName.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Using sk = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" + subName + "\CLSID")
+                            If sk IsNot Nothing Then
+                                ' The key's default value holds the CLSID, and the driver counts as usable
+                                ' only if that CLSID is registered in this process's registry view.
+                                Using clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & sk.GetValue(vbNullString))
+                                    Return clsid IsNot Nothing
+                                End Using
+                            End If
                         End Using
                     End If
-                    End Using
-                End If
-            Next
-        End If
+                Next
+            End If
         End Using
         Return False
     End Function
 
     Private Function TestAnyOLEDB() As Boolean
         Using cr = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
-        If cr IsNot Nothing Then
-            For Each subName In cr.GetSubKeyNames()
-                If subName.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Return True
-                End If
-            Next
-        End If
+            If cr IsNot Nothing Then
+                For Each subName In cr.GetSubKeyNames()
+                    If subName.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Return True
+                    End If
+                Next
+            End If
         End Using
         Return False
     End Function

@@ -121,31 +121,31 @@ Class Updater
             Dim Package = SafePackage.Open(tempFile)
             Try
 
-            m_Output.WriteLine("Verify Cryptographic Signing...")
-            If Package.Verify = VerifyResult.Success Then
-                m_Output.WriteLine("Success!")
-                Dim serializer = New XmlSerializer(GetType(List(Of UpdateItem)))
-                Dim stream = Package.GetPart("config.xml").GetStream
-                Dim list = DirectCast(serializer.Deserialize(stream), List(Of UpdateItem))
-                stream.Close()
+                m_Output.WriteLine("Verify Cryptographic Signing...")
+                If Package.Verify = VerifyResult.Success Then
+                    m_Output.WriteLine("Success!")
+                    Dim serializer = New XmlSerializer(GetType(List(Of UpdateItem)))
+                    Dim stream = Package.GetPart("config.xml").GetStream
+                    Dim list = DirectCast(serializer.Deserialize(stream), List(Of UpdateItem))
+                    stream.Close()
 
-                For Each item As UpdateItem In list
-                    Try
-                        Dim realtarget = ResolveInside(target, item.Target)
-                        If Not String.IsNullOrEmpty(item.Source) Then
-                            m_Output.WriteLine("Copy To: " & item.Target)
-                            Package.Extract(item.Source, realtarget)
-                        Else
-                            m_Output.WriteLine("Delete: " & item.Target)
-                            If File.Exists(realtarget) Then File.Delete(realtarget)
-                        End If
-                    Catch ex As Exception
-                        m_Output.WriteLine(ex.Message)
-                    End Try
-                Next
-            Else
-                Throw New IOException("Package signature could not be verified.")
-            End If
+                    For Each item As UpdateItem In list
+                        Try
+                            Dim realtarget = ResolveInside(target, item.Target)
+                            If Not String.IsNullOrEmpty(item.Source) Then
+                                m_Output.WriteLine("Copy To: " & item.Target)
+                                Package.Extract(item.Source, realtarget)
+                            Else
+                                m_Output.WriteLine("Delete: " & item.Target)
+                                If File.Exists(realtarget) Then File.Delete(realtarget)
+                            End If
+                        Catch ex As Exception
+                            m_Output.WriteLine(ex.Message)
+                        End Try
+                    Next
+                Else
+                    Throw New IOException("Package signature could not be verified.")
+                End If
             Finally
                 Package.Close()
             End Try
@@ -281,34 +281,34 @@ Class Updater
 
     Private Function TestOLEDB() As Boolean
         Using basekey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
-        If basekey IsNot Nothing Then
-            Dim value = basekey.GetSubKeyNames()
-            For Each item As String In value
-                If item.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Using clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & item & "\CLSID")
-                    If clsid IsNot Nothing Then
-                        Using ident = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & clsid.GetValue(Nothing))
-                        Return ident IsNot Nothing
+            If basekey IsNot Nothing Then
+                Dim value = basekey.GetSubKeyNames()
+                For Each item As String In value
+                    If item.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Using clsid = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & item & "\CLSID")
+                            If clsid IsNot Nothing Then
+                                Using ident = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & clsid.GetValue(Nothing))
+                                    Return ident IsNot Nothing
+                                End Using
+                            End If
                         End Using
                     End If
-                    End Using
-                End If
-            Next
-        End If
+                Next
+            End If
         End Using
         Return False
     End Function
 
     Private Function TestAnyOLEDB() As Boolean
         Using basekey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
-        If basekey IsNot Nothing Then
-            Dim value = basekey.GetSubKeyNames()
-            For Each item As String In value
-                If item.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Return True
-                End If
-            Next
-        End If
+            If basekey IsNot Nothing Then
+                Dim value = basekey.GetSubKeyNames()
+                For Each item As String In value
+                    If item.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Return True
+                    End If
+                Next
+            End If
         End Using
         Return False
     End Function

@@ -72,66 +72,66 @@ Public Class CircuitAdapter
                     Dim CMD As New System.Data.OleDb.OleDbCommand("SELECT * FROM [" & strTable & "]", conn)
                     Dim cnt As Integer = 0
                     Using rdr As System.Data.OleDb.OleDbDataReader = CMD.ExecuteReader
-                    For Each myData As System.Data.IDataRecord In rdr
-                        cnt += 1
-                        If cnt > 0 Then
-                            Dim Row(4) As String
-                            ' At most five columns are read. Missing or empty cells stay Nothing.
-                            For idx As Integer = 0 To Math.Min(myData.FieldCount, 5) - 1
-                                Row(idx) = Nothing
-                                If Not TypeOf myData(idx) Is DBNull Then
-                                    Row(idx) = CStr(myData(idx))
-                                End If
-                            Next
-                            Dim c As New Circuit With {.Col1 = Row(0),
-                                .Col2 = Row(1),
-                                .Col3 = Row(2),
-                                .Col4 = Row(3),
-                                .Col5 = Row(4)}
-                            Dim IsUnknown As Boolean
-                            For Each item As Circuit In m_List
-                                If item.CompareTo(c) = 0 Then
-                                    c.Name = item.Name
-                                    c.Macro = item.Macro
-                                    c.IsPage = item.IsPage
-                                    c.DataSource = item.DataSource
-                                    If Not c.IsPage Then
-                                        IsUnknown = True
+                        For Each myData As System.Data.IDataRecord In rdr
+                            cnt += 1
+                            If cnt > 0 Then
+                                Dim Row(4) As String
+                                ' At most five columns are read. Missing or empty cells stay Nothing.
+                                For idx As Integer = 0 To Math.Min(myData.FieldCount, 5) - 1
+                                    Row(idx) = Nothing
+                                    If Not TypeOf myData(idx) Is DBNull Then
+                                        Row(idx) = CStr(myData(idx))
                                     End If
-                                    Me.Add(c)
-                                    ' A fresh object is created after each Add so that a later
-                                    ' matching template does not overwrite the circuit already
-                                    ' added.
-                                    c = New Circuit With {.Col1 = Row(0),
-                                        .Col2 = Row(1),
-                                        .Col3 = Row(2),
-                                        .Col4 = Row(3),
-                                        .Col5 = Row(4)}
-                                End If
-                            Next
-                            ' Rows that matched no template, or only page templates, also get the
-                            ' configured AutoInsert-Unknown entries.
-                            If Not IsUnknown Then
-                                'Für nicht vorhandene Makros
-                                For Each item As Circuit In (From x As Circuit In m_List Where x.Col1 = "AutoInsert-Unknown" Select x)
-                                    c.Name = item.Name
-                                    c.Macro = item.Macro
-                                    c.IsPage = item.IsPage
-                                    c.DataSource = item.DataSource
-                                    Me.Add(c)
-                                    c = New Circuit With {.Col1 = Row(0),
-                                        .Col2 = Row(1),
-                                        .Col3 = Row(2),
-                                        .Col4 = Row(3),
-                                        .Col5 = Row(4)}
                                 Next
-                            Else
-                                ' A Dim without initializer inside a loop keeps its value across
-                                ' iterations, so it has to be reset here for the next row.
-                                IsUnknown = False
+                                Dim c As New Circuit With {.Col1 = Row(0),
+                                    .Col2 = Row(1),
+                                    .Col3 = Row(2),
+                                    .Col4 = Row(3),
+                                    .Col5 = Row(4)}
+                                Dim IsUnknown As Boolean
+                                For Each item As Circuit In m_List
+                                    If item.CompareTo(c) = 0 Then
+                                        c.Name = item.Name
+                                        c.Macro = item.Macro
+                                        c.IsPage = item.IsPage
+                                        c.DataSource = item.DataSource
+                                        If Not c.IsPage Then
+                                            IsUnknown = True
+                                        End If
+                                        Me.Add(c)
+                                        ' A fresh object is created after each Add so that a later
+                                        ' matching template does not overwrite the circuit already
+                                        ' added.
+                                        c = New Circuit With {.Col1 = Row(0),
+                                            .Col2 = Row(1),
+                                            .Col3 = Row(2),
+                                            .Col4 = Row(3),
+                                            .Col5 = Row(4)}
+                                    End If
+                                Next
+                                ' Rows that matched no template, or only page templates, also get the
+                                ' configured AutoInsert-Unknown entries.
+                                If Not IsUnknown Then
+                                    'Für nicht vorhandene Makros
+                                    For Each item As Circuit In (From x As Circuit In m_List Where x.Col1 = "AutoInsert-Unknown" Select x)
+                                        c.Name = item.Name
+                                        c.Macro = item.Macro
+                                        c.IsPage = item.IsPage
+                                        c.DataSource = item.DataSource
+                                        Me.Add(c)
+                                        c = New Circuit With {.Col1 = Row(0),
+                                            .Col2 = Row(1),
+                                            .Col3 = Row(2),
+                                            .Col4 = Row(3),
+                                            .Col5 = Row(4)}
+                                    Next
+                                Else
+                                    ' A Dim without initializer inside a loop keeps its value across
+                                    ' iterations, so it has to be reset here for the next row.
+                                    IsUnknown = False
+                                End If
                             End If
-                        End If
-                    Next
+                        Next
                     End Using
                 Next
             End If

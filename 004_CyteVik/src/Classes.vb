@@ -225,38 +225,38 @@ Public Class PdfFileGroupEnumerator
         Dim reader As New PdfReader(PDFFile)
         Try
 
-        Dim names As PdfDictionary = PdfReader.GetPdfObject(reader.Catalog.Get(PdfName.NAMES))
-        If names Is Nothing Then
-            reader.Close()
-            Return Nothing
-        End If
-        Dim embeddedFiles As PdfDictionary = PdfReader.GetPdfObject(names.Get(PdfName.EMBEDDEDFILES))
-        If embeddedFiles Is Nothing Then
-            reader.Close()
-            Return Nothing
-        End If
-        Dim filespecs As PdfArray = embeddedFiles.GetAsArray(PdfName.NAMES)
-        ' The Names array holds key and filespec pairs, so i steps over keys and i + 1 is the
-        ' matching filespec.
-        For i = 0 To filespecs.Size - 1 Step 2
-            ' Only the embedded file named "Dokumentation" is read, and the first match wins.
-            If filespecs(i).ToString = "Dokumentation" Then
-                Dim filespec As PdfDictionary = filespecs.GetAsDict(i + 1)
-                Dim refs As PdfDictionary = filespec.GetAsDict(PdfName.EF)
-                ' Uses the first entry of the EF dictionary as the file stream.
-                Dim prs As PRStream = PdfReader.GetPdfObject(refs.GetAsIndirectObject(refs.Keys.First))
-
-
-                ' GetStreamBytes applies the stream filters, so this holds the decoded zip bytes.
-                Dim data As MemoryStream = New MemoryStream(PdfReader.GetStreamBytes(prs))
-
-
+            Dim names As PdfDictionary = PdfReader.GetPdfObject(reader.Catalog.Get(PdfName.NAMES))
+            If names Is Nothing Then
                 reader.Close()
-                Return data
+                Return Nothing
             End If
-        Next
-        reader.Close()
-        Return Nothing
+            Dim embeddedFiles As PdfDictionary = PdfReader.GetPdfObject(names.Get(PdfName.EMBEDDEDFILES))
+            If embeddedFiles Is Nothing Then
+                reader.Close()
+                Return Nothing
+            End If
+            Dim filespecs As PdfArray = embeddedFiles.GetAsArray(PdfName.NAMES)
+            ' The Names array holds key and filespec pairs, so i steps over keys and i + 1 is the
+            ' matching filespec.
+            For i = 0 To filespecs.Size - 1 Step 2
+                ' Only the embedded file named "Dokumentation" is read, and the first match wins.
+                If filespecs(i).ToString = "Dokumentation" Then
+                    Dim filespec As PdfDictionary = filespecs.GetAsDict(i + 1)
+                    Dim refs As PdfDictionary = filespec.GetAsDict(PdfName.EF)
+                    ' Uses the first entry of the EF dictionary as the file stream.
+                    Dim prs As PRStream = PdfReader.GetPdfObject(refs.GetAsIndirectObject(refs.Keys.First))
+
+
+                    ' GetStreamBytes applies the stream filters, so this holds the decoded zip bytes.
+                    Dim data As MemoryStream = New MemoryStream(PdfReader.GetStreamBytes(prs))
+
+
+                    reader.Close()
+                    Return data
+                End If
+            Next
+            reader.Close()
+            Return Nothing
         Catch
             reader.Close()
             Throw

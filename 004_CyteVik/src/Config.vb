@@ -40,37 +40,37 @@ Public Class Config
         Try
             ' Loaded as a WPF content file through a relative pack URI, not from a path on disk.
             Using ResourceStream As System.IO.Stream = Application.GetContentStream(New Uri("/config.xml", UriKind.Relative)).Stream
-            XmlConfig.Load(ResourceStream)
+                XmlConfig.Load(ResourceStream)
 
-            m_ConnString = XmlConfig("configuration")("data").GetAttribute("connection")
-            m_RegKey = XmlConfig("configuration")("registry").GetAttribute("path")
+                m_ConnString = XmlConfig("configuration")("data").GetAttribute("connection")
+                m_RegKey = XmlConfig("configuration")("registry").GetAttribute("path")
 
-            ' Each connection string is the shared "connection" prefix followed by the attribute
-            ' after |APP| substitution. For example, prefix P and "|APP|\x.db" give P & "<exe
-            ' dir>\x.db".
-            My.Settings("PrjverwConnectionString") = m_ConnString & Replace( XmlConfig("configuration")("wscad").GetAttribute("drawingDB"))
-            My.Settings("Wscad44ConnectionString") = m_ConnString & Replace(XmlConfig("configuration")("wscad").GetAttribute("articleDB"))
+                ' Each connection string is the shared "connection" prefix followed by the attribute
+                ' after |APP| substitution. For example, prefix P and "|APP|\x.db" give P & "<exe
+                ' dir>\x.db".
+                My.Settings("PrjverwConnectionString") = m_ConnString & Replace( XmlConfig("configuration")("wscad").GetAttribute("drawingDB"))
+                My.Settings("Wscad44ConnectionString") = m_ConnString & Replace(XmlConfig("configuration")("wscad").GetAttribute("articleDB"))
 
-            m_MatDB = XmlConfig("configuration")("wscad").GetAttribute("matDB")
-            m_CadLibPath = Replace( XmlConfig("configuration")("wscad").GetAttribute("libPath"))
+                m_MatDB = XmlConfig("configuration")("wscad").GetAttribute("matDB")
+                m_CadLibPath = Replace( XmlConfig("configuration")("wscad").GetAttribute("libPath"))
 
-            m_CadClipboard = System.IO.Path.Combine(Replace( XmlConfig("configuration")("wscad").GetAttribute("localdirectory")), XmlConfig("configuration")("wscad").GetAttribute("clipboard"))
-            m_Executable = XmlConfig("configuration")("wscad").GetAttribute("executable")
-            m_ProcessName = XmlConfig("configuration")("wscad").GetAttribute("process")
+                m_CadClipboard = System.IO.Path.Combine(Replace( XmlConfig("configuration")("wscad").GetAttribute("localdirectory")), XmlConfig("configuration")("wscad").GetAttribute("clipboard"))
+                m_Executable = XmlConfig("configuration")("wscad").GetAttribute("executable")
+                m_ProcessName = XmlConfig("configuration")("wscad").GetAttribute("process")
 
-            m_CadDefaultFile= XmlConfig("configuration")("wscad").GetAttribute("default")
-            m_CadDefaultCabinetFile = XmlConfig("configuration")("wscad").GetAttribute("defaultCabinet")
+                m_CadDefaultFile= XmlConfig("configuration")("wscad").GetAttribute("default")
+                m_CadDefaultCabinetFile = XmlConfig("configuration")("wscad").GetAttribute("defaultCabinet")
 
-            m_WorkDB = XmlConfig("configuration")("project").GetAttribute("workDB")
-            m_MaxListSize = CInt(XmlConfig("configuration")("project").GetAttribute("maxListSize"))
+                m_WorkDB = XmlConfig("configuration")("project").GetAttribute("workDB")
+                m_MaxListSize = CInt(XmlConfig("configuration")("project").GetAttribute("maxListSize"))
 
-            ' Values below 3, including 0 and negatives, become 3. A non-numeric attribute throws
-            ' in CInt before this line, so the size stays 0.
-            If m_MaxListSize < 3 Then
-                m_MaxListSize = 3
-            End If
+                ' Values below 3, including 0 and negatives, become 3. A non-numeric attribute throws
+                ' in CInt before this line, so the size stays 0.
+                If m_MaxListSize < 3 Then
+                    m_MaxListSize = 3
+                End If
 
-            ResourceStream.Close()
+                ResourceStream.Close()
             End Using
         Catch ex As Exception
 

@@ -284,21 +284,21 @@ Module OleDbExtension
         ' registered. Only the first ProgID with a CLSID subkey decides the result. A 32-bit
         ' process reads the redirected 32-bit registry view.
         Using installed_drivers As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
-        If installed_drivers IsNot Nothing Then
-            Dim registry_key_names() As String = installed_drivers.GetSubKeyNames
-            For Each key As String In registry_key_names
-                If key.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Using driver As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & key & "\CLSID")
-                    If driver IsNot Nothing Then
-                        Dim GUID As String = driver.GetValue(Nothing).ToString
-                        Using clsidKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & GUID)
-                        Return clsidKey IsNot Nothing
+            If installed_drivers IsNot Nothing Then
+                Dim registry_key_names() As String = installed_drivers.GetSubKeyNames
+                For Each key As String In registry_key_names
+                    If key.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Using driver As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\" & key & "\CLSID")
+                            If driver IsNot Nothing Then
+                                Dim GUID As String = driver.GetValue(Nothing).ToString
+                                Using clsidKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes\CLSID\" & GUID)
+                                    Return clsidKey IsNot Nothing
+                                End Using
+                            End If
                         End Using
                     End If
-                    End Using
-                End If
-            Next
-        End If
+                Next
+            End If
         End Using
 
         Return False
@@ -312,14 +312,14 @@ Module OleDbExtension
     Public Function AnyOLEDBInstalled() As Boolean
         ' Checks only that such a ProgID name exists, not that its CLSID is registered.
         Using installed_drivers As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Classes")
-        If installed_drivers IsNot Nothing Then
-            Dim registry_key_names() As String = installed_drivers.GetSubKeyNames
-            For Each key As String In registry_key_names
-                If key.StartsWith("Microsoft.ACE.OLEDB.") Then
-                    Return True
-                End If
-            Next
-        End If
+            If installed_drivers IsNot Nothing Then
+                Dim registry_key_names() As String = installed_drivers.GetSubKeyNames
+                For Each key As String In registry_key_names
+                    If key.StartsWith("Microsoft.ACE.OLEDB.") Then
+                        Return True
+                    End If
+                Next
+            End If
         End Using
 
         Return False

@@ -211,21 +211,21 @@ Public Class PropertyObject
             If Child Is Nothing OrElse _Walking.Exists(Function(x) x Is Child) Then Return
             _Walking.Add(Child)
             Try
-            ' Each child is given the current value of this property as its parent, so the value
-            ' is read again for every child.
-            Dim members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
-            For Each it In members
-                WalkProperties(list, Info.GetValue(Obj), it)
-            Next
-            'Cópia das propriedades que são do tipo String para Editabilidade
-            members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.Name = "String" Select x)
-            For Each it In members
-                If it.CanWrite AndAlso it.GetGetMethod.GetParameters.Length = 0 Then
-                    ' Source is the object held at listing time. Replacing that object later
-                    ' leaves this entry pointing at the old one.
-                    list.Add(New PropertyObject With {.Name = it.Name, .Source = Info.GetValue(Obj), .Info = it})
-                End If
-            Next
+                ' Each child is given the current value of this property as its parent, so the value
+                ' is read again for every child.
+                Dim members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
+                For Each it In members
+                    WalkProperties(list, Info.GetValue(Obj), it)
+                Next
+                'Cópia das propriedades que são do tipo String para Editabilidade
+                members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.Name = "String" Select x)
+                For Each it In members
+                    If it.CanWrite AndAlso it.GetGetMethod.GetParameters.Length = 0 Then
+                        ' Source is the object held at listing time. Replacing that object later
+                        ' leaves this entry pointing at the old one.
+                        list.Add(New PropertyObject With {.Name = it.Name, .Source = Info.GetValue(Obj), .Info = it})
+                    End If
+                Next
             Finally
                 _Walking.RemoveAt(_Walking.Count - 1)
             End Try

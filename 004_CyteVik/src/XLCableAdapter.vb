@@ -32,17 +32,17 @@ Public Class XLCableAdapter
                     Dim cmd As New OleDbCommand("SELECT * FROM [" & strTable & "] WHERE LEN(F1) > 0", DB)
                     Dim rowc As Integer = 0
                     Using rdr As OleDbDataReader = cmd.ExecuteReader()
-                    For Each x As IDataRecord In rdr
-                        rowc += 1
-                        If rowc > 3 Then
-                            Add(New Cable() With {
-                                 .Id = x(0).ToString(),
-                                 .Typ = x(1).ToString(),
-                                 .Text = x(2).ToString(),
-                                 .Target = x(3).ToString()
-                                })
-                        End If
-                    Next
+                        For Each x As IDataRecord In rdr
+                            rowc += 1
+                            If rowc > 3 Then
+                                Add(New Cable() With {
+                                     .Id = x(0).ToString(),
+                                     .Typ = x(1).ToString(),
+                                     .Text = x(2).ToString(),
+                                     .Target = x(3).ToString()
+                                    })
+                            End If
+                        Next
                     End Using
                 Next
             End If

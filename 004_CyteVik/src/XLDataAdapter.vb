@@ -32,13 +32,13 @@ Public Class XLDataAdapter
                     Dim pdl As New XLDataPointList(table.Replace("'", "").TrimEnd("$"c)) With {.Id = id}
                     Dim cmd As New OleDbCommand("SELECT * FROM [" & table & "]", cn)
                     Using rdr As OleDbDataReader = cmd.ExecuteReader()
-                    For Each row As IDataRecord In rdr
-                        If IsDBNull(row(0)) OrElse row(0).ToString().Length = 0 Then Continue For
-                        Dim dp As New XLDataPoint(Me) With {.DataPoint = row(0).ToString(), .Text = String.Empty, .Symbol = String.Empty}
-                        If row.FieldCount > 1 Then dp.Text = row(1).ToString()
-                        If ImportSymbol AndAlso row.FieldCount > 2 Then dp.Symbol = row(2).ToString()
-                        pdl.Add(dp)
-                    Next
+                        For Each row As IDataRecord In rdr
+                            If IsDBNull(row(0)) OrElse row(0).ToString().Length = 0 Then Continue For
+                            Dim dp As New XLDataPoint(Me) With {.DataPoint = row(0).ToString(), .Text = String.Empty, .Symbol = String.Empty}
+                            If row.FieldCount > 1 Then dp.Text = row(1).ToString()
+                            If ImportSymbol AndAlso row.FieldCount > 2 Then dp.Symbol = row(2).ToString()
+                            pdl.Add(dp)
+                        Next
                     End Using
                     Add(pdl)
                 Next
