@@ -108,9 +108,9 @@ Public Class Clip
                 'read the StartHTML & EndHTML
                 Dim startPos As Integer = Clip.GetNumeric("StartHTML:", str)
                 Dim endPos As Integer = Clip.GetNumeric("EndHTML:", str)
-                ' Entities other than &amp; and &lt; are decoded, and an XML declaration is prepended so that XmlDocument can
-                ' load the fragment. Markup that is not well-formed XML throws, and the method
-                ' returns Nothing.
+                ' Entities other than &amp; and &lt; are decoded, and an XML declaration is prepended
+                ' so that XmlDocument can load the fragment. Markup that is not well-formed XML
+                ' throws, and the method returns Nothing.
                 str = System.Net.WebUtility.HtmlDecode(Encoding.UTF8.GetString(Encoding.UTF8.GetBytes(str), startPos, endPos - startPos).Replace("&amp;", "&amp;amp;").Replace("&lt;", "&amp;lt;"))
                 str = "<?xml version=""1.0""?>" + vbCrLf + str
 

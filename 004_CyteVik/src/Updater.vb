@@ -25,8 +25,8 @@ Public Class Updater
         Try
             Dim NewUpdaterPath As String = Path.Combine(ApplicationPath, "NewUpdater.exe")
             Dim UpdaterPath As String = Path.Combine(ApplicationPath, "CyteVikUpdater.exe")
-            ' The new updater is copied over the old one, so the old one stays if the copy fails. Any
-            ' failure is swallowed, and the existing updater is started instead.
+            ' The new updater is copied over the old one, so the old one stays if the copy fails.
+            ' Any failure is swallowed, and the existing updater is started instead.
             If File.Exists(NewUpdaterPath) Then
                 File.Copy(NewUpdaterPath, UpdaterPath, True)
                 File.Delete(NewUpdaterPath)
