@@ -69,8 +69,6 @@ Public Class Config
                 If m_MaxListSize < 3 Then
                     m_MaxListSize = 3
                 End If
-
-                ResourceStream.Close()
             End Using
         Catch ex As Exception
 

@@ -69,10 +69,8 @@ Public Class PLCModule
                 result.Add(module0)
             Next
         Else
-            s.Close()
             Return Nothing
         End If
-        s.Close()
         Return result
     End Function
 
@@ -98,12 +96,10 @@ Public Class PLCModule
                     For Each child_node As Xml.XmlElement In root_node.ChildNodes
                         result.Add(child_node.GetAttribute("WSName"), child_node.GetAttribute("Name"))
                     Next
-                    s.Close()
                     Return result
                 End If
             Next
         End If
-        s.Close()
         Return Nothing
     End Function
 

@@ -18,9 +18,7 @@ Public Class Stamp
     Public Shared Function CreateFromFile(XMLFile As String) As Stamp
         Try
             Using stream As New FileStream(XMLFile, FileMode.Open, FileAccess.Read)
-                Dim Stamp = SerializerExtension.Load("CyteVik.Stamp", stream)
-                stream.Close()
-                Return Stamp
+                Return SerializerExtension.Load("CyteVik.Stamp", stream)
             End Using
         Catch ex As Exception
             ' Any failure, such as a missing file or unreadable XML, returns Nothing instead of
