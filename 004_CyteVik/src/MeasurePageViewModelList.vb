@@ -131,8 +131,6 @@ Public Class MeasurePageViewModelList
                 Next
 
             End If
-        Catch ex As Exception
-            Throw
         Finally
             ' Always adds the last page, so an empty import still yields one page.
             Me.Add(DeviceVM)

@@ -34,13 +34,9 @@ Public Class WSMacro
             End While
             lreader.Close()
             Return rv
-        Catch ex As Exception
-            Throw
         Finally
             If cn.State <> ConnectionState.Closed Then cn.Close()
         End Try
-
-        Return Nothing
     End Function
 
     Public Shared Function CreateFromFile(strFile As String) As WSMacro

@@ -46,8 +46,6 @@ Public Class XLCableAdapter
                     End Using
                 Next
             End If
-        Catch ex As Exception
-            Throw
         Finally
             If DB IsNot Nothing Then
                 If Not DB.State = ConnectionState.Closed Then DB.Close()
