@@ -188,7 +188,7 @@ Public Class PropertyObject
         ' them.
         Dim Members = (From x In Root.GetType().GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
         For Each it In Members
-            WalkProperties(Result, Root, it)
+            WalkProperties(Result, Root, it, New List(Of Object))
         Next
         'Cópia das propriedades que são do tipo String para Editabilidade
         Members = (From x In Root.GetType().GetProperties Where x.PropertyType.Name = "String" Select x)
@@ -201,21 +201,21 @@ Public Class PropertyObject
         Next
         Return Result
     End Function
-    <ThreadStatic()> Private Shared _Walking As List(Of Object)
-    Private Shared Sub WalkProperties(ByRef list As List(Of PropertyObject), ByRef Obj As Object, ByRef Info As PropertyInfo)
+    ' Walking holds the objects whose properties are being walked, so a back-reference to one of
+    ' them ends the walk.
+    Private Shared Sub WalkProperties(ByRef list As List(Of PropertyObject), ByRef Obj As Object, ByRef Info As PropertyInfo, Walking As List(Of Object))
         If Obj Is Nothing Then Return
         Dim c = Info.GetGetMethod.GetParameters.Length
         If c = 0 Then
             Dim Child = Info.GetValue(Obj)
-            If _Walking Is Nothing Then _Walking = New List(Of Object)
-            If Child Is Nothing OrElse _Walking.Exists(Function(x) x Is Child) Then Return
-            _Walking.Add(Child)
+            If Child Is Nothing OrElse Walking.Exists(Function(x) x Is Child) Then Return
+            Walking.Add(Child)
             Try
                 ' Each child is given the current value of this property as its parent, so the value
                 ' is read again for every child.
                 Dim members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
                 For Each it In members
-                    WalkProperties(list, Info.GetValue(Obj), it)
+                    WalkProperties(list, Info.GetValue(Obj), it, Walking)
                 Next
                 'Cópia das propriedades que são do tipo String para Editabilidade
                 members = (From x In Info.PropertyType.GetProperties Where x.PropertyType.Name = "String" Select x)
@@ -227,7 +227,7 @@ Public Class PropertyObject
                     End If
                 Next
             Finally
-                _Walking.RemoveAt(_Walking.Count - 1)
+                Walking.RemoveAt(Walking.Count - 1)
             End Try
         ElseIf c = 1 Then
             ' A one-argument getter is treated as an indexer. In that case the parent itself is
@@ -235,7 +235,7 @@ Public Class PropertyObject
             For Each Element In DirectCast(Obj, IEnumerable)
                 Dim members = (From x In Element.GetType().GetProperties Where x.PropertyType.IsClass AndAlso x.PropertyType.Name <> "String" Select x)
                 For Each it In members
-                    WalkProperties(list, Element, it)
+                    WalkProperties(list, Element, it, Walking)
                 Next
                 'Cópia das propriedades que são do tipo String para Editabilidade
                 members = (From x In Element.GetType().GetProperties Where x.PropertyType.Name = "String" Select x)
