@@ -325,7 +325,7 @@ Partial Public Class PLCConnector
             Case UserAction.Delete
                 m_Enumerator.Current.Children.Add(m_DeletedParts.Last)
                 m_DeletedParts.Remove(m_DeletedParts.Last)
-                m_Action.Remove(m_Action.Last)
+                m_Action.RemoveAt(m_Action.Count - 1)
                 btnUndo.IsEnabled = m_Action.Any
 
             Case UserAction.Add
@@ -336,7 +336,7 @@ Partial Public Class PLCConnector
                 m_RowResult.Remove(Row)
                 m_Rows.Add(Row)
 
-                m_Action.Remove(m_Action.Last)
+                m_Action.RemoveAt(m_Action.Count - 1)
                 btnUndo.IsEnabled = m_Action.Any
 
             Case Else
