@@ -366,19 +366,19 @@ Partial Public Class PLCConnector
 
         Dim currentType As String = m_PartEnumerator.Current.DataType
         Dim rows As IOrderedEnumerable(Of PLCDataPoint)
-        ' These queries are deferred, so a PNAME shorter than the type name throws inside the loop
-        ' below and is caught there.
+        ' These queries are deferred, so an error in them is thrown inside the loop below and is
+        ' caught there.
         If txtFilter.Text.Length > 0 Then
             If btnText.IsChecked = True Then
-                rows = m_Rows.Where(Function(x) x.KOMTEXT IsNot Nothing AndAlso x.KOMTEXT.ToUpper.Contains(txtFilter.Text.ToUpper) AndAlso (x.PNAME.Substring(0, currentType.Length) = currentType)).Select(Function(x) x).OrderBy(Function(x) Sort(x)).ThenBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
+                rows = m_Rows.Where(Function(x) x.KOMTEXT IsNot Nothing AndAlso x.KOMTEXT.ToUpper.Contains(txtFilter.Text.ToUpper) AndAlso (x.PNAME.StartsWith(currentType, StringComparison.Ordinal))).Select(Function(x) x).OrderBy(Function(x) Sort(x)).ThenBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
             Else
-                rows = m_Rows.Where(Function(x) x.KOMTEXT IsNot Nothing AndAlso x.KOMTEXT.ToUpper.Contains(txtFilter.Text.ToUpper) AndAlso (x.PNAME.Substring(0, currentType.Length) = currentType)).Select(Function(x) x).OrderBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
+                rows = m_Rows.Where(Function(x) x.KOMTEXT IsNot Nothing AndAlso x.KOMTEXT.ToUpper.Contains(txtFilter.Text.ToUpper) AndAlso (x.PNAME.StartsWith(currentType, StringComparison.Ordinal))).Select(Function(x) x).OrderBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
             End If
         Else
             If btnText.IsChecked = True Then
-                rows = m_Rows.Where(Function(x) x.PNAME.Substring(0, currentType.Length) = currentType).Select(Function(x) x).OrderBy(Function(x) Sort(x)).ThenBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
+                rows = m_Rows.Where(Function(x) x.PNAME.StartsWith(currentType, StringComparison.Ordinal)).Select(Function(x) x).OrderBy(Function(x) Sort(x)).ThenBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
             Else
-                rows = m_Rows.Where(Function(x) x.PNAME.Substring(0, currentType.Length) = currentType).Select(Function(x) x).OrderBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
+                rows = m_Rows.Where(Function(x) x.PNAME.StartsWith(currentType, StringComparison.Ordinal)).Select(Function(x) x).OrderBy(Function(x) x.BEZUG.BuildIdSort).ThenBy(Function(x) x.PNAME)
             End If
         End If
 
