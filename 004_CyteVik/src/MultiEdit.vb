@@ -33,8 +33,9 @@ Public Class MultiEdit
 		For Each Pair As KeyValuePair(Of WSText, String) In m_TextList
 			' The replacement is the text from the selection start up to the caret. For example,
 			' with "AB" selected at index 3, typing "XY" puts the caret at 5, and "AB" becomes
-			' "XY" in each original value.
-			Pair.Key.Value = Pair.Value.Replace(m_ReplaceString, m_Box.Text.Substring(m_SelectionStart, m_Box.CaretIndex - m_SelectionStart))
+			' "XY" in each original value. With the caret before the selection start the replacement
+			' is empty.
+			Pair.Key.Value = Pair.Value.Replace(m_ReplaceString, Mid(m_Box.Text, m_SelectionStart + 1, Math.Max(0, m_Box.CaretIndex - m_SelectionStart)))
 		Next
 		m_VM.RedrawHighlights
 	End Sub
