@@ -20,7 +20,7 @@ Public Class PropertyObjectList
                 For Each part As Object In SourceList
                     Dim v = Info.GetValue(part)
 
-                    If PropValue IsNot Nothing AndAlso v <> PropValue Then
+                    If PropValue IsNot Nothing AndAlso If(TypeOf PropValue Is String, v?.ToString, v) <> PropValue Then
                         Return Nothing
                     Else
                         ' Single and Double come back as their ToString text, so later values are
