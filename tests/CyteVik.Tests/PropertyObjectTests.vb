@@ -15,6 +15,7 @@ Public Class PropertyObjectTests
         Public Property Active As Boolean
         Public Property Kind As Mode
         Public Property Factor As Double
+        Public Property Scale As Single
         Public ReadOnly Property Fixed As Integer = 7
         Public Overrides Function ToString() As String
             Return "Sample " & Count
@@ -37,6 +38,15 @@ Public Class PropertyObjectTests
         Assert.Equal(Mode.Manual, s.Kind)
         Assert.Equal(2.5, s.Factor)
         Assert.Equal("Sample 42", Row(s, "ToString").Value)
+    End Sub
+
+    <Fact>
+    Public Sub AListShowsASingleValueOnlyWhileAllItsObjectsShareIt()
+        Dim a As New Sample With {.Scale = 1.1F}, b As New Sample With {.Scale = 1.1F}
+        Dim Row As New PropertyObjectList With {.Info = GetType(Sample).GetProperty("Scale"), .SourceList = New List(Of Object) From {a, b}}
+        Assert.Equal(1.1F.ToString, Row.Value)
+        b.Scale = 2
+        Assert.Null(Row.Value)
     End Sub
 
     <Fact>
