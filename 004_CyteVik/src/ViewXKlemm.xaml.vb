@@ -152,7 +152,8 @@ Public Class VisualHost
     End Sub
 
     Public Sub Close()
-        m_Context.Close()
+        m_Context?.Close()
+        m_Context = Nothing
     End Sub
 
     Public Sub DrawText(P As Point, Text As String, Size As Integer)
