@@ -97,7 +97,7 @@ Partial Public Class WSCDrawBoard
         Else
             If e.Parameter IsNot Nothing AndAlso TypeOf e.Parameter Is WSCViewModel AndAlso Me.Project IsNot Nothing Then
                 Dim View = CType(e.Parameter, WSCViewModel)
-                Dim Part = CType(View.LastSelection.FirstOrDefault, WSPart)
+                Dim Part = TryCast(View.LastSelection.FirstOrDefault, WSPart)
                 If Part IsNot Nothing Then
                     Dim PartUri = View.Page.Id
                     ' Sets the page id's point to the part, so the new editor opens at that part.
