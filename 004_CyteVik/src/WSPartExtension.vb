@@ -196,7 +196,7 @@ Public Module WSPartExtension
             End If
         Else
             myText = Obj.CreateTextParameter(Parameter)
-            myText.Value = NewValue.Replace("\n", vbCrLf)
+            myText.Value = If(NewValue, String.Empty).Replace("\n", vbCrLf)
             ' Newly created parameter texts start hidden.
             myText.Visible = False
         End If
