@@ -100,10 +100,10 @@ Partial Public Class frmScriptEdit
     End Sub
 
     Private Sub btnLoadClipboard_Click(sender As Object, e As RoutedEventArgs) Handles btnLoadClipboard.Click
-        ' On an empty clipboard m_Page becomes Nothing, so Refresh and the tree menus stop working
-        ' until a page is loaded again.
-        m_Page = CyteVik.Clip.ReadClipboard.FromArray
-        If m_Page Is Nothing Then Exit Sub
+        ' On an empty clipboard the current page stays loaded.
+        Dim Page As WSPage = CyteVik.Clip.ReadClipboard.FromArray
+        If Page Is Nothing Then Exit Sub
+        m_Page = Page
         view.Load(m_Page)
         FillTree(m_Page)
     End Sub
