@@ -183,7 +183,7 @@ Partial Public Class frmScriptEdit
                 If TextObject IsNot Nothing Then
                     ' Holding left Ctrl consumes the entry. Without it the same entry can be
                     ' written again.
-                    SetWSTextValue(TextObject, (Keyboard.GetKeyStates(Key.LeftCtrl) = KeyStates.Down))
+                    SetWSTextValue(TextObject, Keyboard.IsKeyDown(Key.LeftCtrl))
                 Else
                     Exit Sub
                 End If
