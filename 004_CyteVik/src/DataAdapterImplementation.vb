@@ -94,7 +94,7 @@ Public Class BRDataAdapter
         End If
 
         For Each ls In lines
-            Dim heads = From x In ls Where CInt(x.Location.StartLocation(0)) - 231 <= 2 Select x
+            Dim heads = From x In ls Where Math.Abs(CInt(x.Location.StartLocation(0)) - 231) <= 2 Select x
             Dim cols As New List(Of ChunkCollection)
 
             For Each h In heads
