@@ -53,10 +53,10 @@ Public Class BRDataAdapter
                     End If
                     ' A chunk at x 106 (±2, after rounding) holds the suffix for the following
                     ' codes. The suffix is its text from the last '-' onward, with the dash
-                    ' included.
+                    ' included, and empty for a text without a dash.
                     If Not isIOTyp AndAlso Math.Abs(CInt(chunk.Location.StartLocation(0)) - 106) <= 2 Then
                         Dim index = chunk.Text.LastIndexOf("-"c)
-                        lastKnz = chunk.Text.Substring(index)
+                        lastKnz = If(index < 0, String.Empty, chunk.Text.Substring(index))
                     End If
                     If Not isIOTyp AndAlso Math.Abs(CInt(chunk.Location.StartLocation(0)) - 231) <= 2 AndAlso chunk.Text <> "" Then
                         Dim text = chunk.Text & lastKnz
