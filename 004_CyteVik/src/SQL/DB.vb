@@ -208,15 +208,18 @@ Public Class DB
 
         If IO.File.Exists(strFile) Then
 
+            Dim Source As SQLiteConnection = Nothing, Target As SQLiteConnection = Nothing
+            Dim SQLTA As SQLiteTransaction = Nothing, SQLReader As SQLiteDataReader = Nothing
             Try
 
-                Dim Source As SQLiteConnection = Provider.GetConnection(strFile) : Source.Open()
-                Dim Target As SQLiteConnection = Provider.GetConnection : Target.Open()
+                Source = Provider.GetConnection(strFile) : Source.Open()
+                Target = Provider.GetConnection : Target.Open()
                 ' The transaction is on the target only, and the source is only read. A failure
-                ' before Commit leaves no imported row committed.
-                Dim SQLTA As SQLiteTransaction = Target.BeginTransaction
+                ' before Commit leaves no imported row committed: Finally rolls it back and
+                ' closes both files.
+                SQLTA = Target.BeginTransaction
                 Dim SQLImport As SQLiteCommand = Provider.GetImport1Command(Target) : SQLImport.Transaction = SQLTA
-                Dim SQLReader As SQLiteDataReader = Provider.GetExport1Command(Source).ExecuteReader
+                SQLReader = Provider.GetExport1Command(Source).ExecuteReader
                 While SQLReader.Read
 
                     ' Id (column 0) is not copied, so the target assigns new ids. Rows are
@@ -247,6 +250,11 @@ Public Class DB
             Catch ex As Exception
                 ' Any error, including an unreadable source file, is reported only as False.
                 Return False
+            Finally
+                If SQLReader IsNot Nothing Then SQLReader.Close()
+                If SQLTA IsNot Nothing Then SQLTA.Dispose()
+                If Target IsNot Nothing Then Target.Close()
+                If Source IsNot Nothing Then Source.Close()
             End Try
 
             Return True
