@@ -55,6 +55,16 @@ Public Class DataBaseTests
         Assert.Equal("Lib\Sub", m_DB.Scalar("SELECT Path FROM Circuits WHERE Name = 'New'"))
         Assert.Equal(New Byte() {3}, m_DB.Scalar("SELECT File FROM Drawings WHERE Name = 'Relay' AND Article = 'A'"))
         Assert.False(DB.ImportDB(Source & ".missing"))
+
+        ' A source without a Drawings table fails part way and leaves the database writable.
+        Dim Other = Path.Combine(Path.GetTempPath(), "cytevik_import_" & Guid.NewGuid().ToString("N") & ".db")
+        Using Connection = Provider.GetConnection(Other)
+            Connection.Open()
+            Call New System.Data.SQLite.SQLiteCommand("CREATE TABLE Circuits (Id INTEGER, Name TEXT, Path TEXT, File BLOB); INSERT INTO Circuits VALUES (1, 'Half', 'Lib', NULL)", Connection).ExecuteNonQuery()
+        End Using
+        Assert.False(DB.ImportDB(Other))
+        Assert.True(DB.ImportDB(Source))
+        Assert.Equal(3L, m_DB.Scalar("SELECT COUNT(*) FROM Circuits"))
     End Sub
 
     <Fact>
