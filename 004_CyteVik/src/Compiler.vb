@@ -220,6 +220,8 @@ Public Class Compiler
 
 
     Public Function GetResources() As System.Collections.Specialized.StringDictionary
+        ' Without a compiled script there is no ScriptBase to hold the resources.
+        If Result Is Nothing OrElse Result.Errors.HasErrors Then Return Nothing
         Dim TK As Type = Result.CompiledAssembly.GetType("ScriptBase")
         Dim Res As System.Collections.Specialized.StringDictionary = DirectCast(TK.GetField("GlobalRes").GetValue(Nothing), StringDictionary)
         If Res Is Nothing Then
