@@ -144,6 +144,11 @@ Public Class Excel
 
         Try
 
+            ' A read-only workbook is refused before any row is written or marked as saved.
+            If book.ReadOnly Then
+                Throw New IOException("File could not be saved because its Read-Only")
+            End If
+
             For Each row In (From x In list Where x.Row > 0)
 
 
@@ -157,13 +162,6 @@ Public Class Excel
                 row.Dirty = False
 
             Next
-
-
-            ' When this throws, the cells are already written in memory and Dirty is already
-            ' cleared.
-            If book.ReadOnly Then
-                Throw New IOException("File could not be saved because its Read-Only")
-            End If
 
             book.Save()
         Finally
