@@ -109,8 +109,8 @@ Class frmConfig
 
             SetRegistryKey(RegRoot, "ProjectDB", txtProjectDB.Path, RegistryValueKind.String)
 
-            ' SetRegistryKey and DeleteRegistryKey swallow their own exceptions, so failed writes
-            ' there never reach this handler.
+            ' DeleteRegistryKey swallows its own exceptions. A failed write in SetRegistryKey
+            ' reaches this handler.
             SetUserObjects()
             SetWorkerObjects()
 
@@ -171,29 +171,25 @@ Class frmConfig
 
     ''' <summary>
     ''' CreateSubKey also creates missing parent keys. A path outside the two hives is ignored, and
-    ''' all errors are discarded.
+    ''' errors reach the caller.
     ''' </summary>
     Private Shared Sub SetRegistryKey(strKey As String, strValue As String, NewValue As Object, Kind As RegistryValueKind)
+        Dim RegKey As RegistryKey
+
+        If strKey.IndexOf("HKEY_LOCAL_MACHINE\") = 0 Then
+            'Open the key in Local Maschine. It will be automatically created if this key does not exist
+            RegKey = Registry.LocalMachine.CreateSubKey(strKey.Substring(19))
+        ElseIf strKey.IndexOf("HKEY_CURRENT_USER\") = 0 Then
+            'Open the key in in Current user. It will be automatically created if this key does not exist
+            RegKey = Registry.CurrentUser.CreateSubKey(strKey.Substring(18))
+        Else
+            Return
+        End If
+
         Try
-            Dim RegKey As RegistryKey
-
-            If strKey.IndexOf("HKEY_LOCAL_MACHINE\") = 0 Then
-                'Open the key in Local Maschine. It will be automatically created if this key does not exist
-                RegKey = Registry.LocalMachine.CreateSubKey(strKey.Substring(19))
-            ElseIf strKey.IndexOf("HKEY_CURRENT_USER\") = 0 Then
-                'Open the key in in Current user. It will be automatically created if this key does not exist
-                RegKey = Registry.CurrentUser.CreateSubKey(strKey.Substring(18))
-            Else
-                Return
-            End If
-
-            Try
-                RegKey.SetValue(strValue, NewValue, Kind)     'Sets the Value.
-            Finally
-                RegKey.Close()
-            End Try
-
-        Catch ex As Exception
+            RegKey.SetValue(strValue, NewValue, Kind)     'Sets the Value.
+        Finally
+            RegKey.Close()
         End Try
     End Sub
 
