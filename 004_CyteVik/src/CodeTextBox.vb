@@ -75,12 +75,9 @@ Public Class CodeTextBox
                     If TypeOf CaretPosition.Parent Is Run Then
                         Dim run = DirectCast(CaretPosition.Parent, Run)
                         Dim prevInline = run.PreviousInline
-                        If prevInline IsNot Nothing Then
-                            ' Only one non-Run inline, such as a Bold keyword wrapper, is stepped
-                            ' over. The inline before it is cast to Run.
-                            If Not TypeOf prevInline Is Run Then
-                                prevInline = prevInline.PreviousInline
-                            End If
+                        ' After a non-Run inline, such as a Bold keyword wrapper, the character
+                        ' before the caret is the keyword's, so the normal backspace runs.
+                        If TypeOf prevInline Is Run Then
                             inRunTextBeforeCaret = (CType(prevInline, Run)).Text
                             ' This takes up to the last four characters. For example, "ab    "
                             ' (length 6) gives Substring(2, 4) = "    ", and "ab" gives
