@@ -66,7 +66,8 @@ Public Module WSImageExtension
     End Sub
 
     ''' <summary>
-    ''' Parsed den enthaltenen Xaml-String in ein Object
+    ''' Parsed den enthaltenen Xaml-String in ein Object. Nur ein Link (Uri) wird erzeugt, jeder
+    ''' andere Inhalt gibt Nothing.
     ''' </summary>
     ''' <param name="Img">WSImage</param>
     ''' <param name="Application">Application-Name der ApplicationBlocks des Bildes</param>
@@ -77,7 +78,19 @@ Public Module WSImageExtension
 
         Try
             If str IsNot Nothing Then
-                Return XamlServices.Parse(str)
+                ' The buffered node stream is checked before anything is created, as for the
+                ' script resources: only a Uri, and no factory method or constructor arguments.
+                Dim nodes As XamlNodeList
+                Using reader As New XamlXmlReader(New StringReader(str))
+                    nodes = New XamlNodeList(reader.SchemaContext)
+                    XamlServices.Transform(reader, nodes.Writer)
+                End Using
+                Dim check As XamlReader = nodes.GetReader()
+                While check.Read()
+                    If check.NodeType = XamlNodeType.StartObject AndAlso check.Type.UnderlyingType IsNot GetType(Uri) Then Return Nothing
+                    If check.NodeType = XamlNodeType.StartMember AndAlso (check.Member = XamlLanguage.FactoryMethod OrElse check.Member = XamlLanguage.Arguments) Then Return Nothing
+                End While
+                Return XamlServices.Load(nodes.GetReader())
             End If
         Catch ex As Exception
         End Try
