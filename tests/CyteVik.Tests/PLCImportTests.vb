@@ -61,6 +61,29 @@ Public Class PLCImportTests
     End Sub
 
     <Fact>
+    Public Sub BAndRSignalListGivesAListPerCodeNamedWithItsSuffix()
+        Dim content As New StringBuilder
+        Dim show = Sub(px As Integer, py As Integer, text As String) content.AppendFormat("BT /F1 8 Tf {0} {1} Td ({2}) Tj ET" & vbLf, px, py, text)
+        show(300, 780, "I/O-Typ")
+        ' A suffix with a space names the list "E13"; one without a dash gives no suffix.
+        For Each row In {({"760", "=A1-K 3", "E1", "DI1"}), ({"720", "A2", "E2", "DI2"})}
+            show(106, CInt(row(0)), row(1))
+            show(231, CInt(row(0)), row(2))
+            show(300, CInt(row(0)), row(3))
+            show(50, CInt(row(0)) - 20, "Ende")
+        Next
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".PDF")
+        IO.File.WriteAllBytes(file, BuildPdf(content.ToString, Nothing, Nothing))
+        Try
+            Dim adapter As New BRDataAdapter
+            adapter.Load(file)
+            Assert.Equal({"E13:DI1", "E2:DI2"}, adapter.Cast(Of XLDataPointList).Select(Function(l) l.Name & ":" & String.Join(",", l.Select(Function(d) d.DataPoint))))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AKeyWithoutDigitsMatchesNoRowOfAListWithoutIdentifiers()
         Dim list As New XMLDataPointList("Data") From {New XMLDataPoint With {.Row = 0, .Text = "Start"}}
         Assert.Equal("Start", list.GetDPText("R0"))
