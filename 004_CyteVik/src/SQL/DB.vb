@@ -243,9 +243,6 @@ Public Class DB
 
                 End While
                 SQLTA.Commit()
-                SQLReader.Close()
-                Source.Close()
-                Target.Close()
 
             Catch ex As Exception
                 ' Any error, including an unreadable source file, is reported only as False.
