@@ -266,20 +266,27 @@ Public Class Compiler
     End Function
 
     Private Shared Function LoadStringDictionary(strFile As String) As StringDictionary
-        Dim nodes As XamlNodeList
         Using reader As New XamlXmlReader(strFile)
-            nodes = New XamlNodeList(reader.SchemaContext)
-            XamlServices.Transform(reader, nodes.Writer)
+            Return DirectCast(LoadCheckedXaml(reader, GetType(StringDictionary), GetType(String)), StringDictionary)
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Loads XAML that may hold only the Allowed types: the script resource files here and the
+    ''' links of link images (WSImageExtension.GetXamlObject).
+    ''' </summary>
+    Friend Shared Function LoadCheckedXaml(reader As XamlXmlReader, ParamArray Allowed As Type()) As Object
+        Dim nodes As New XamlNodeList(reader.SchemaContext)
+        XamlServices.Transform(reader, nodes.Writer)
         Dim check As XamlReader = nodes.GetReader()
-        ' The buffered node stream is checked before anything is created. Only StringDictionary
-        ' and String objects are allowed, and factory methods and constructor arguments are
+        ' The buffered node stream is checked before anything is created. Only objects of the
+        ' Allowed types may appear, and factory methods and constructor arguments are
         ' rejected. A file that breaks these rules throws before XamlServices.Load runs.
         While check.Read()
             Select Case check.NodeType
                 Case XamlNodeType.StartObject
                     Dim t As Type = check.Type.UnderlyingType
-                    If t IsNot GetType(StringDictionary) AndAlso t IsNot GetType(String) Then
+                    If Array.IndexOf(Allowed, t) < 0 Then
                         Throw New InvalidDataException("Unzulässiger Typ in Ressourcendatei: " & check.Type.Name)
                     End If
                 Case XamlNodeType.StartMember
@@ -289,7 +296,7 @@ Public Class Compiler
             End Select
         End While
         ' A second reader over the same buffered nodes builds the object that was just checked.
-        Return DirectCast(XamlServices.Load(nodes.GetReader()), StringDictionary)
+        Return XamlServices.Load(nodes.GetReader())
     End Function
 
     Public Function SaveResource(strFile As String) As Boolean

@@ -78,19 +78,10 @@ Public Module WSImageExtension
 
         Try
             If str IsNot Nothing Then
-                ' The buffered node stream is checked before anything is created, as for the
-                ' script resources: only a Uri, and no factory method or constructor arguments.
-                Dim nodes As XamlNodeList
+                ' Checked as the script resources are: other content throws and gives Nothing below.
                 Using reader As New XamlXmlReader(New StringReader(str))
-                    nodes = New XamlNodeList(reader.SchemaContext)
-                    XamlServices.Transform(reader, nodes.Writer)
+                    Return Compiler.LoadCheckedXaml(reader, GetType(Uri))
                 End Using
-                Dim check As XamlReader = nodes.GetReader()
-                While check.Read()
-                    If check.NodeType = XamlNodeType.StartObject AndAlso check.Type.UnderlyingType IsNot GetType(Uri) Then Return Nothing
-                    If check.NodeType = XamlNodeType.StartMember AndAlso (check.Member = XamlLanguage.FactoryMethod OrElse check.Member = XamlLanguage.Arguments) Then Return Nothing
-                End While
-                Return XamlServices.Load(nodes.GetReader())
             End If
         Catch ex As Exception
         End Try
