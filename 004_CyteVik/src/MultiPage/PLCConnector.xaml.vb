@@ -16,8 +16,13 @@ Partial Public Class PLCConnector
     Private m_PartEnumerator As ITwoWayEnumerator(Of PLCData)
     Private m_DeletedParts As List(Of WSPart) = New List(Of WSPart)
     ''' <summary>
-    ''' Undo history, newest last. Each Delete pairs with the last entry of m_DeletedParts and each
-    ''' Add with the last entry of m_RowResult, so all three lists must grow and shrink together.
+    ''' The page each entry of m_DeletedParts was deleted from.
+    ''' </summary>
+    Private m_DeletedPages As List(Of WSPage) = New List(Of WSPage)
+    ''' <summary>
+    ''' Undo history, newest last. Each Delete pairs with the last entries of m_DeletedParts and
+    ''' m_DeletedPages and each Add with the last entry of m_RowResult, so these lists must grow and
+    ''' shrink together.
     ''' </summary>
     Private m_Action As List(Of UserAction) = New List(Of UserAction)
 
@@ -104,6 +109,7 @@ Partial Public Class PLCConnector
         m_Enumerator.Current.Children.Remove(m_PartEnumerator.Current.Part)
         ' Kept for undo, which adds the part back to the page it is then on.
         m_DeletedParts.Add(m_PartEnumerator.Current.Part)
+        m_DeletedPages.Add(m_Enumerator.Current)
 
         m_Action.Add(UserAction.Delete)
         btnUndo.IsEnabled = True
@@ -293,6 +299,12 @@ Partial Public Class PLCConnector
                     Do While m_Enumerator.MovePrevious()
 
                         m_PLCList = m_Enumerator.Current.GetPLCData
+                        ' A symbol deleted from this page is no longer on it, so its data is added
+                        ' last, where undo puts the symbol back and the part enumerator ends.
+                        If m_Action.Last = UserAction.Delete AndAlso m_Enumerator.Current Is m_DeletedPages.Last Then
+                            m_PLCList = If(m_PLCList, New List(Of PLCData))
+                            m_PLCList.AddRange(m_Enumerator.Current.GetPLCData(m_DeletedParts.Last))
+                        End If
                         If m_PLCList IsNot Nothing Then
                             m_PartEnumerator = TwoWayEnumeratorHelper.GetTwoWayEnumerator(m_PLCList)
                             While m_PartEnumerator.MoveNext
@@ -325,6 +337,7 @@ Partial Public Class PLCConnector
             Case UserAction.Delete
                 m_Enumerator.Current.Children.Add(m_DeletedParts.Last)
                 m_DeletedParts.Remove(m_DeletedParts.Last)
+                m_DeletedPages.RemoveAt(m_DeletedPages.Count - 1)
                 m_Action.RemoveAt(m_Action.Count - 1)
                 btnUndo.IsEnabled = m_Action.Any
 
