@@ -258,8 +258,9 @@ Public Class PageProperties
             If wsc.LastSelection.Count > 0 Then
                 UpdateToolBox(wsc.LastSelection.OfType(Of WSPart))
             Else
-                ' With no selection, all parts on the page are listed.
-                UpdateToolBox(wsc.Page.Children.OfType(Of WSPart))
+                ' With no selection, all parts on the page are listed. With no page open the list is
+                ' Nothing, which clears the grid.
+                UpdateToolBox(wsc.Page?.Children.OfType(Of WSPart))
             End If
         End If
     End Sub
