@@ -268,7 +268,8 @@ Public Class VisualHost
                 capabilities.PageImageableArea.ExtentWidth / Me.ActualWidth,
                 capabilities.PageImageableArea.ExtentHeight / Me.ActualHeight)
 
-        ' Transform the Visual to scale 
+        ' Transform the Visual to scale; the screen transform is put back after printing.
+        Dim ScreenTransform = Me.LayoutTransform
         Me.LayoutTransform = New ScaleTransform(scale, scale)
 
         ' Get the size of the printer page
@@ -284,5 +285,8 @@ Public Class VisualHost
 
         ' Now print the visual to printer to fit on the one page.
         pd.PrintVisual(Me, "First Fit to Page WPF Print")
+        ' Setting the transform back makes the layout measure and arrange the view for the screen
+        ' again.
+        Me.LayoutTransform = ScreenTransform
     End Sub
 End Class
