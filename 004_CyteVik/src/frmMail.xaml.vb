@@ -140,11 +140,16 @@ Public Class frmMail
 
             If DirectlyOpen.Contains(ext) Then
                 tempFiles.Add(tmpName)
-                Dim stream = New IO.FileStream(tmpName, IO.FileMode.Create)
-                Dim bytes = att.Data
-                stream.Write(bytes, 0, bytes.Length)
-                stream.Close()
-                Web.Navigate(tmpName)
+                ' The temp file may still be open in another program.
+                Try
+                    Dim stream = New IO.FileStream(tmpName, IO.FileMode.Create)
+                    Dim bytes = att.Data
+                    stream.Write(bytes, 0, bytes.Length)
+                    stream.Close()
+                    Web.Navigate(tmpName)
+                Catch ex As Exception
+                    ErrorMsg.Show(ex, "Es ist ein Fehler aufgetreten")
+                End Try
             Else
                 Web.Navigate("about:blank")
             End If
