@@ -209,7 +209,10 @@ Public Class CircuitAdapter
                             End If
                         End If
                     Catch ex As Exception
+                        ' The enumerator was not read back, so the run ends here instead of
+                        ' repeating the same rows.
                         ErrorMsg.Show(ex, "Scriptfehler")
+                        Exit Do
                     End Try
                 Else
                     enu.MoveNext()
