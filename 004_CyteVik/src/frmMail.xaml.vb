@@ -99,7 +99,7 @@ Public Class frmMail
                 Case SortMode.Sender
                     For Each grp In list.OrderBy(Function(k) k.SentOn).GroupBy(Function(l) If(l.Sender.DisplayName = "", l.Sender.Email, l.Sender.DisplayName))
                         Dim grpItm As New TreeViewItem()
-                        grpItm.Header = New TextBlock() With {.Text = IIf(grp.First.Sender.DisplayName = "", grp.First.Sender.Email, grp.First.Sender.DisplayName), .FontWeight = FontWeights.Bold}
+                        grpItm.Header = New TextBlock() With {.Text = grp.Key, .FontWeight = FontWeights.Bold}
                         For Each msg As MsgReader.Outlook.Storage.Message In grp
                             Dim msgItm As New TreeViewItem()
                             msgItm.Header = GenerateHeaderPerson(msg)
